@@ -402,9 +402,9 @@ Partial Public Class ForAll
         ' NIVELACION 2019/01 then EXTRA 2019/01 counts 2 and returns -1.
         For index As Short = 0 To dt_kardex.Rows.Count - 1
             Select Case CShort(dt_kardex.Rows(index).Item("clave_tipo_examen"))
-                Case TIPO_EXAMEN.EXTRAORDINARIO
+                Case TIPOEXAMEN.EXTRA
                     Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
-                Case TIPO_EXAMEN.NIVELACION
+                Case TIPOEXAMEN.NIVELACION
                     If ciclo_extra = "" AndAlso periodo_extra = "" Then
                         Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
                     Else
@@ -413,7 +413,7 @@ Partial Public Class ForAll
                             Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
                         End If
                     End If
-                Case TIPO_EXAMEN.ACREDITACION
+                Case TIPOEXAMEN.ACREDITACION
                     If ciclo_extra = "" AndAlso periodo_extra = "" Then
                         Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
                     Else
@@ -422,7 +422,7 @@ Partial Public Class ForAll
                             Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
                         End If
                     End If
-                Case TIPO_EXAMEN.ORDINARIO
+                Case TIPOEXAMEN.ORDINARIO
                     oportunidad_regu += 1
             End Select
         Next

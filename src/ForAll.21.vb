@@ -706,7 +706,7 @@ Partial Public Class ForAll
 
             DA_insert_log.SelectCommand.Parameters.Add("@id_logtipo_proceso", SqlDbType.Int, 2)
             ' VACIO is sent as SQL NULL.
-            DA_insert_log.SelectCommand.Parameters("@id_logtipo_proceso").Value = If(idTipoProceso = PROCESO_CALENDARIO.VACIO,
+            DA_insert_log.SelectCommand.Parameters("@id_logtipo_proceso").Value = If(idTipoProceso = PROCESO_CALENDARIO.NADA,
                                                                                DBNull.Value, idTipoProceso)
 
             DA_insert_log.SelectCommand.CommandType = CommandType.StoredProcedure

@@ -44,7 +44,7 @@ Partial Public Class ForAll
         Public horaI As Decimal
         Public horaF As Decimal
 
-        Public Sub New(ByVal cve As String, ByVal nombr As String, ByVal ingles As Short, ByVal nada As Boolean, ByVal horaI As Decimal, ByVal horaF As Decimal)
+        Public Sub New(ByVal cve As String, ByVal nombr As String, ByVal ingles As Short, ByVal nada As Boolean, Optional ByVal horaI As Decimal = 0, Optional ByVal horaF As Decimal = 0)
             clave_materia = cve
             nombre = nombr
             es_ingless = ingles

@@ -115,7 +115,10 @@ Partial Public Class ForAll
         NORMAL = 1
         CLAVE_PLAN = 2
         REVALIDACION = 3
+        CASO_RECEPTOR_AMBOS = 4
         EQUIVALENCIA = 5
+        CASO_RECEPTOR_COMPLETO
+        CASO_JUBILADO
     End Enum
 
     Public Enum TIPOEXAMEN
@@ -127,6 +130,7 @@ Partial Public Class ForAll
         PASANTE = 5
         ACREDITACION = 12
         DOC_OFICIAL = 13
+        NIVELACION
     End Enum
 
     Public Enum TIPOGRUPO
@@ -210,6 +214,10 @@ Partial Public Class ForAll
         OPTA_NCO = 20
         OPTA_COM
         OBLI_TAL = 30
+        OBLI_COM_TAL
+        OBLI_IND_TAL
+        OPTA_COM_TAL
+        OPTA_IND_TAL
 
         NO_VALIDO = 0
 
@@ -253,6 +261,9 @@ Partial Public Class ForAll
         PRE_INSCRITASxSESION
         ELECTIVASXOPCION
         MATERIASBAJAS
+        LPREINSCRITAS
+        PREINSCRITAS_ENCONTRADA
+        RELACION_MATERIAS_ULTIMO_CICLO
     End Enum
 
 
@@ -482,6 +493,9 @@ Partial Public Class ForAll
         ''' </summary>
         XI = 11
         XII = 12
+        XIII
+        XIV
+        XV
     End Enum
 
     Public Enum TIPO_DIBUJA_PLAN
@@ -537,6 +551,7 @@ Partial Public Class ForAll
         PRE_E_INS
         INSERTAR_KARDEX
         KARDEXX
+        BAJA
         PREINSCRIBIR_POSGRADO = 16
         INSCRIBIR_POSGRADO '= 17
     End Enum

@@ -359,7 +359,7 @@ Partial Public Class ForAll
         ' Every fall-through path, including the catch, sets hubo_error and logs "No Existen
         ' Materias Inscritas" whatever the cause.
         hubo_error = True
-        Guarda_Error_TextBox("No Existen Materias Inscritas", carrera, clave_unica)
+        Inserta_Archivo_Texto("No Existen Materias Inscritas " & carrera & " " & clave_unica, REG_ERRORES)
         Return Nothing
     End Function
     Public Function Consulta_Grupos_Inscripcion_BD(ByVal clave_materia As String, ByVal cicloEscolar As Calcular_Ciclo_Periodo.CicloEscolar, ByRef hubo_error As Boolean, ByVal carrera As String, ByVal comun As Short, ByVal nivel_preinscrita As Short, ByRef errore As String, ByVal clave_unica As String, ByVal str_plan As Short, ByVal generacion As Short, ByVal paquete As String, ByVal sqlconexion As SqlClient.SqlConnection) As DataSet

@@ -29,10 +29,7 @@ Partial Public Class ForAll
     Private Const PORT As Short = 587
     Private Const HOST As String = "smtp-mail.outlook.com"
     Private Const CORREO_ENVIO As String = "notificaciones@escuela.example"
-    Private Const PASS As String = "<PASSWORD>"
     Private Const REG_ERRORES As String = "SIAE_log.txt"
-    Private Const RUTA2 As String = "c:\Program Files (x86)\Escuela Ejemplo\SIAE\"
-    Private Const RUTA1 As String = "c:\Archivos de Programa\Escuela Ejemplo\SIAE\"
 
 #Region "Funciones Inscripciones"
 
@@ -358,7 +355,7 @@ Partial Public Class ForAll
                 obj_mat_rev_aux = CType(lmaterias_revalidadas_encontradas.Item(i_cont), MAT_REV_USADAA)
                 If obj_mat_rev_aux.Clave = clave_buscar OrElse obj_mat_rev_aux.CLaveRevalidada = clave_buscar Then
                     obj_mat_rev = obj_mat_rev_aux
-                    obj_mat_rev.Estado = edo
+                    obj_mat_rev.Estado(edo)
                     lmaterias_revalidadas_encontradas.RemoveAt(i_cont)
                     lmaterias_revalidadas_encontradas.Insert(i_cont, obj_mat_rev)
                 End If

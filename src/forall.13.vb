@@ -127,7 +127,7 @@ Partial Public Class ForAll
             .AddWithValue("@clave_materia_revalidacion_normal", clave_materia_revalidacion_normal)
             .AddWithValue("@id_InscripcionxConsejoTecnico", id_InscripcionxConsejoTecnico)
             ' NINGUNO is sent as SQL NULL so that the procedure receives no process type at all.
-            .AddWithValue("@id_logtipo_proceso", If(idTipoProceso = ForAll.PROCESO_CALENDARIO.NINGUNO, DBNull.Value, idTipoProceso))
+            .AddWithValue("@id_logtipo_proceso", If(idTipoProceso = ForAll.PROCESO_CALENDARIO.NADA, DBNull.Value, idTipoProceso))
             ' A DataTable passed through AddWithValue becomes a table-valued parameter, so its
             ' columns must match the table type declared in the database.
             .AddWithValue("@param", dtDependencias)
@@ -267,7 +267,7 @@ Partial Public Class ForAll
             .AddWithValue("@id_logproceso", id_logproceso)
             .AddWithValue("@id_tipo_electiva", id_tipo_electiva)
             .AddWithValue("@id_InscripcionxConsejoTecnico", id_InscripcionxConsejoTecnico)
-            .AddWithValue("@id_logtipo_proceso", If(idTipoProceso = ForAll.PROCESO_CALENDARIO.NINGUNO, DBNull.Value, idTipoProceso))
+            .AddWithValue("@id_logtipo_proceso", If(idTipoProceso = ForAll.PROCESO_CALENDARIO.NADA, DBNull.Value, idTipoProceso))
             .AddWithValue("@param", dtDependencias)
         End With
 
