@@ -1,0 +1,3 @@
+-- Esquema de la base SQLite del sustituto de SQL Server (stubs/SqlServer): no es SQL Server.
+-- Se ejecuta una sola vez, al crear un archivo de base de datos nuevo. Cada sentencia termina en ';'.
+-- Aquí van las sentencias CREATE TABLE (tipos: INT, BIGINT, BIT, DECIMAL(p,s), DATETIME, VARCHAR(n), ...).
