@@ -27,7 +27,7 @@ Public Class ServidorSql
     Public ReadOnly Property RutaBaseDatos As String
 
     ''' <summary>Carpeta del ensamblado, donde están esquema.sql y procedimientos/.</summary>
-    Public Shared ReadOnly Property Carpeta As String = Path.GetDirectoryName(GetType(ServidorSql).Assembly.Location)
+    Public Shared ReadOnly Property Carpeta As String = Path.GetDirectoryName(New Uri(GetType(ServidorSql).Assembly.CodeBase).LocalPath)
 
     ''' <summary>Crea la base (con esquema.sql) si no existe y empieza a escuchar en 127.0.0.1.</summary>
     Public Sub Iniciar()
