@@ -81,7 +81,7 @@ Partial Public Class ForAll
                     End If
                 Else
                     ' Se revisa si es materia revalidada.
-                    If Existe_Materia_lmaterias_revalidadas2(str_clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) = True Then
+                    If Existe_Materia_lmaterias_revalidadas2(str_clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, materiaInscrita) = True Then
                         band_mat_encontrada = True
                         estado = EDOMATERIAS.REV_CUR
                     End If
@@ -286,7 +286,7 @@ Es_Materia_a_Reinscribir:
                 End If
             Else
                 ' Se revisa si es materia revalidada.
-                If (Existe_Materia_lmaterias_revalidadas2(claveMateria, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) = True) Then
+                If (Existe_Materia_lmaterias_revalidadas2(claveMateria, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, materiaInscrita) = True) Then
                     band_mat_encontrada = True
                     estado = EDOMATERIAS.REV_CUR
                 End If
@@ -297,6 +297,7 @@ Es_Materia_a_Reinscribir:
             If band_mat_encontrada Then
                 materiaInscrita.MarcaUsada()
 
+                list_matinscritas(list_matinscritas.IndexOf(materia_inscritaA)) = materiaInscrita
                 edo_materia_inscripcion = materiaInscrita.Regresa_Edo_Inscripcion()
                 Return estado
             End If

@@ -60,7 +60,7 @@ Partial Public Class ForAll
                     ' A subject already in the list is not added again. Its state is overwritten
                     ' with the one for this process and False is returned, so the caller can tell
                     ' an update from an insert.
-                    If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = clave_materia OrElse Me.Existe_Materia_lmaterias_revalidadas2(clave_materia, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) Then
+                    If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = clave_materia OrElse Me.Existe_Materia_lmaterias_revalidadas2(clave_materia, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, obj_aux_mat_inscrita) Then
                         Dim temp As MAT_INSCRITAA = CType(lista_inscritas(i_cont), MAT_INSCRITAA)
                         ' Removing and re-inserting at the same index keeps the list order while
                         ' storing the updated entry.
@@ -104,8 +104,8 @@ Partial Public Class ForAll
                 For i_cont As Integer = 0 To lista_inscritas.Count - 1
                     obj_aux_mat_inscrita = CType(lista_inscritas(i_cont), MAT_INSCRITAA)
                     ' A subject matches on its plan key, on its revalidated key, or when it is
-                    ' listed as revalidated with state CUR or REV_CUR.
-                    If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = clave OrElse obj_aux_mat_inscrita.RegresaMateriaRevalidada = clave OrElse Me.Existe_Materia_lmaterias_revalidadas2(clave, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) Then
+                    ' paired with clave among the revalidations found, in state CUR or REV_CUR.
+                    If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = clave OrElse obj_aux_mat_inscrita.RegresaMateriaRevalidada = clave OrElse Me.Existe_Materia_lmaterias_revalidadas2(clave, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, obj_aux_mat_inscrita) Then
                         lista_inscritas.RemoveAt(i_cont)
                         Return lista_inscritas
                     End If
@@ -201,7 +201,7 @@ Partial Public Class ForAll
                 obj_aux_mat_inscrita = CType(lMatInscritas(i_cont), MAT_INSCRITAA)
                 If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = claveMateria Then
                     encontrado = True
-                ElseIf Me.Existe_Materia_lmaterias_revalidadas2(claveMateria, lMateriasRevalidadadasEncontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) Then
+                ElseIf Me.Existe_Materia_lmaterias_revalidadas2(claveMateria, lMateriasRevalidadadasEncontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, obj_aux_mat_inscrita) Then
                     encontrado = True
                     tipoEncontradaIncioSesion = EDOMATERIAS.REV_CUR
                 End If
@@ -237,7 +237,7 @@ Partial Public Class ForAll
                 obj_aux_mat_inscrita = CType(list_matinscritas(i_cont), MAT_INSCRITAA)
                 If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = clave_materia Then
                     encontrada = True
-                ElseIf Me.Existe_Materia_lmaterias_revalidadas2(clave_materia, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) Then
+                ElseIf Me.Existe_Materia_lmaterias_revalidadas2(clave_materia, lmaterias_revalidadas_encontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, obj_aux_mat_inscrita) Then
                     encontrada = True
                     edo_encontrada_ini = EDOMATERIAS.REV_CUR
                 End If
@@ -261,15 +261,15 @@ Partial Public Class ForAll
 
     ''' <summary>
     ''' A match needs the same key and either of the two given states. Passing the same state twice
-    ''' tests a single state.
+    ''' tests a single state. Given an enrolled entry, the pair must also lead to its plan key.
     ''' </summary>
-    Public Function Existe_Materia_lmaterias_revalidadas2(ByVal clave_materia As String, ByVal lmaterias_revalidadas As ArrayList, ByVal edo_materia As EDOMATERIAS, ByVal edo_materia2 As EDOMATERIAS) As Boolean
+    Public Function Existe_Materia_lmaterias_revalidadas2(ByVal clave_materia As String, ByVal lmaterias_revalidadas As ArrayList, ByVal edo_materia As EDOMATERIAS, ByVal edo_materia2 As EDOMATERIAS, Optional ByVal inscrita As MAT_INSCRITAA? = Nothing) As Boolean
         Dim existe As Boolean = False
         If Not lmaterias_revalidadas Is Nothing AndAlso lmaterias_revalidadas.Count > 0 Then
             Dim aux_materia_rev As MAT_REV_USADAA
             For Each obj_materia_rev As MAT_REV_USADAA In lmaterias_revalidadas
                 aux_materia_rev = CType(obj_materia_rev, MAT_REV_USADAA)
-                If aux_materia_rev.Clave = clave_materia Then
+                If aux_materia_rev.Clave = clave_materia AndAlso (Not inscrita.HasValue OrElse aux_materia_rev.CLaveRevalidada = inscrita.Value.RegresaMateriaPlanEstudio) Then
                     If aux_materia_rev.Estado = edo_materia OrElse aux_materia_rev.Estado = edo_materia2 Then
                         existe = True
                         Exit For
