@@ -263,14 +263,16 @@ Partial Public Class ForAll
 
         ''' <summary>
         ''' Merges the given conditional subjects into every entry with this object's subject key
-        ''' and condition type, not just the first match. This object is appended only when the list
-        ''' is Nothing or empty.
+        ''' and condition type, not just the first match. This object is appended when no entry has
+        ''' both its key and its type (or the list is Nothing or empty).
         ''' </summary>
         Public Sub Inserta_Actualiza_lInscripcionxConsejo(ByRef lInscripcionxConsejo As ArrayList, ByVal listaMateriasCondicionales As ArrayList)
+            Dim encontrado As Boolean = False
             If lInscripcionxConsejo IsNot Nothing AndAlso lInscripcionxConsejo.Count > 0 Then
                 For indice As Short = 0 To lInscripcionxConsejo.Count - 1
                     If CType(lInscripcionxConsejo(indice), INSCRIPCIONXCONSEJO).RegresaClaveMateria = claveMateria AndAlso
                         CType(lInscripcionxConsejo(indice), INSCRIPCIONXCONSEJO).RegresaTipoCondicion = tipoCondicion Then
+                        encontrado = True
                         InsertaLista(listaMateriasCondicionales, CType(lInscripcionxConsejo(indice), INSCRIPCIONXCONSEJO).Regresa_lMateriasCondicionales)
                         ' An id of zero marks an entry whose id is not yet set. Such an entry
                         ' takes this object's id, and Asigna_id_inscripcionxConsejoTecnico leaves
@@ -280,8 +282,9 @@ Partial Public Class ForAll
                         End If
                     End If
                 Next
-            Else
-                ' On an empty or missing list, this object's own conditional list receives the
+            End If
+            If Not encontrado Then
+                ' When no entry matched, this object's own conditional list receives the
                 ' merge, and then the object itself is added to the list.
                 InsertaLista(listaMateriasCondicionales, lMateriasCondicionales)
                 ' The list is ByRef, so a new list created here replaces the caller's Nothing.
