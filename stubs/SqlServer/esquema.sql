@@ -20,8 +20,8 @@ CREATE TABLE MateriasxPlanEstudios (clave_carrera CHAR(3), clave_plan_estudios I
 -- Seriación: clave_materia_r es requisito de clave_materia; Cursada_o_Aprobada 'C' o 'A'.
 CREATE TABLE MateriasRequisito (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_r INT, Cursada_o_Aprobada CHAR(1));
 
--- Revalidaciones: clave_materia_revalidada (de clave_plan_estudios) revalida clave_materia del plan del alumno.
-CREATE TABLE MateriasRevalidadas (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_revalidada INT, clave_tipo SMALLINT, incluyente BIT, area_especializacion SMALLINT);
+-- Revalidaciones: clave_materia (de clave_plan_estudios, el plan que se cursa) revalida clave_materia_revalidada (de clave_plan_revalidada, el plan del alumno).
+CREATE TABLE MateriasRevalidadas (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_plan_revalidada INT, clave_materia_revalidada INT, clave_tipo SMALLINT, incluyente BIT, area_especializacion SMALLINT);
 
 -- Electivas de un plan y las materias que las cubren (opciones).
 CREATE TABLE MateriasElectivasxOpcion (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_opcion INT, nivel SMALLINT, clave_tipo SMALLINT);
