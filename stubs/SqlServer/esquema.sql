@@ -6,7 +6,7 @@
 CREATE TABLE PlanesEstudios (clave_carrera CHAR(3), clave_plan_estudios INT, orden_niveles VARCHAR(10), periodo_lectivo CHAR(1), nombre VARCHAR(100));
 
 -- Datos del alumno en su facultad: nivel actual y promedio.
-CREATE TABLE AlumnosDatosFacultad (clave_unica INT, clave_carrera CHAR(3), clave_plan_estudios INT, generacion INT, nivel SMALLINT, promedio DECIMAL(5,2), clave_grado CHAR(1), tipo_ingreso INT, area_especializacion SMALLINT, RegistroPortalAlumos BIT);
+CREATE TABLE AlumnosDatosFacultad (clave_unica INT, clave_carrera CHAR(3), clave_plan_estudios INT, generacion INT, nivel SMALLINT, promedio DECIMAL(5,2), clave_grado CHAR(1), tipo_ingreso INT, area_especializacion SMALLINT, RegistroPortalAlumos BIT, condicion CHAR(1));
 
 -- Carreras y la facultad a la que pertenecen.
 CREATE TABLE Carreras (clave_carrera CHAR(3), nombre VARCHAR(100), clave_facultad CHAR(3));
@@ -34,3 +34,39 @@ CREATE TABLE AlumnosPre_Inscripciones (clave_unica INT, cve_carrera CHAR(3), cve
 
 -- Inscripciones en grupo: clave_materia la que se cursa, clave_materia_revalidacion_normal la del plan.
 CREATE TABLE AlumnosInscripciones (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_materia_revalidacion_normal INT, clave_carrera_materia CHAR(3), clave_grupo CHAR(3), clave_paquete CHAR(2), id_tipo_modalidad SMALLINT, id_tipo_electiva INT, num_oportunidad SMALLINT, id_edo_inscripcion SMALLINT, clave_tipo SMALLINT, es_comun BIT, inscribio VARCHAR(50), fecha DATETIME);
+
+-- Grupos de una materia en un ciclo, con su cupo (y su paquete, 'XX' si no va en uno).
+CREATE TABLE GruposMaterias (clave_materia INT, clave_grupo CHAR(3), clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_carrera CHAR(3), clave_plan_estudios INT, clave_paquete CHAR(2), nivel SMALLINT, cupo INT);
+
+-- Horario y profesor de cada grupo.
+CREATE TABLE ProfesoresMateriasHorario (clave_materia INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_grupo CHAR(3), rpe_profesor INT, dias VARCHAR(20), hora_inicio VARCHAR(5), hora_final VARCHAR(5), clave_salon VARCHAR(10));
+
+-- Calificaciones parciales de una materia inscrita.
+CREATE TABLE CalificacionesParciales (clave_unica INT, clave_materia INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), parcial SMALLINT, calificacion DECIMAL(4,2));
+
+-- Lista de espera de un grupo; problema_inscribir es EVITA_INSCRIBIR.
+CREATE TABLE ListaEspera (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_grupo CHAR(3), problema_inscribir SMALLINT);
+
+-- Correos de inscripción por consejo técnico: materias con el mismo id_correo van en un envío.
+CREATE TABLE CorreosInscripcionxConsejoTecnico (id_correo INT, clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, fechaHoraEnviado DATETIME, fechaHoraRespondido DATETIME);
+
+-- Pago de inscripción del alumno en un ciclo: pagado o exento.
+CREATE TABLE PagosInscripcion (clave_unica INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), pagado BIT, exento BIT);
+
+-- Materias pendientes (condiciones) de una pre-inscripción por consejo técnico.
+CREATE TABLE InscripcionxConsejoTecnicoPendientes (id_InscripcionxConsejoTecnico BIGINT, clave_unica INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_materia_pendiente INT);
+
+-- Revalidaciones temporales: clave_mat_reval cubre clave_mat_plan en ese ciclo, autorizada por rpe_autorizo.
+CREATE TABLE RevalidacionesTemporales (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_mat_plan INT, clave_mat_reval INT, rpe_autorizo INT, tipo_autoriza SMALLINT, fecha DATETIME);
+
+-- Cursos de inglés (clave_materia) y la materia del plan que cubren (clave_materia_plan).
+CREATE TABLE MateriasInglesxPlan (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_plan INT, nivel SMALLINT);
+
+-- Bitácora de inscripciones.
+CREATE TABLE BITACORA_LOG_INSCRIPCIONES_LIC (clave_unica INT, clave_materia INT, clave_grupo CHAR(3), clave_ciclo_escolar CHAR(9), periodo CHAR(2), id_estado_log SMALLINT, id_proceso CHAR(2), modifico VARCHAR(80), errror VARCHAR(200), id_logaplicacion SMALLINT, id_logproceso SMALLINT, id_logtramite SMALLINT, clave_ciclo_escolar_tramite CHAR(9), periodo_tramite CHAR(2), cve_plan_estudios INT, cve_carrera CHAR(3), generacion INT, dir VARCHAR(40), maquina VARCHAR(120), otros VARCHAR(180), id_logtipo_proceso SMALLINT);
+
+-- Equivalencias: clave_materia del plan equivale a clave_materia_equivalente.
+CREATE TABLE MateriasEquivalencias (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_equivalente INT);
+
+-- Materias de un plan que se imparten una vez al año.
+CREATE TABLE MateriasImparticionAnual (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT);
