@@ -5,8 +5,8 @@
 -- Planes de estudio de cada carrera; orden_niveles es "inicio-fin", periodo_lectivo 'S' semestral o 'A' anual.
 CREATE TABLE PlanesEstudios (clave_carrera CHAR(3), clave_plan_estudios INT, orden_niveles VARCHAR(10), periodo_lectivo CHAR(1), nombre VARCHAR(100));
 
--- Datos del alumno en su facultad: nivel actual y promedio.
-CREATE TABLE AlumnosDatosFacultad (clave_unica INT, clave_carrera CHAR(3), clave_plan_estudios INT, generacion INT, nivel SMALLINT, promedio DECIMAL(5,2), clave_grado CHAR(1), tipo_ingreso INT, area_especializacion SMALLINT, RegistroPortalAlumos BIT, condicion CHAR(1));
+-- Datos del alumno en su facultad: nivel actual, promedio, condición ('R' regular), servicio social y prácticas liberados.
+CREATE TABLE AlumnosDatosFacultad (clave_unica INT, clave_carrera CHAR(3), clave_plan_estudios INT, generacion INT, nivel SMALLINT, promedio DECIMAL(5,2), clave_grado CHAR(1), tipo_ingreso INT, area_especializacion SMALLINT, RegistroPortalAlumos BIT, condicion CHAR(1), servicio_social_liberado BIT, practicas_liberadas BIT);
 
 -- Carreras y la facultad a la que pertenecen.
 CREATE TABLE Carreras (clave_carrera CHAR(3), nombre VARCHAR(100), clave_facultad CHAR(3));
@@ -24,7 +24,7 @@ CREATE TABLE MateriasRequisito (clave_carrera CHAR(3), clave_plan_estudios INT, 
 CREATE TABLE MateriasRevalidadas (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_plan_revalidada INT, clave_materia_revalidada INT, clave_tipo SMALLINT, incluyente BIT, area_especializacion SMALLINT);
 
 -- Electivas de un plan y las materias que las cubren (opciones).
-CREATE TABLE MateriasElectivasxOpcion (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_opcion INT, nivel SMALLINT, clave_tipo SMALLINT);
+CREATE TABLE MateriasElectivasxOpcion (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_opcion INT, nivel SMALLINT, clave_tipo SMALLINT, id_tipo_electiva SMALLINT);
 
 -- Kardex: calificaciones del alumno; estado_materia 'A' aprobada o 'R' reprobada.
 CREATE TABLE kardex (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_materia INT, clave_materia_revalidada INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), calificacion DECIMAL(4,2), estado_materia CHAR(1), numero_oportunidad SMALLINT, clave_tipo_examen DECIMAL(2,0));
@@ -70,3 +70,6 @@ CREATE TABLE MateriasEquivalencias (clave_carrera CHAR(3), clave_plan_estudios I
 
 -- Materias de un plan que se imparten una vez al año.
 CREATE TABLE MateriasImparticionAnual (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT);
+
+-- Laboratorios asociados a una materia del plan.
+CREATE TABLE MateriasLaboratorio (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_laboratorio INT);
