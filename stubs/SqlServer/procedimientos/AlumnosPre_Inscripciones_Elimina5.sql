@@ -1,0 +1,6 @@
+-- Borra la pre-inscripción de la materia (@materia_rev: la que se cursa) con sus condiciones y su revalidación temporal.
+-- @resultado: '1' si la borró, '0' si no había.
+DELETE FROM AlumnosPre_Inscripciones WHERE clave_unica = @clave AND cve_carrera = @carrera AND cve_plan_estudios = @plan AND generacion = @generacion AND clave_ciclo_escolar = @ciclo AND periodo = @periodo AND clave_materia = @materia_rev;
+SELECT CASE WHEN changes() > 0 THEN '1' ELSE '0' END AS "@resultado";
+DELETE FROM InscripcionxConsejoTecnicoPendientes WHERE clave_unica = @clave AND clave_ciclo_escolar = @ciclo AND periodo = @periodo AND clave_materia IN (@materia, @materia_rev);
+DELETE FROM RevalidacionesTemporales WHERE clave_unica = @clave AND cve_carrera = @carrera AND cve_plan_estudios = @plan AND generacion = @generacion AND clave_ciclo_escolar = @ciclo AND periodo = @periodo AND clave_mat_plan = @materia AND clave_mat_reval = @materia_rev;
