@@ -54,7 +54,7 @@ CREATE TABLE CorreosInscripcionxConsejoTecnico (id_correo INT, clave_unica INT, 
 CREATE TABLE PagosInscripcion (clave_unica INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), pagado BIT, exento BIT);
 
 -- Materias pendientes (condiciones) de una pre-inscripción por consejo técnico.
-CREATE TABLE InscripcionxConsejoTecnicoPendientes (id_InscripcionxConsejoTecnico BIGINT, clave_unica INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_materia_pendiente INT);
+CREATE TABLE InscripcionxConsejoTecnicoPendientes (id_InscripcionxConsejoTecnico BIGINT, clave_unica INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_materia_pendiente INT, id_tipoCondicional SMALLINT);
 
 -- Revalidaciones temporales: clave_mat_reval cubre clave_mat_plan en ese ciclo, autorizada por rpe_autorizo.
 CREATE TABLE RevalidacionesTemporales (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_mat_plan INT, clave_mat_reval INT, rpe_autorizo INT, tipo_autoriza SMALLINT, fecha DATETIME);
@@ -73,3 +73,30 @@ CREATE TABLE MateriasImparticionAnual (clave_carrera CHAR(3), clave_plan_estudio
 
 -- Laboratorios asociados a una materia del plan.
 CREATE TABLE MateriasLaboratorio (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_laboratorio INT);
+
+-- Calendario: id_proceso ('01' inscripción, '02' pre-inscripción, '16'/'17' de posgrado, '18' solicitudes) de tipo id_tipo_proceso, vigente de fecha_inicial a fecha_final.
+CREATE TABLE CalendarioProcesos (id_proceso CHAR(2), id_tipo_proceso INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), fecha_inicial DATETIME, fecha_final DATETIME);
+
+-- Modalidad de inscripción de un ciclo (MODALIDAD: 1 niveles, 2 línea de corte, 4 paquetes...).
+CREATE TABLE ModalidadInscripcion (clave_ciclo_escolar CHAR(9), periodo CHAR(2), id_tipo_modalidad INT);
+
+-- Cortes de niveles: niveles es la lista "3, 6, 9".
+CREATE TABLE NivelesCorte (id_nivel_corte INT, niveles VARCHAR(40), descripcion VARCHAR(100));
+
+-- Corte de niveles que usa el plan de una carrera.
+CREATE TABLE PlanesCarrerasxCorte (clave_carrera CHAR(3), clave_plan_estudios INT, id_nivel_corte INT);
+
+-- Autorizaciones del personal para pre-inscribir una materia del plan (clave_tipo_autorizacion: TIPO_AUTORIZA).
+CREATE TABLE AutorizacionesMaterias (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_tipo_autorizacion SMALLINT, rpe_autoriza INT, fecha_autorizacion DATETIME);
+
+-- Nombre de cada tipo de autorización.
+CREATE TABLE TiposAutorizacion (clave_tipo_autorizacion SMALLINT, nombre VARCHAR(60));
+
+-- Profesores que pueden autorizar, hasta fecha_termino.
+CREATE TABLE ProfesoresAutorizan (rpe_profesor INT, nombre VARCHAR(100), fecha_termino DATETIME);
+
+-- Nombre de cada tipo de electiva libre.
+CREATE TABLE TiposElectivaLibre (id_tipo_electiva SMALLINT, nombre VARCHAR(60));
+
+-- Solicitudes de autorización de los alumnos (estatus 1 solicitada, 2 autorizada, 3 aplicada, 4 rechazada), con el grupo pedido.
+CREATE TABLE SolicitudesAutorizacion (id_solicitud INT, clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia_plan INT, clave_materia_solicitud INT, clave_grupo CHAR(3), estatus SMALLINT, fecha_solicitud DATETIME, fecha_autorizacion DATETIME, fecha_aplicacion DATETIME, rpe_autoriza INT, correo VARCHAR(100));
