@@ -458,7 +458,7 @@ Partial Public Class ForAll
         Dim Smtp_Server As New SmtpClient
         With Smtp_Server
             ' With EnableSsl on port 587, SmtpClient upgrades the plain connection with STARTTLS.
-            .Port = 587
+            .Port = PORT
             .Host = HOST
             .Credentials = New System.Net.NetworkCredential(CORREO_ENVIO, PASS) 'De quién es el correo electrónico
             .EnableSsl = True 'hago que la comunicación se realice de manera segura
@@ -523,10 +523,12 @@ Partial Public Class ForAll
     Public Function Envia_CorreoHTMLV2(ByVal asunto As String, ByVal cuerpo As String, ByRef [error] As String, ByVal correoEnvio As String, ByVal correoEnvio2 As String, ByVal IMAGEN As LinkedResource) As Boolean
         Dim mail As New MailMessage()
 
-        ' The HTML goes in an alternate view, so mail.Body stays empty and clients render the
-        ' view.
+        ' The HTML goes in an alternate view with IMAGEN linked to it, and clients render the view. mail.Body stays
+        ' empty: "", not Nothing, because Mono's SmtpClient sends a lone view without its linked resources when Body is Nothing.
         Dim av1 As Net.Mail.AlternateView = Net.Mail.AlternateView.CreateAlternateViewFromString(cuerpo, Nothing, MediaTypeNames.Text.Html)
+        If IMAGEN IsNot Nothing Then av1.LinkedResources.Add(IMAGEN)
         mail.AlternateViews.Add(av1)
+        mail.Body = ""
         mail.From = New MailAddress(CORREO_ENVIO, "Notificaciones")
 
         mail.To.Add(correoEnvio)
@@ -539,7 +541,7 @@ Partial Public Class ForAll
 
         Dim client As New SmtpClient(HOST)
         client.EnableSsl = True
-        client.Port = 587
+        client.Port = PORT
         client.Credentials = New NetworkCredential(CORREO_ENVIO, PASS)
         Try
             client.Send(mail)

@@ -26,8 +26,8 @@ Partial Public Class ForAll
     Public Const NIVEL_PARA_ADELANTAR_ELEC_SIN_PROM As Short = 5
     Public Const NIVEL_PERMITIDO_ADELANTAR As Short = 5
     Public Const MAX_MATERIAS_ECONOMIA As Integer = 8
-    Private Const PORT As Short = 587
-    Private Const HOST As String = "smtp-mail.outlook.com"
+    Private ReadOnly PORT As Integer = If(System.Configuration.ConfigurationManager.AppSettings("PuertoSMTP"), "587")
+    Private ReadOnly HOST As String = If(System.Configuration.ConfigurationManager.AppSettings("ServidorSMTP"), "smtp-mail.outlook.com")
     Private Const CORREO_ENVIO As String = "notificaciones@escuela.example"
     Private Const REG_ERRORES As String = "SIAE_log.txt"
 

@@ -1,0 +1,29 @@
+Imports System.IO
+
+' Las pruebas que escriben SIAE_log.txt en la carpeta de trabajo corren solas, para que otra no escriba en él a la vez.
+<CollectionDefinition("SIAE_log.txt", DisableParallelization:=True)>
+Public Class BitacoraColeccion
+End Class
+
+' J28: Inserta_Archivo_Texto y regresaRUTAValida. regresaRUTAValida lee HKLM\Hardware\Description\System\
+' CentralProcessor\0 (Identifier), que en Mono pone stubs/preparar.sh. Sin ninguna de sus carpetas de Windows, la ruta
+' es "" y el registro va a SIAE_log.txt de la carpeta de trabajo, sea cual sea el archivo que se pida.
+<Collection("SIAE_log.txt")>
+Public Class BitacoraPruebas
+    <Fact>
+    Public Sub InsertaArchivoTexto_AgregaLosMensajesEnOrdenASIAELog()
+        Dim f As New ForAll()
+        Dim bitacora = Path.Combine(Directory.GetCurrentDirectory(), "SIAE_log.txt")
+        File.Delete(bitacora)
+        Try
+            Assert.Equal("", f.regresaRUTAValida())
+            f.Inserta_Archivo_Texto("No Existen Materias Inscritas 015 20231234", "SIAE_log.txt")
+            f.Inserta_Archivo_Texto("Falló la conexión: tiempo de espera agotado", "otro_log.txt")
+            Assert.Equal({"No Existen Materias Inscritas 015 20231234", "Falló la conexión: tiempo de espera agotado"},
+                         File.ReadAllLines(bitacora))
+            Assert.False(File.Exists("otro_log.txt"))
+        Finally
+            File.Delete(bitacora)
+        End Try
+    End Sub
+End Class
