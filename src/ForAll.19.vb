@@ -210,14 +210,14 @@ Regresa:
         ' Both keys must be empty to query by student alone. If only one is empty, the
         ' career-and-plan queries run with that empty value.
         If carrera = "" AndAlso plan = "" Then
-            DS_datosAlumno = Consulta_PlanEstudiosxClaveAlumno_BD(clave_alumno, sqlconexion, carrera, plan, generacion)
-            DS_kardex = Consulta_MateriasxKardex_BD(clave_alumno, sqlconexion, carrera, plan, generacion)
+            DS_datosAlumno = Consulta_PlanEstudiosxClaveAlumno_BD(clave_alumno, sqlconexion, carrera, 0, generacion)
+            DS_kardex = Consulta_MateriasxKardex_BD(clave_alumno, sqlconexion, carrera, 0, generacion)
         Else
             DS_datosAlumno = Consulta_PlanEstudiosxCarreraxPlanxClaveAlumno_BD(clave_alumno, sqlconexion, carrera, plan, generacion, "")
             DS_kardex = Consulta_MateriasxKardexCarreraxPlan_BD(clave_alumno, sqlconexion, carrera, plan, generacion)
         End If
         If carrera = "" AndAlso plan = "" Then
-            Return Consulta_Materias_Requisito_Taller_BD(clave_alumno, sqlconexion, carrera, plan)
+            Return Consulta_Materias_Requisito_Taller_BD(clave_alumno, sqlconexion, carrera, 0)
         Else
             Return Consulta_Materias_Requisito_Taller_BD(clave_alumno, sqlconexion, carrera, plan)
         End If

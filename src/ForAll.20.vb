@@ -72,7 +72,7 @@ Partial Public Class ForAll
     End Function
 
     Private Function Regresa_Plan_Estudios(ByVal str_plan As String, ByVal DS_datosAlumno As System.Data.DataSet) As String
-        If str_plan = "" Then
+        If str_plan = "" OrElse str_plan = "0" Then
             str_plan = DS_datosAlumno.Tables(0).Rows(0)("clave_plan_estudios")
         End If
         Return str_plan
