@@ -502,8 +502,8 @@ Es_Materia_a_Reinscribir:
         Try
             Select Case tipo_lista
 
-                ' A subject is matched by its plan key or by being present as CUR or REV_CUR among
-                ' the revalidated entries.
+                ' A subject is matched by its plan key, or by its revalidated key when that key is
+                ' present as CUR or REV_CUR among the revalidated entries.
                 Case ForAll.LMATERIAS.INSCRITAS
 
                     If Not lista Is Nothing Then
@@ -514,7 +514,7 @@ Es_Materia_a_Reinscribir:
                             materiaInscrita = lista.Item(cont_materia_inscrita)
 
                             If materiaInscrita.RegresaMateriaPlanEstudio = clave OrElse _
-                               Existe_Materia_lmaterias_revalidadas2(clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR) Then
+                               (materiaInscrita.RegresaMateriaRevalidada = clave AndAlso Existe_Materia_lmaterias_revalidadas2(clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR)) Then
 
                                 ' Returning right after RemoveAt keeps the loop from reading past
                                 ' the shortened list, so only the first match is removed.

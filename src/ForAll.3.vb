@@ -215,7 +215,7 @@ Partial Public Class ForAll
             For j = 0 To list_mat_preinscritas.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritas(j)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
-                If Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
+                If obj_mat_preinscrita.ClaveMateria = clave_materia_revalidada AndAlso Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
                     obj_mat_preinscrita = DirectCast((list_mat_preinscritas(j)), MAT_PRE_INSCRITAA)
                     list_mat_preinscritas.RemoveAt(j)
                     obj_mat_preinscrita.ClaveMateriaPlan(clave_materia)
@@ -232,7 +232,7 @@ Partial Public Class ForAll
             For j = 0 To list_mat_preinscritas_inicial.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritas_inicial(j)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
-                If Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
+                If obj_mat_preinscrita.ClaveMateria = clave_materia_revalidada AndAlso Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
                     obj_mat_preinscrita = DirectCast((list_mat_preinscritas_inicial(j)), MAT_PRE_INSCRITAA)
                     list_mat_preinscritas_inicial.RemoveAt(j)
                     obj_mat_preinscrita.ClaveMateriaPlan(clave_materia)
@@ -248,7 +248,7 @@ Partial Public Class ForAll
             For k = 0 To list_mat_preinscritasxsesion.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritasxsesion(k)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
-                If Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
+                If obj_mat_preinscrita.ClaveMateria = clave_materia_revalidada AndAlso Existe_Materia_lmaterias_revalidadas(clave_materia, list_mat_revalidadas_encontrada, EDOBUSCAPRE.PREINSCRITA) Then
                     obj_mat_preinscrita = DirectCast((list_mat_preinscritasxsesion(k)), MAT_PRE_INSCRITAA)
                     list_mat_preinscritasxsesion.RemoveAt(k)
                     obj_mat_preinscrita.ClaveMateriaPlan(clave_materia)

@@ -370,6 +370,7 @@ Partial Public Class ForAll
             Dim obj_mat_rev As MAT_REV_USADAA = New MAT_REV_USADAA
 
             For i_cont As Short = 0 To CType(LMateriasRevalidadasEncontradas.Count - 1, Short)
+                obj_mat_rev_aux = CType(LMateriasRevalidadasEncontradas.Item(i_cont), MAT_REV_USADAA)
                 If Not (obj_mat_rev_aux.CLaveRevalidada <> claveRevalidada OrElse obj_mat_rev_aux.Clave <> clave) Then
                     encontrada = True
                     Exit For
@@ -379,7 +380,7 @@ Partial Public Class ForAll
                 End If
             Next
         End If
-        If encontrada Then
+        If Not encontrada AndAlso Not LMateriasRevalidadasEncontradas Is Nothing Then
             LMateriasRevalidadasEncontradas.Add(New MAT_REV_USADAA(clave, claveRevalidada, estado, tipoMateria, incluyente))
         End If
         Return LMateriasRevalidadasEncontradas
