@@ -51,7 +51,7 @@ Namespace Global.Generar_Nivel_Actual
             End Using
         End Function
 
-        ' Nivel actual del alumno, de AlumnosDatosFacultad; sin renglón, el de su generación.
+        ' Nivel actual del alumno, de AlumnosDatosFacultad; sin renglón, el que su generación terminó antes del ciclo.
         Public Function GetNivelActual(ByVal clave_unica As String, ByVal carrera As String, ByVal plan As Short, ByVal generacion As Short, ByVal areaEspecializacion As Short, ByVal ciclo As Calcular_Ciclo_Periodo.CicloEscolar) As Short
             Using sqlcomando As New SqlCommand("select nivel from AlumnosDatosFacultad where clave_unica = @clave_unica and clave_carrera = @carrera and clave_plan_estudios = @plan and generacion = @generacion", New SqlConnection(conexion))
                 sqlcomando.Parameters.Add("@clave_unica", SqlDbType.Int).Value = clave_unica
@@ -61,7 +61,7 @@ Namespace Global.Generar_Nivel_Actual
                 sqlcomando.Connection.Open()
                 Dim nivel As Object = sqlcomando.ExecuteScalar()
                 sqlcomando.Connection.Close()
-                If nivel Is Nothing OrElse IsDBNull(nivel) Then Return GetNivelGeneracion(carrera, plan, areaEspecializacion, generacion, ciclo)
+                If nivel Is Nothing OrElse IsDBNull(nivel) Then Return GetNivelGeneracion(carrera, plan, areaEspecializacion, generacion, ciclo) - 1
                 Return CShort(nivel)
             End Using
         End Function
