@@ -441,6 +441,7 @@ Partial Public Class ForAll
             ' Any failure while querying returns VALIDA_ELIMINA.Error with this message.
             [error] = "Ocurrió un error al intentar validar."
         End Try
+        If sqlconection.State = ConnectionState.Open Then sqlconection.Close()
         If dataTable IsNot Nothing Then
             dataTable = Nothing
         End If

@@ -1,0 +1,7 @@
+-- Baja de la materia inscrita, si no tiene calificaciones del ciclo. Código: 0 la dio de baja, -1 no la tiene
+-- inscrita, -3 tiene calificación en kardex y parciales, -4 solo en parciales, -5 solo en kardex.
+SELECT (SELECT count(*) FROM AlumnosInscripciones WHERE clave_unica = @clave_unica AND cve_carrera = @carrera AND cve_plan_estudios = @plan AND generacion = @generacion AND clave_ciclo_escolar = @clave_ciclo_escolar AND periodo = @periodo AND clave_materia = @clave_materia) AS "@inscrita",
+ (SELECT count(*) FROM kardex WHERE clave_unica = @clave_unica AND cve_carrera = @carrera AND cve_plan_estudios = @plan AND generacion = @generacion AND clave_ciclo_escolar = @clave_ciclo_escolar AND periodo = @periodo AND clave_materia = @clave_materia) AS "@kardex",
+ (SELECT count(*) FROM CalificacionesParciales WHERE clave_unica = @clave_unica AND clave_ciclo_escolar = @clave_ciclo_escolar AND periodo = @periodo AND clave_materia = @clave_materia) AS "@parciales";
+DELETE FROM AlumnosInscripciones WHERE clave_unica = @clave_unica AND cve_carrera = @carrera AND cve_plan_estudios = @plan AND generacion = @generacion AND clave_ciclo_escolar = @clave_ciclo_escolar AND periodo = @periodo AND clave_materia = @clave_materia AND @kardex = 0 AND @parciales = 0;
+SELECT CASE WHEN @inscrita = 0 THEN -1 WHEN @kardex > 0 AND @parciales > 0 THEN -3 WHEN @parciales > 0 THEN -4 WHEN @kardex > 0 THEN -5 ELSE 0 END AS resultado;
