@@ -107,11 +107,11 @@ Partial Public Class ForAll
                 i = 0
                 rows = list_matinscritas.Count
                 ' Count is re-read on every pass because Modifica_lMaterias can drop an INSCRITAS
-                ' entry and shrink the list.
+                ' entry and shrink the list; i then stays on the entry moved into its place.
                 While (Not i > rows - 1)
                     list_matinscritas = Modifica_lMaterias(LMATERIAS.INSCRITAS, list_matinscritas, i, int_ultimo_plan, str_carrera, DS_Kardex, list_mat_electivas_opcion, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, obj_proceso_realizar, esWin)
                     If [error] <> "" Then Exit While
-                    i += 1
+                    If list_matinscritas.Count = rows Then i += 1
                     rows = list_matinscritas.Count
                 End While
             End If
@@ -131,16 +131,16 @@ Partial Public Class ForAll
                     ' below.
                     lista = Actualiza_Revalidadas_lista_Materias_Inscritas(lista, ultimo_plan, carrera, DS_Kardex, list_mat_electivas_opcion, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, obj_proceso_realizar, IIf(procesoWEB, False, True))
                     If [error] <> "" Then Return lista
-                    ' The request list is rebuilt from list_matinscritas, not from the lista built
-                    ' above.
-                    list_mat_solicita_alta = Genera_lista_mat_solicitadas_inscribir(list_mat_solicita_alta, list_matinscritas)
+                    ' The request list is built from the lista built above: list_matinscritas may be
+                    ' the old list Genera_lista_mat_inscritas has just emptied.
+                    list_mat_solicita_alta = Genera_lista_mat_solicitadas_inscribir(list_mat_solicita_alta, lista)
 
                 End If
             Else
                 If obj_proceso_realizar = PROCESO_REALIZAR.INSCRIBIR OrElse obj_proceso_realizar = PROCESO_REALIZAR.INSERTAR_KARDEX OrElse obj_proceso_realizar = PROCESO_REALIZAR.PREINSCRIBIR OrElse obj_proceso_realizar = PROCESO_REALIZAR.PREINSCRIBIR_POSGRADO OrElse obj_proceso_realizar = PROCESO_REALIZAR.INSCRIBIR_POSGRADO Then
                     lista = Actualiza_Revalidadas_lista_Materias_Inscritas(lista, ultimo_plan, carrera, DS_Kardex, list_mat_electivas_opcion, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, obj_proceso_realizar, IIf(procesoWEB, False, True))
                     If [error] <> "" Then Return lista
-                    list_mat_solicita_alta = Genera_lista_mat_solicitadas_inscribir(list_mat_solicita_alta, list_matinscritas)
+                    list_mat_solicita_alta = Genera_lista_mat_solicitadas_inscribir(list_mat_solicita_alta, lista)
 
                 End If
             End If

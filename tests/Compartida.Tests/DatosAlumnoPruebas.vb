@@ -9,13 +9,13 @@ Public Module PlanEconomiaPrueba
             "insert into Materias (clave_materia, nombre, clave_habitat, numero_examenes, creditos, clave_tipo, clave_area, clave_departamento, nivel) values (1001, 'MATEMATICAS I', '015', 3, 8, 1, 1, 10, 1), (1002, 'CONTABILIDAD', '015', 3, 8, 1, 2, 11, 1)," &
             " (1003, 'MICROECONOMIA', '015', 3, 8, 1, 1, 10, 2), (1004, 'TALLER DE REDACCION', '015', 1, 4, 1, 0, 0, 1)," &
             " (1005, 'MACROECONOMIA', '015', 3, 8, 2, 1, 10, 3), (1006, 'ELECTIVA COMPLEMENTARIA I', '015', 3, 6, 4, 2, 11, 4)," &
-            " (3001, 'MACROECONOMIA AVANZADA', '015', 3, 8, 1, 1, 10, 3), (3002, 'ALGEBRA', '015', 3, 8, 1, 1, 10, 1)," &
+            " (3001, 'ALGEBRA', '015', 3, 8, 1, 1, 10, 1), (3002, 'MACROECONOMIA AVANZADA', '015', 3, 8, 1, 1, 10, 3)," &
             " (3003, 'HISTORIA ECONOMICA', '015', 3, 6, 4, 2, 11, 4), (3004, 'ECONOMIA AMBIENTAL', '015', 3, 6, 4, 2, 11, 4);" &
             "insert into MateriasxPlanEstudios (clave_carrera, clave_plan_estudios, clave_materia, nivel, tipo_materia, clave_tipo, materia_comun, area_especializacion) values ('ECO', 2006, 1001, 1, 'OBLI', 1, 1, 0), ('ECO', 2006, 1002, 1, 'OBLI', 1, 0, 0)," &
             " ('ECO', 2006, 1003, 2, 'OBLI', 1, 1, 0), ('ECO', 2006, 1004, 1, 'OBLI', 3, 0, 0), ('ECO', 2006, 1005, 3, 'OPTA', 2, 0, 0)," &
-            " ('ECO', 2006, 1006, 4, 'OBLI', 4, 0, 0), ('ECO', 2016, 3001, 3, 'OBLI', 1, 0, 0), ('ECO', 2016, 3002, 1, 'OBLI', 1, 0, 0);" &
+            " ('ECO', 2006, 1006, 4, 'OBLI', 4, 0, 0), ('ECO', 2016, 3001, 1, 'OBLI', 1, 0, 0), ('ECO', 2016, 3002, 3, 'OBLI', 1, 0, 0);" &
             "insert into MateriasRequisito (clave_carrera, clave_plan_estudios, clave_materia, clave_materia_r, Cursada_o_Aprobada) values ('ECO', 2006, 1003, 1001, 'A'), ('ECO', 2006, 1003, 1004, 'A'), ('ECO', 2006, 1005, 1003, 'C');" &
-            "insert into MateriasRevalidadas (clave_carrera, clave_plan_estudios, clave_materia, clave_plan_revalidada, clave_materia_revalidada, clave_tipo, incluyente, area_especializacion) values ('ECO', 2016, 3001, 2006, 1005, 2, 0, 0), ('ECO', 2016, 3002, 2006, 1001, 1, 1, 0);" &
+            "insert into MateriasRevalidadas (clave_carrera, clave_plan_estudios, clave_materia, clave_plan_revalidada, clave_materia_revalidada, clave_tipo, incluyente, area_especializacion) values ('ECO', 2016, 3001, 2006, 1001, 1, 1, 0), ('ECO', 2016, 3002, 2006, 1005, 2, 0, 0);" &
             "insert into MateriasElectivasxOpcion (clave_carrera, clave_plan_estudios, clave_materia, clave_materia_opcion, nivel, clave_tipo) values ('ECO', 2006, 1006, 3003, 4, 4), ('ECO', 2006, 1006, 3004, 4, 4)")
     End Sub
 
