@@ -26,24 +26,21 @@ Public Class DbMiembrosListasPruebas
     <Fact>
     Public Sub DosMateriasInscritasPorUnaRevalidada()
         ' La 700 del plan aparece dos veces como revalidada: se cuenta en AlumnosInscripciones (modalidad 6, temporal).
-        Dim lista As New ArrayList From {New ForAll.MAT_REV_USADAA("710", "700", ForAll.EDOMATERIAS.NOC, ForAll.TIPOS_MATERIAS.OBLIGATORIA, False),
-                                         New ForAll.MAT_REV_USADAA("720", "720", ForAll.EDOMATERIAS.NOC, ForAll.TIPOS_MATERIAS.OBLIGATORIA, False),
-                                         New ForAll.MAT_REV_USADAA("711", "700", ForAll.EDOMATERIAS.NOC, ForAll.TIPOS_MATERIAS.OBLIGATORIA, False)}
+        Dim lista As New ArrayList({"710", "720", "711"}.Select(Function(c) New ForAll.MAT_REV_USADAA(c, If(c = "720", c, "700"), 0, 1, False)).ToArray())
         Dim err = ""
         Dim ins = Sub(materia As Integer, modalidad As Integer) bd.Ejecuta("insert into AlumnosInscripciones (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_ciclo_escolar, periodo, clave_materia, clave_materia_revalidacion_normal, id_tipo_modalidad)" &
                                                                          $" values (4001, '005', 2016, 2020, '2024-2025', 'S1', {materia}, 700, {modalidad})")
+        Dim dos = Function(clave As String, periodo As String, cn As Data.SqlClient.SqlConnection) f.Verifica_Dos_Materias_InscritasxUna(lista, clave, "4001", "2024-2025", periodo, 2016, 2020, "005", cn, err)
         ins(710, 6) : ins(711, 5)
-        Assert.False(f.Verifica_Dos_Materias_InscritasxUna(lista, "700", "4001", "2024-2025", "S1", 2016, 2020, "005", bd.Conexion(), err))
+        Assert.False(dos("700", "S1", bd.Conexion()))
         ins(711, 6)
-        Assert.True(f.Verifica_Dos_Materias_InscritasxUna(lista, "700", "4001", "2024-2025", "S1", 2016, 2020, "005", bd.Conexion(), err))
-        Assert.False(f.Verifica_Dos_Materias_InscritasxUna(lista, "700", "4001", "2024-2025", "S2", 2016, 2020, "005", bd.Conexion(), err))
+        Assert.True(dos("700", "S1", bd.Conexion()))
+        Assert.False(dos("700", "S2", bd.Conexion()))
         ' Una sola vez en la lista: no consulta la base (la conexión ni se toca).
-        Assert.False(f.Verifica_Dos_Materias_InscritasxUna(lista, "720", "4001", "2024-2025", "S1", 2016, 2020, "005", Nothing, err))
-        Assert.Equal("", err)
+        Assert.False(dos("720", "S1", Nothing)) : Assert.Equal("", err)
         Using abierta = bd.Conexion()
             abierta.Open()
-            Assert.False(f.Verifica_Dos_Materias_InscritasxUna(lista, "700", "4001", "2024-2025", "S1", 2016, 2020, "005", abierta, err))
-            Assert.Equal("Ocurrió un error al realizar la consulta de datos.", err)
+            Assert.False(dos("700", "S1", abierta)) : Assert.Equal("Ocurrió un error al realizar la consulta de datos.", err)
         End Using
     End Sub
 

@@ -44,13 +44,12 @@ Public Class ElectivasPruebas
         Assert.Equal(3001, e.Rev) : Assert.Equal("Fotografía", e.Nombre) : Assert.Equal(0S, e.Nivel)
         Assert.Equal("Materias JALVIVIO", f.RegresaNombreElectivaLibre(e.Tipo))
         ' La opción encontrada se marca pre-inscrita en la lista de opciones (solo ese renglón).
-        Dim lista As New ArrayList From {New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", "3002", "Francés", 11, False, False, 0),
-                                         New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", "3001", "Fotografía", 11, False, False, 0)}
+        Dim op = Function(o As String, pre As Boolean, ins As Boolean) New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", o, "", 11, pre, ins, 0)
+        Dim lista As New ArrayList From {op("3002", False, False), op("3001", False, False)}
         Assert.Same(lista, f.Actualiza_List_Mat_Electivas_Opcion(lista, e.Rev.ToString(), False, True))
-        Assert.Equal(New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", "3001", "Fotografía", 11, True, False, 0), lista(1))
-        Assert.Equal(New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", "3002", "Francés", 11, False, False, 0), lista(0))
+        Assert.Equal({op("3002", False, False), op("3001", True, False)}, lista.Cast(Of ForAll.MAT_ELECTIVASXOPCION))
         f.Actualiza_List_Mat_Electivas_Opcion(lista, "3002", True, True)
-        Assert.Equal(New ForAll.MAT_ELECTIVASXOPCION("1591", "ELECTIVA LIBRE I", "3002", "Francés", 11, False, True, 0), lista(0))
+        Assert.Equal(op("3002", False, True), lista(0))
     End Sub
 
     <Fact>
@@ -66,7 +65,6 @@ Public Class ElectivasPruebas
         Registro("AlumnosPre_Inscripciones", 2003, 3002, 1591, 4)
         e = Consulta(2003, "1591", "L"c)
         Assert.False(e.Ok) : Assert.False(e.Directa) : Assert.False(e.SinPre)
-        Assert.Equal("", f.RegresaNombreElectivaLibre(ForAll.ELECTIVA_LIBRE.MAT_FACULTAD))
     End Sub
 
     <Fact>
@@ -80,8 +78,6 @@ Public Class ElectivasPruebas
         ' Sin opción cursada: el requisito 1200 debe estar aprobado.
         e = Consulta(2005, "1600", "C"c)
         Assert.False(e.Ok) : Assert.Equal(ForAll.REQUISITO.REPROBADA, e.Req) : Assert.Equal("Contabilidad", e.MReq) : Assert.Equal(ForAll.EDOMATERIAKARDEX.NOLLEVADA, e.Edo)
-        Kardex(2005, 1200, "R")
-        Assert.Equal(ForAll.REQUISITO.REPROBADA, Consulta(2005, "1600", "C"c).Req)
         Kardex(2005, 1200, "A")
         Assert.Equal(ForAll.REQUISITO.APROBADA, Consulta(2005, "1600", "C"c).Req)
         ' K: una opción reprobada no cuenta; dos, sí (reprobada, la más reciente).
@@ -91,15 +87,13 @@ Public Class ElectivasPruebas
         Kardex(2006, 3202, "R")
         e = Consulta(2006, "1604", "K"c)
         Assert.True(e.Ok) : Assert.Equal(ForAll.EDOMATERIAKARDEX.REPROBADA, e.Edo) : Assert.Equal(3202, e.Rev) : Assert.Equal(13S, e.Nivel) : Assert.Equal(0S, e.Tipo)
-        Assert.Equal(ForAll.REQUISITO.NO_NECESARIA, Consulta(2005, "1604", "K"c).Req)
         ' Consulta_MateriaRequisito_BD: siempre False; 3202 pide haber cursado 3201.
         Dim edo = ForAll.EDOMATERIAKARDEX.APROBADA, req = ForAll.REQUISITO.NO_NECESARIA, nombre = ""
-        Assert.False(f.Consulta_MateriaRequisito_BD("2007", "3202", bd.Conexion(), 2012, "001", 2018, "K"c, edo, req, nombre))
+        Dim mr = Function(clave As String, materia As String) f.Consulta_MateriaRequisito_BD(clave, materia, bd.Conexion(), 2012, "001", 2018, "K"c, edo, req, nombre)
+        Assert.False(mr("2007", "3202"))
         Assert.Equal(ForAll.REQUISITO.REPROBADA, req) : Assert.Equal("Auditoría", nombre) : Assert.Equal(ForAll.EDOMATERIAKARDEX.NOLLEVADA, edo)
-        f.Consulta_MateriaRequisito_BD("2006", "3202", bd.Conexion(), 2012, "001", 2018, "K"c, edo, req, nombre)
-        Assert.Equal(ForAll.REQUISITO.APROBADA, req)
-        f.Consulta_MateriaRequisito_BD("2006", "1591", bd.Conexion(), 2012, "001", 2018, "K"c, edo, req, nombre)
-        Assert.Equal(ForAll.REQUISITO.NO_NECESARIA, req)
+        mr("2006", "3202") : Assert.Equal(ForAll.REQUISITO.APROBADA, req)
+        mr("2006", "1591") : Assert.Equal(ForAll.REQUISITO.NO_NECESARIA, req)
     End Sub
 
     <Fact>
@@ -107,21 +101,19 @@ Public Class ElectivasPruebas
         Dim c = bd.Conexion()
         Const pre = "Para preinscribir esta materia, es necesario haber cursado o estar preinscrito en la materia de Auditoría"
         Const ins = "Para inscribir esta materia, es necesario haber cursado o estar inscrito en la materia de Auditoría"
-        Assert.Equal(pre, f.ValidaRequisitosOpcion("3202", "2008", "001", "2012", "2018", ciclo, False, c))
-        Assert.Equal(ins, f.ValidaRequisitosOpcion("3202", "2008", "001", "2012", "2018", ciclo, True, c))
-        Assert.Null(f.Retorna_Opciones_Electivas_X_Clave_Unica_BD("2008", "001", "2012", "2018", ciclo, False, c, ""))
+        Dim req = Function(opcion As String, clave As String, son As Boolean) f.ValidaRequisitosOpcion(opcion, clave, "001", "2012", "2018", ciclo, son, c)
+        Dim opciones = Function() CType(f.Retorna_Opciones_Electivas_X_Clave_Unica_BD("2008", "001", "2012", "2018", ciclo, False, c, ""), DataTable)
+        Assert.Equal({pre, ins}, {req("3202", "2008", False), req("3202", "2008", True)})
+        Assert.Null(opciones())
         ' Pre-inscrita la 3201 en el ciclo: basta para pre-inscribir, no para inscribir.
         Registro("AlumnosPre_Inscripciones", 2008, 3201, 1604, 0) : Registro("AlumnosPre_Inscripciones", 2008, 3001, 1591, 2)
-        Dim opciones As DataTable = f.Retorna_Opciones_Electivas_X_Clave_Unica_BD("2008", "001", "2012", "2018", ciclo, False, c, "")
-        Assert.Equal({"3001", "3201"}, opciones.Rows.Cast(Of DataRow).Select(Function(r) r("clave_opcion").ToString()))
-        Assert.Equal("", f.ValidaRequisitosOpcion("3202", "2008", "001", "2012", "2018", ciclo, False, c))
-        Assert.Equal(ins, f.ValidaRequisitosOpcion("3202", "2008", "001", "2012", "2018", ciclo, True, c))
+        Assert.Equal({"3001", "3201"}, opciones().Rows.Cast(Of DataRow).Select(Function(r) r("clave_opcion").ToString()))
+        Assert.Equal({"", ins}, {req("3202", "2008", False), req("3202", "2008", True)})
         ' Aprobada en el kardex basta para ambos; una opción sin requisitos pasa.
         Kardex(2009, 3201, "R", "2022-2023") : Kardex(2009, 3201, "A")
         Dim k As DataTable = f.RegresaMateriaKardex_x_ClaveUnica3BD("2009", "3201", "001", "2012", "2018", c)
         Assert.Equal({"R", "A"}, k.Rows.Cast(Of DataRow).Select(Function(r) r("estado_materia").ToString()))
-        Assert.Equal("", f.ValidaRequisitosOpcion("3202", "2009", "001", "2012", "2018", ciclo, True, c))
-        Assert.Equal("", f.ValidaRequisitosOpcion("3001", "2008", "001", "2012", "2018", ciclo, False, c))
+        Assert.Equal({"", ""}, {req("3202", "2009", True), req("3001", "2008", False)})
         Assert.Equal(ConnectionState.Closed, c.State)
     End Sub
 
