@@ -112,7 +112,7 @@ Partial Public Class ForAll
     ''' <summary>
     ''' Returns the start date (esInicial) or end date for the cycle. Only "S1" counts as the first
     ''' half, and any other period uses AnioFin. For S1 the start is day 16 month 08 of AnioInicio
-    ''' and the end is day 15 month 02 of AnioInicio. Otherwise the start is day 16 month 02 of
+    ''' and the end is day 15 month 02 of AnioFin. Otherwise the start is day 16 month 02 of
     ''' AnioFin and the end is day 15 month 08 of AnioFin.
     ''' </summary>
     Public Function CalcularVigenciasIngles(esInicial As Boolean, cicloEscolarInscripcion As Calcular_Ciclo_Periodo.CicloEscolar) As DateTime
@@ -121,7 +121,7 @@ Partial Public Class ForAll
         Dim mes As String = ""
         Dim dia As String = ""
         Dim esPrimerSemestre As Boolean = cicloEscolarInscripcion.Periodo = "S1"
-        anio = CStr(If(esPrimerSemestre, cicloEscolarInscripcion.AnioInicio, cicloEscolarInscripcion.AnioFin))
+        anio = CStr(If(esPrimerSemestre AndAlso esInicial, cicloEscolarInscripcion.AnioInicio, cicloEscolarInscripcion.AnioFin))
         If esInicial Then
             mes = If(esPrimerSemestre, "08", "02")
         Else
@@ -250,6 +250,7 @@ Partial Public Class ForAll
             End If
         Catch ex As Exception
         End Try
+        If sqlconection.State = ConnectionState.Open Then sqlconection.Close()
         If dsPago IsNot Nothing Then
             dsPago.Dispose()
             dsPago = Nothing

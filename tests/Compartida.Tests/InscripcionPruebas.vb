@@ -10,7 +10,7 @@ Public Class InscripcionPruebas
         ciclo = New Calcular_Ciclo_Periodo.CiclosEscolaresFacade(bd.CadenaConexion).Crear("2024-2025", "S1")
     End Sub
 
-    Private Function Inscribe(clave As String, materia As String, grupo As String, cupo As Long, ByRef err As String, Optional directo As Boolean = False) As Boolean
+    Friend Function Inscribe(clave As String, materia As String, grupo As String, cupo As Long, ByRef err As String, Optional directo As Boolean = False) As Boolean
         Return f.Inserta_inscripcion_BD(clave, materia, grupo, ciclo, "001", cupo, 1, ForAll.TIPO_MODALIDAD_PRE.NORMAL, bd.Conexion(), False, "alumno", 2013, 2022, ForAll.LOGAPLICACION.WEB,
                                         ForAll.LOGTRAMITE.Normal, ForAll.LOGPROCESO.Inscripcion, ForAll.PROCESO_CALENDARIO.NADA, "001", "0", 0, "", False, err, directo)
     End Function
@@ -50,8 +50,7 @@ Public Class InscripcionPruebas
         Assert.Equal("Ocurrió un error al realizar su inscripción, favor de volver a intentarlo", err)
 
         ' Actualizar: grupo con lugar, grupo lleno, materia no inscrita.
-        bd.Ejecuta("insert into GruposMaterias (clave_materia, clave_grupo, clave_ciclo_escolar, periodo, cupo) values (203, 'G03', '2024-2025', 'S1', 5); " &
-                   "insert into GruposMaterias (clave_materia, clave_grupo, clave_ciclo_escolar, periodo, cupo) values (203, 'G04', '2024-2025', 'S1', 1)")
+        bd.Ejecuta("insert into GruposMaterias (clave_materia, clave_grupo, clave_ciclo_escolar, periodo, cupo) values (203, 'G03', '2024-2025', 'S1', 5), (203, 'G04', '2024-2025', 'S1', 1)")
         Dim actualiza = Function(clave As String, materia As String, grupo As String) f.Actualiza_inscripcion_BD(clave, materia, ciclo, "001", bd.Conexion(), ForAll.EDO_INSCRIPCION.SOLICITA_BAJA, grupo, 2, err, 2013, 2022)
         Assert.True(actualiza("300002", "203", "G03"), err)
         Assert.Equal("La Materia fué actualizada de su Inscripción", err)
@@ -70,10 +69,8 @@ Public Class InscripcionPruebas
         For Each m In {"204", "205", "206", "207"}
             Assert.True(Inscribe("300005", m, "G01", 30, err), err)
         Next
-        bd.Ejecuta("insert into kardex (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_materia, clave_ciclo_escolar, periodo) values (300005, '001', 2013, 2022, 205, '2024-2025', 'S1'); " &
-                   "insert into kardex (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_materia, clave_ciclo_escolar, periodo) values (300005, '001', 2013, 2022, 207, '2024-2025', 'S1'); " &
-                   "insert into CalificacionesParciales (clave_unica, clave_materia, clave_ciclo_escolar, periodo, parcial) values (300005, 206, '2024-2025', 'S1', 1); " &
-                   "insert into CalificacionesParciales (clave_unica, clave_materia, clave_ciclo_escolar, periodo, parcial) values (300005, 207, '2024-2025', 'S1', 1)")
+        bd.Ejecuta("insert into kardex (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_materia, clave_ciclo_escolar, periodo) values (300005, '001', 2013, 2022, 205, '2024-2025', 'S1'), " &
+                   "(300005, '001', 2013, 2022, 207, '2024-2025', 'S1'); insert into CalificacionesParciales (clave_unica, clave_materia, clave_ciclo_escolar, periodo) values (300005, 206, '2024-2025', 'S1'), (300005, 207, '2024-2025', 'S1')")
         Dim especial = Function(materia As String) f.EliminaInscripcionEspecial_BD("300005", materia, ciclo.Ciclo, ciclo.Periodo, "001", bd.Conexion(), "", "personal", 2013, 2022, 2, 1, 2, ForAll.PROCESO_CALENDARIO.NADA, err)
         Dim esperados = {"205", "Existen Calificaciones en Kardex", "-5", "206", "Existen Calificaciones en Parciales", "-4", "207", "Existen Calificaciones en Kardex y Parciales", "-3"}
         For i = 0 To esperados.Length - 1 Step 3
@@ -111,11 +108,9 @@ Public Class InscripcionPruebas
 
     <Fact>
     Public Sub ValidaEliminarPorConsejo_EstadoDelCorreoYConexionTrasUnError()
-        bd.Ejecuta("insert into Materias (clave_materia, nombre) values (211, 'FISICA'); insert into Materias (clave_materia, nombre) values (212, 'QUIMICA'); " &
-                   "insert into CorreosInscripcionxConsejoTecnico values (1, 300007, '001', 2013, 2022, '2024-2025', 'S1', 211, '2024-08-01 10:00:00', NULL); " &
-                   "insert into CorreosInscripcionxConsejoTecnico values (1, 300007, '001', 2013, 2022, '2024-2025', 'S1', 212, '2024-08-01 10:00:00', NULL); " &
-                   "insert into CorreosInscripcionxConsejoTecnico values (2, 300007, '001', 2013, 2022, '2024-2025', 'S1', 213, '2024-08-02 10:00:00', NULL); " &
-                   "insert into CorreosInscripcionxConsejoTecnico values (3, 300007, '001', 2013, 2022, '2024-2025', 'S1', 214, '2024-08-02 10:00:00', '2024-08-03 09:00:00')")
+        bd.Ejecuta("insert into Materias (clave_materia, nombre) values (211, 'FISICA'), (212, 'QUIMICA'); insert into CorreosInscripcionxConsejoTecnico values " &
+                   "(1, 300007, '001', 2013, 2022, '2024-2025', 'S1', 211, '2024-08-01 10:00', NULL), (1, 300007, '001', 2013, 2022, '2024-2025', 'S1', 212, '2024-08-01 10:00', NULL), " &
+                   "(2, 300007, '001', 2013, 2022, '2024-2025', 'S1', 213, '2024-08-02 10:00', NULL), (3, 300007, '001', 2013, 2022, '2024-2025', 'S1', 214, '2024-08-02 10:00', '2024-08-03 09:00')")
         Dim err As String = "previo"
         Dim cn = bd.Conexion()
         Dim valida = Function(clave As String, materia As String) f.ValidaEliminarInscripcionxConsejoTecnico_BD(clave, materia, ciclo, cn, 2013, "001", 2022, err)

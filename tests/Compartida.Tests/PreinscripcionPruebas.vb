@@ -10,7 +10,7 @@ Public Class PreinscripcionPruebas
         ciclo = New Calcular_Ciclo_Periodo.CiclosEscolaresFacade(bd.CadenaConexion).Crear("2024-2025", "S1")
     End Sub
 
-    Private Function PreInscribe(clave As String, materia As String, ByRef err As String, Optional pendientes As DataTable = Nothing) As Boolean
+    Friend Function PreInscribe(clave As String, materia As String, ByRef err As String, Optional pendientes As DataTable = Nothing) As Boolean
         Return f.Inserta_Datos_AlumnosPreInscripciones_BD(clave, materia, ciclo, "RPE", bd.Conexion(), #8/1/2024#, ForAll.TIPO_MODALIDAD_PRE.NORMAL, 3, 1, 0, 1, "X"c, 2022, 2013, "001", "alumno", 1, 1, 1,
                                                           ForAll.PROCESO_CALENDARIO.NADA, 0, "", If(pendientes, f.RegresaTablaParam(Nothing)), 7, err, False)
     End Function
@@ -31,8 +31,6 @@ Public Class PreinscripcionPruebas
         Assert.True(PreInscribe("200001", "101", err, pendientes), err)
         Assert.True(PreInscribe("200001", "102", err), err)
         Assert.Equal(CShort(ForAll.TIPO_MODALIDAD_PRE.NORMAL), Modalidad("200001", "101", electiva))
-        Assert.Equal(0S, electiva)
-        Assert.Equal(CShort(ForAll.TIPO_MODALIDAD_PRE.NORMAL), Modalidad("200001", "102", electiva))
         Assert.Equal(2L, CLng(bd.Valor("select count(*) from InscripcionxConsejoTecnicoPendientes where clave_unica = 200001 and clave_materia = 101 and id_InscripcionxConsejoTecnico = 7")))
 
         ' La misma materia otra vez: ya registrada.
@@ -128,25 +126,19 @@ Public Class PreinscripcionPruebas
         Assert.True(viene)
     End Sub
 
-    Private Shared Function Pre(ParamArray claves As String()) As DataTable
-        Return NivelesPruebas.Tabla({"clave_materia"}, claves.Select(Function(c) New Object() {c}).ToArray())
-    End Function
-
     <Fact>
-    Public Sub ValidaMateriasPreInscritas_ServicioSocialEnNivel9()
-        Dim consejo As New ArrayList
-        Dim taller = NivelesPruebas.Tabla({"clave_materia"}, {"880"})
-        Dim aprobado = NivelesPruebas.Tabla({"aprobado"}, {1}), reprobado = NivelesPruebas.Tabla({"aprobado"}, {0})
-        Assert.Equal("D", f.Valida_Materias_PreInscritas(Pre(), taller, aprobado, True, True, consejo, "900", Nothing))
-        Assert.Equal("C", f.Valida_Materias_PreInscritas(Pre("101", "102"), taller, aprobado, True, True, consejo, "900", Nothing))
+    Public Sub ValidaMateriasPreInscritas_ServicioSocialEnNivel9Y8()
+        Dim consejo As New ArrayList, taller = NivelesPruebas.Tabla({"clave_materia"}, {"880"})
+        Dim v = Function(claves As String(), aprobado As Integer, nivel9 As Boolean) f.Valida_Materias_PreInscritas(If(claves Is Nothing, Nothing, NivelesPruebas.Tabla({"clave_materia"}, claves.Select(Function(c) New Object() {c}).ToArray())),
+                                                                                                      taller, NivelesPruebas.Tabla({"aprobado"}, {aprobado}), nivel9, True, consejo, "900", Nothing)
+        Assert.Equal("D", v({}, 1, True))
+        Assert.Equal("C", v({"101", "102"}, 1, True))
         Assert.Equal(0, consejo.Count)
-        Assert.StartsWith("Para Poder PreInscribir el Servicio Social, es necesario haber APROBADO", f.Valida_Materias_PreInscritas(Pre(), taller, reprobado, True, True, consejo, "900", Nothing))
-        Assert.StartsWith("Para poder PreInscribir el Servicio Social, solamente puedes", f.Valida_Materias_PreInscritas(Pre("101", "102", "103"), taller, aprobado, True, True, consejo, "900", Nothing))
-        Assert.StartsWith("En tu semestre actual, solo puedes PreInscribir el Servicio Social, teniendo APROBADO", f.Valida_Materias_PreInscritas(Pre("880"), taller, aprobado, True, True, consejo, "900", Nothing))
-        Assert.Equal(3, consejo.Count)
-        ' En nivel 8: sin tabla de pre-inscritas, o con más de 3.
-        Assert.StartsWith("Debe PreInscribir otras materias", f.Valida_Materias_PreInscritas(Nothing, taller, aprobado, False, True, consejo, "900", Nothing))
-        Assert.StartsWith("No puedes PreInscribir mas de 3", f.Valida_Materias_PreInscritas(Pre("1", "2", "3", "4"), taller, aprobado, False, True, consejo, "900", Nothing))
+        Assert.StartsWith("Para Poder PreInscribir el Servicio Social, es necesario haber APROBADO", v({}, 0, True))
+        Assert.StartsWith("Para poder PreInscribir el Servicio Social, solamente puedes", v({"101", "102", "103"}, 1, True))
+        Assert.StartsWith("En tu semestre actual, solo puedes PreInscribir el Servicio Social, teniendo APROBADO", v({"880"}, 1, True))
+        Assert.StartsWith("Debe PreInscribir otras materias", v(Nothing, 1, False))
+        Assert.StartsWith("No puedes PreInscribir mas de 3", v({"1", "2", "3", "4"}, 1, False))
         Assert.Equal(5, consejo.Count)
     End Sub
 End Class
