@@ -344,10 +344,9 @@ Partial Public Class ForAll
 
     ''' <summary>
     ''' Returns the DataSet only when the first table has rows and its first cell is not -2. An
-    ''' empty table, a -2 code or any exception returns Nothing. Because errore is passed ByVal, the
-    ''' values assigned to it stay inside this method.
+    ''' empty table, a -2 code or any exception returns Nothing; an exception also sets errore.
     ''' </summary>
-    Private Function Consulta_Datos_Numero_Oportunidad_BD(ByVal str_clave_unica As String, ByVal clave_materia As String, ByVal errore As Boolean, ByVal carrera As String, ByVal plan As Int16 _
+    Private Function Consulta_Datos_Numero_Oportunidad_BD(ByVal str_clave_unica As String, ByVal clave_materia As String, ByRef errore As Boolean, ByVal carrera As String, ByVal plan As Int16 _
                                                           , ByVal generacion As Int16, ByVal sqlconexion As SqlConnection) As DataSet
         'Valida el número de oportunidades que tiene cada materia
         Dim dapcaldat As New SqlDataAdapter("Regresa_Datos_Valida_Numero_OportunidadxMateria2", sqlconexion)
