@@ -129,6 +129,33 @@ Public Class ListasAlumnoPruebas
         Assert.Equal("", [error])
     End Sub
 
+    ' Una revalidación temporal toma la materia del plan de la autorización (Consulta_Autorizaciones_Materias3) y su nivel;
+    ' si esa consulta falla, el error llega al que llama.
+    <Fact>
+    Public Sub Preinscritas_RevalidacionTemporal_y_ErrorDeAutorizaciones()
+        PlanEconomiaPrueba.Alumno(bd, 250013)
+        Preinscripcion(250013, 3001, "null", ForAll.TIPO_MODALIDAD_PRE.REV_TEMPORAL, 0, 0, 0)
+        bd.Ejecuta("insert into RevalidacionesTemporales (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_ciclo_escolar, periodo, clave_mat_plan," &
+                   " clave_mat_reval, rpe_autorizo, tipo_autoriza, fecha) values (250013, 'ECO', 2006, 2022, '2024-2025', 'S1', 1002, 3001, 1234, 1, '2024-06-30 12:00:00')")
+        Dim kardex As DataSet = Nothing
+        Dim plan = Cargar(250013, kardex)
+        Dim [error] = "", autorizadas As Short = 0, dsPre As DataSet = Nothing
+        Dim pre = f.Regresa_lMateriasPRE_INSCRITAS(bd.Conexion(), "ECO", 2006, ForAll.APLICACION.Dll_Todos, ciclo, ciclo, 2022, "250013", 2016, kardex, Nothing, plan, New ArrayList,
+                                                   [error], Nothing, ForAll.PROCESO_REALIZAR.PREINSCRIBIR, Nothing, autorizadas, Nothing, False, dsPre)
+        Assert.Equal("", [error])
+        Dim p = CType(pre(0), ForAll.MAT_PRE_INSCRITAA)
+        Assert.Equal("3001>1002:1", p.ClaveMateria & ">" & p.ClaveMateriaPlan & ":" & p.Nivel)
+
+        bd.Ejecuta("alter table RevalidacionesTemporales rename to t_fuera")
+        Try
+            Assert.NotNull(f.Regresa_lMateriasPRE_INSCRITAS(bd.Conexion(), "ECO", 2006, ForAll.APLICACION.Dll_Todos, ciclo, ciclo, 2022, "250013", 2016, kardex, Nothing, plan,
+                                                            New ArrayList, [error], Nothing, ForAll.PROCESO_REALIZAR.PREINSCRIBIR, Nothing, autorizadas, Nothing, False, dsPre))
+            Assert.Equal("Ocurrió un error al buscar la autorización de materias", [error])
+        Finally
+            bd.Ejecuta("alter table t_fuera rename to RevalidacionesTemporales")
+        End Try
+    End Sub
+
     ' Sin renglones: sin pre-inscritas da Nothing, sin inscritas una lista vacía y sin solicitudes; una revalidación sin
     ' lista de revalidaciones queda con "-1"; bajas sólo con renglones. Una consulta que falla da Nothing y deja la
     ' conexión cerrada para la siguiente.
