@@ -30,6 +30,8 @@ Public Class PreinscripcionPruebas
         Dim pendientes = f.RegresaTablaParam(New ArrayList From {"0", "301", "302"})
         Assert.True(PreInscribe("200001", "101", err, pendientes), err)
         Assert.True(PreInscribe("200001", "102", err), err)
+        Dim lista = Function() String.Join(",", f.Consulta_Materias_Pre_Inscritas_BD("200001", ciclo, bd.Conexion(), 2013, "001", 2022).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("clave_materia")))
+        Assert.Equal("101,102", lista())
         Assert.Equal(CShort(ForAll.TIPO_MODALIDAD_PRE.NORMAL), Modalidad("200001", "101", electiva))
         Assert.Equal(2L, CLng(bd.Valor("select count(*) from InscripcionxConsejoTecnicoPendientes where clave_unica = 200001 and clave_materia = 101 and id_InscripcionxConsejoTecnico = 7")))
 
@@ -39,7 +41,7 @@ Public Class PreinscripcionPruebas
 
         Assert.True(Borra("200001", "101", "0", True, err), err)
         Assert.Equal(0S, Modalidad("200001", "101", electiva))
-        Assert.Equal(CShort(ForAll.TIPO_MODALIDAD_PRE.NORMAL), Modalidad("200001", "102", electiva))
+        Assert.Equal("102", lista())
         Assert.Equal(0L, CLng(bd.Valor("select count(*) from InscripcionxConsejoTecnicoPendientes where clave_unica = 200001")))
         Assert.False(Borra("200001", "101", "0", True, err))
         Assert.Equal("No existe un registro de PRE-INSCRIPCIÓN para la materia.", err)
