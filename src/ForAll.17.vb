@@ -502,8 +502,8 @@ Es_Materia_a_Reinscribir:
         Try
             Select Case tipo_lista
 
-                ' A subject is matched by its plan key, or by its revalidated key when that key is
-                ' present as CUR or REV_CUR among the revalidated entries.
+                ' A subject is matched by its plan key, or when clave is paired with it among the
+                ' revalidations found, in state CUR or REV_CUR.
                 Case ForAll.LMATERIAS.INSCRITAS
 
                     If Not lista Is Nothing Then
@@ -514,7 +514,7 @@ Es_Materia_a_Reinscribir:
                             materiaInscrita = lista.Item(cont_materia_inscrita)
 
                             If materiaInscrita.RegresaMateriaPlanEstudio = clave OrElse _
-                               (materiaInscrita.RegresaMateriaRevalidada = clave AndAlso Existe_Materia_lmaterias_revalidadas2(clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR)) Then
+                               Existe_Materia_lmaterias_revalidadas2(clave, list_mat_revalidadas_encontrada, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, materiaInscrita) Then
 
                                 ' Returning right after RemoveAt keeps the loop from reading past
                                 ' the shortened list, so only the first match is removed.
