@@ -15,16 +15,14 @@ Namespace Global.Calcular_Ciclo_Periodo
     End Class
 
     Public Class CiclosEscolaresFacade
-        Private ReadOnly cadenaConexion As String
-
+        ' La cadena de conexión no hace falta: el ciclo se calcula de su texto.
         Public Sub New(ByVal cadenaConexion As String)
-            Me.cadenaConexion = cadenaConexion
         End Sub
 
         ' ciclo "2024-2025" da AnioInicio 2024 y AnioFin 2025.
         Public Function Crear(ByVal ciclo As String, ByVal periodo As String) As CicloEscolar
-            Dim anios As String() = CStr(ciclo).Trim().Split("-"c)
-            Return New CicloEscolar With {.Ciclo = CStr(ciclo).Trim(), .Periodo = CStr(periodo).Trim(), .AnioInicio = CInt(anios(0)), .AnioFin = CInt(anios(anios.Length - 1))}
+            Dim anios As String() = ciclo.Trim().Split("-"c)
+            Return New CicloEscolar With {.Ciclo = ciclo.Trim(), .Periodo = periodo.Trim(), .AnioInicio = CInt(anios(0)), .AnioFin = CInt(anios(anios.Length - 1))}
         End Function
     End Class
 End Namespace
@@ -32,11 +30,9 @@ End Namespace
 Namespace Global.Generar_Nivel_Actual
     Public Class NivelesFacade
         Private ReadOnly conexion As String
-        Private ReadOnly facultad As String
 
         Public Sub New(ByVal conexion As String, ByVal facultad As String)
             Me.conexion = conexion
-            Me.facultad = facultad
         End Sub
 
         ' Nivel que alcanza una generación (año de ingreso) en el ciclo: uno por periodo.
