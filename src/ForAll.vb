@@ -79,7 +79,7 @@ Partial Public Class ForAll
             Else
                 ' lista_inscritas is ByRef, so the caller receives this newly created list.
                 lista_inscritas = New ArrayList
-                Dim obj_mat_inscritaN As MAT_INSCRITAA = New MAT_INSCRITAA(obj_mat_preinscrita.ClaveMateria, obj_mat_preinscrita.NumOportunidad, clave_materia, obj_mat_preinscrita.ModalidadPreinscripcion, obj_mat_preinscrita.Nivel, obj_mat_preinscrita.TipoMateria, Regresa_Edo_Inscripcion_vs_Edo_Proceso(obj_tipo_proceso), clave_paquete, clave_grupo, obj_mat_preinscrita.TipoMateriaRevalidacionNormal)
+                Dim obj_mat_inscritaN As MAT_INSCRITAA = New MAT_INSCRITAA(obj_mat_preinscrita.ClaveMateriaPlan, obj_mat_preinscrita.NumOportunidad, clave_materia, obj_mat_preinscrita.ModalidadPreinscripcion, obj_mat_preinscrita.Nivel, obj_mat_preinscrita.TipoMateria, Regresa_Edo_Inscripcion_vs_Edo_Proceso(obj_tipo_proceso), clave_paquete, clave_grupo, obj_mat_preinscrita.TipoMateriaRevalidacionNormal)
                 lista_inscritas.Add(CType(obj_mat_inscritaN, MAT_INSCRITAA))
                 Return True
             End If

@@ -52,6 +52,10 @@ Public Class ListaInscritasPruebas
         Assert.Equal(5S, rev.Regresa_Nivel)
         Assert.Equal(4S, Item(inscritas, 1).Regresa_Nivel)
         Assert.Equal(ForAll.TIPOMATERIAS.OPTA_COM, Item(inscritas, 1).Regresa_TipoMateria_PreInscrita)
+        ' La primera inscrita, sin lista aún, también lleva la clave del plan que cubre.
+        Dim primera As ArrayList = Nothing
+        Assert.True(f.Inserta_materia_lMaterias_Inscritas("2005", primera, preinscritas, ForAll.TIPOS_PROCESOS.ALTAS, revalidadas, "P1", "G03"))
+        Assert.Equal("1003:SOLICITA_ALTA", Resumen(primera))
 
         ' Ya inscrita: no se agrega otra vez, sólo toma el estado del proceso.
         Assert.False(f.Inserta_materia_lMaterias_Inscritas("1002", inscritas, preinscritas, ForAll.TIPOS_PROCESOS.BAJAS, revalidadas, "P1", "G09"))
