@@ -60,12 +60,12 @@ Partial Public Class ForAll
                         Else
                             nombremateria = nombremateria & ", " & dt.Rows.Item(i).Item("nombre")
                         End If
-                        ' With a single pending row the record gets clave_materia as its fourth
+                        ' With a single pending row the record gets that row's clave_materia as its fourth
                         ' argument and no keys are inserted; with several rows the first creates
                         ' it with "" and every row's key, the first included, is added through
                         ' InsertalMateriasCondicionales.
                         If dt.Rows.Count = 1 Then
-                            liprefuerzo = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, clave_materia, claveMateriaRev)
+                            liprefuerzo = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, CType(dt.Rows.Item(i).Item("clave_materia"), String), claveMateriaRev)
                         Else
                             If i = 0 Then
                                 liprefuerzo = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, "", claveMateriaRev)

@@ -169,7 +169,9 @@ Public Class CasosAdelantoPruebas
         Dim cond = CType(consejo(0), ForAll.INSCRIPCIONXCONSEJO)
         Assert.Equal("1002", cond.RegresaClaveMateria) : Assert.Equal(ForAll.TIPOSCONDICION.FALTAN_MAT_PENDIENTES, cond.RegresaTipoCondicion)
         Assert.Equal({"901", "1001"}, cond.Regresa_lMateriasCondicionales.Cast(Of Object).Select(Function(x) CStr(x)))
-        Assert.Equal("NO es posible pre-inscribirlo, es necesario que apruebes la Materia: " & vbNewLine & "Proyecto I", pend(bd.Conexion(), "1001", New ArrayList))
+        Assert.Equal("NO es posible pre-inscribirlo, es necesario que apruebes la Materia: " & vbNewLine & "Proyecto I", pend(bd.Conexion(), "1001", consejo))
+        ' Con una sola pendiente, la condición es esa materia, no la que se pide.
+        Assert.Equal({"901"}, CType(consejo(1), ForAll.INSCRIPCIONXCONSEJO).Regresa_lMateriasCondicionales.Cast(Of Object).Select(Function(x) CStr(x)))
         Kardex(3010, "A", 901, 1001)
         Assert.Equal("", pend(bd.Conexion(), "1002", consejo))
         Using abierta = bd.Conexion()
