@@ -27,7 +27,7 @@ CREATE TABLE MateriasRevalidadas (clave_carrera CHAR(3), clave_plan_estudios INT
 CREATE TABLE MateriasElectivasxOpcion (clave_carrera CHAR(3), clave_plan_estudios INT, clave_materia INT, clave_materia_opcion INT, nivel SMALLINT, clave_tipo SMALLINT, id_tipo_electiva SMALLINT);
 
 -- Kardex: calificaciones del alumno; estado_materia 'A' aprobada o 'R' reprobada.
-CREATE TABLE kardex (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_materia INT, clave_materia_revalidada INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), calificacion DECIMAL(4,2), estado_materia CHAR(1), numero_oportunidad SMALLINT, clave_tipo_examen DECIMAL(2,0));
+CREATE TABLE kardex (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_materia INT, clave_materia_revalidada INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), calificacion DECIMAL(4,2), estado_materia CHAR(1), numero_oportunidad DECIMAL(2,0), clave_tipo_examen DECIMAL(2,0));
 
 -- Pre-inscripciones: clave_materia la que se cursa, clave_materia_revalidacion_normal la del plan que cubre.
 CREATE TABLE AlumnosPre_Inscripciones (clave_unica INT, cve_carrera CHAR(3), cve_plan_estudios INT, generacion INT, clave_ciclo_escolar CHAR(9), periodo CHAR(2), clave_materia INT, clave_materia_revalidacion_normal INT, clave_materia_intermedia INT, id_tipo_modalidad SMALLINT, tipo_materia SMALLINT, id_tipo_electiva SMALLINT, fecha DATETIME, autorizo VARCHAR(50), tipo_autoriza SMALLINT, num_oportunidad SMALLINT, nivel_materia SMALLINT, id_edo_preinscripcion SMALLINT, id_opcion_servicio CHAR(1), incluyente BIT, modular BIT, preinscribio VARCHAR(80), id_InscripcionxConsejoTecnico BIGINT);

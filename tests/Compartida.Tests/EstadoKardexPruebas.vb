@@ -1,4 +1,11 @@
 Public Class EstadoKardexPruebas
+    Implements IClassFixture(Of BaseDatosPrueba)
+    Private ReadOnly bd As BaseDatosPrueba
+
+    Public Sub New(bd As BaseDatosPrueba)
+        Me.bd = bd
+    End Sub
+
     ' Renglones {clave, estado, oportunidad, tipo de examen[, ciclo, periodo]}, agrupados por clave; sin ciclo, 2021-2022 S1.
     Friend Shared Function Kardex(ParamArray filas As Object()()) As DataSet
         Dim dt As New DataTable()
@@ -37,6 +44,21 @@ Public Class EstadoKardexPruebas
             If i = 1 Then Assert.Equal({"2022-2023", "S2"}, {ciclo, periodo})
             If i = 4 Then Assert.Equal(ForAll.EDO_INSCRIPCION.INSCRITA, edoIns)
         Next
+    End Sub
+
+    ' El kardex que carga Consulta_MateriasxKardex_BD: 6102 reprobada en S1 y aprobada en S2, con 6103 entre las dos.
+    <Fact>
+    Public Sub KardexDeLaBase_DaElEstadoDeCadaMateria()
+        Dim f As New ForAll()
+        bd.Ejecuta("insert into kardex (clave_unica, cve_carrera, cve_plan_estudios, generacion, clave_materia, clave_ciclo_escolar, periodo, estado_materia, numero_oportunidad, clave_tipo_examen) values " &
+                   "(260001, '001', 2013, 2022, 6101, '2021-2022', 'S1', 'A', 1, 1), (260001, '001', 2013, 2022, 6102, '2021-2022', 'S1', 'R', 1, 1), " &
+                   "(260001, '001', 2013, 2022, 6103, '2021-2022', 'S1', 'A', 1, 1), (260001, '001', 2013, 2022, 6102, '2021-2022', 'S2', 'A', 2, 2)")
+        Dim ds = f.Consulta_MateriasxKardex_BD("260001", bd.Conexion(), "001", "2013", 2022)
+        Dim ciclo = "", periodo = "", edoIns = ForAll.EDO_INSCRIPCION.DESCONOCIDO, encontradas As ArrayList = Nothing
+        Assert.Equal(ForAll.EDOMATERIAS.AP1, f.Regresa_Edo_Materia("6101", ds, New ArrayList, 1, New ArrayList, New ArrayList, edoIns, ForAll.PROCESO_REALIZAR.PREINSCRIBIR,
+                     ciclo, periodo, encontradas, "2023-2024", "S1", "2023-2024", "S1", "001", New ArrayList, New ArrayList))
+        Assert.Equal(ForAll.EDOMATERIAS.AP2, f.Regresa_Edo_Materia_no_existia_preinscrita("6102", ds, New ArrayList, ForAll.TIPOS_MATERIAS.OBLIGATORIA, New ArrayList, New ArrayList, edoIns,
+                     "2023-2024", "2023-2024", "S1", "S1", ForAll.PROCESO_REALIZAR.PREINSCRIBIR, encontradas, New ArrayList, New ArrayList))
     End Sub
 
     <Fact>

@@ -6,4 +6,4 @@ SELECT k.clave_materia, m.nombre, x.nivel, k.clave_ciclo_escolar, k.periodo, k.c
   LEFT JOIN MateriasxPlanEstudios x ON x.clave_materia = k.clave_materia AND x.clave_carrera = k.cve_carrera AND x.clave_plan_estudios = k.cve_plan_estudios
  WHERE k.clave_unica = @clave_unica AND (trim(ifnull(@carrera, '')) = '' OR k.cve_carrera = @carrera)
    AND (ifnull(@plan, 0) = 0 OR k.cve_plan_estudios = @plan) AND (ifnull(@generacion, 1900) = 1900 OR k.generacion = @generacion)
- ORDER BY k.clave_ciclo_escolar, k.periodo, k.clave_materia;
+ ORDER BY k.clave_materia, k.clave_ciclo_escolar, k.periodo;
