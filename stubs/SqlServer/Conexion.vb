@@ -2,6 +2,7 @@
 ' contra SQLite. No es SQL Server. Este archivo: una conexión TDS (paquetes, login, lotes SQL y RPC).
 Imports System.Globalization
 Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>Un parámetro de una llamada RPC; si es un TVP lleva columnas, tipos y filas.</summary>
@@ -218,6 +219,9 @@ Friend Class Conexion
                 script = CStr(pars(0).Valor) : resto = pars.Skip(2)
             Else
                 script = File.ReadAllText(servidor.RutaProcedimiento(nombre))
+                ' Un procedimiento que sólo hace EXEC de otro, con los mismos parámetros, corre el script de ése.
+                Dim otro = Regex.Match(script, "^(?:\s*--.*\n)*\s*EXEC\s+(\w+)\s*;?\s*$", RegexOptions.IgnoreCase)
+                If otro.Success Then script = File.ReadAllText(servidor.RutaProcedimiento(otro.Groups(1).Value))
             End If
             For Each p In resto
                 Dim n = If(p.Nombre.StartsWith("@"), p.Nombre, "@" & p.Nombre)
