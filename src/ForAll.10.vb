@@ -228,6 +228,9 @@ Partial Public Class ForAll
         ' Tables(0) holds the follow-on pairs and Tables(1) the types; a procedure returning fewer
         ' than two result sets makes this throw.
         For int_indice = 0 To (DS_Siguientes.Tables(0).Rows.Count - 1)
+            ' Type and level are looked up anew for each row.
+            str_tipo_materia = ""
+            nivel = NIVELES.ENC
             'DT1
             For i As Short = 0 To (DS_Siguientes.Tables(1).Rows.Count - 1)
                 ' The type comes from the first Tables(1) row with the same follow-on key.
@@ -247,8 +250,7 @@ Partial Public Class ForAll
                 End If
             Next
 
-            ' str_tipo_materia starts empty, so rows before the first type match in Tables(1) are
-            ' not added.
+            ' A row whose key has no type in Tables(1) is not added.
             If (str_tipo_materia) <> "" Then
 
                 ' Both the entry's own tipo_materia from Tables(0) and the type looked up in
@@ -520,10 +522,10 @@ Partial Public Class ForAll
         Dim list_matpreinscritas As ArrayList = Nothing
 
         If (TIPO_APLICACION = APLICACION.Dll_Autentica) Or (TIPO_APLICACION = APLICACION.Win_Autentica) Then
-            ' Authentication clients run the query only when both the cycle and the period differ
-            ' between the current and inscription cycles; otherwise DS_PreInscritas keeps whatever
-            ' the caller passed in.
-            If (Not cicloEscolarActual.Ciclo = cicloEscolarinscripcion.Ciclo) AndAlso (Not cicloEscolarActual.Periodo = cicloEscolarinscripcion.Periodo) Then
+            ' Authentication clients run the query when the cycle or the period differs between the
+            ' current and inscription cycles; otherwise DS_PreInscritas keeps whatever the caller
+            ' passed in.
+            If (Not cicloEscolarActual.Ciclo = cicloEscolarinscripcion.Ciclo) OrElse (Not cicloEscolarActual.Periodo = cicloEscolarinscripcion.Periodo) Then
                 DS_PreInscritas = Consulta_Materias_Pre_Inscritas_BD(CLAVE_ALUMNO, cicloEscolarinscripcion, SqlConnection, plan_estudios, carrera, generacion)
             End If
         Else

@@ -233,11 +233,12 @@ Partial Public Class ForAll
                 Valida_Caso_Apartir_Nivel_9(list_mat_preinscritas, str_error, nombre_materia_tmp, clave_materia, nivel_materia, nivel_adelantar, total_materiasxnivel, cadena, list_matinscritas, obj_casos_2013, DT_Ingles, clave_unica, carrera, plan, ciclo_inscripcion, periodo_inscripcion, generacion, DT_KARDEX, sqlconexion, obj_caso_alumno_adelantado, clave_tipo_materia)
             Case CASO_ALUMNO_ADELANTADO.NIVEL_10
                 ' Valida_Caso_Nivel_10 also sets obj_casos_2013 to ERROR when it returns the
-                ' signal text, since that text is non-empty; only the calls in this branch can
-                ' change it afterwards. nivelxGeneracion is passed ByRef and is used as
-                ' nivel_adelantar in ValidaRequisitosNivel10.
+                ' signal text, since that text is non-empty; the signal clears both, and only the
+                ' calls in this branch can change them afterwards. nivelxGeneracion is passed
+                ' ByRef and is used as nivel_adelantar in ValidaRequisitosNivel10.
                 If Valida_Caso_Nivel_10(str_error, nivel_materia, cadena, obj_casos_2013, clave_unica, carrera, plan, generacion, sqlconexion, Regresa_Area_Materia(clave_materia, list_materias), nivelxGeneracion) = "checar hacia atras" Then
                     str_error = ""
+                    obj_casos_2013 = CASOS_2013.TODO_BIEN
                     OBJ_ULTIMO_NIVEL = New Valida_Ultimo_Nivel.UltimoNivel
                     ' If level nivel_materia + 1 is the last level, the V2 requirement check
                     ' applies. Otherwise the other check runs, and only for courses up to
@@ -368,9 +369,8 @@ Partial Public Class ForAll
                         Dim str_niveles As String = ""
                         Dim Bandera_requisitos As Boolean = True
                         ' When nivel_adelantar is above nivel, only courses below level IX are
-                        ' reported. Each match replaces str_niveles instead of appending, so the
-                        ' message names only the last such row. Otherwise all names are joined
-                        ' with ",  ", e.g. rows A, B, C give "A,  B,  C".
+                        ' reported. All names are joined with ",  ", e.g. rows A, B, C give
+                        ' "A,  B,  C".
                         If nivel_adelantar > nivel Then Bandera_requisitos = False
                         For i As Short = 0 To ds_requisitos_nivel_10.Tables(0).Rows.Count - 1
                             If i = 0 Then
@@ -384,7 +384,7 @@ Partial Public Class ForAll
                             Else
                                 If Not Bandera_requisitos Then
                                     If ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nivel") < ForAll.NIVELES.IX Then
-                                        str_niveles = ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
+                                        str_niveles = If(str_niveles = "", "", str_niveles & ",  ") & ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
                                     End If
                                 Else
                                     str_niveles = str_niveles & ",  " & ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
@@ -501,11 +501,11 @@ Partial Public Class ForAll
     Private Function Regresa_Nivel_Ultimo_Corte_TE(ByVal nivel_llevar As Short, ByVal carrera As String, ByVal plan As Short, ByVal sqlconexion As SqlClient.SqlConnection) As DataTable
         Dim DT_NIVEL_ULTIMO As New DataTable
         Dim str_obtener_ultimo_nivel As String
-        ' The level is matched as text inside niveles, so level 1 also matches a list containing
-        ' 10 or 11. If several rows match, Regresa_Nivel_Ultimo_Corte uses only the first, and
-        ' with no ORDER BY the server decides which row that is.
+        ' The level is matched as a whole entry of the comma list niveles, so level 1 does not
+        ' match 10 or 11. If several rows match, Regresa_Nivel_Ultimo_Corte uses only the first,
+        ' and with no ORDER BY the server decides which row that is.
         str_obtener_ultimo_nivel = " select nc.*  from PlanesCarrerasxCorte pc left join NivelesCorte nc on pc.id_nivel_corte = nc.id_nivel_corte " & _
-                                 " where niveles Like '%' + cast( @nivel as varchar(2)) + '%' " & _
+                                 " where ',' + replace(niveles, ' ', '') + ',' Like '%,' + cast( @nivel as varchar(2)) + ',%' " & _
                                  " and clave_carrera = @carrera and clave_plan_estudios = @plan"
         Dim objdataadapter As New SqlDataAdapter(str_obtener_ultimo_nivel, sqlconexion)
         objdataadapter.SelectCommand.CommandType = CommandType.Text

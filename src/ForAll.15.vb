@@ -342,7 +342,7 @@ Partial Public Class ForAll
         ' The elective type is always sent as 0.
         sdap.SelectCommand.Parameters.Item("@id_tipo_electiva").Value = 0
         sdap.SelectCommand.Parameters.Add(New SqlParameter("@clave_materia_revalidacion_normal", SqlDbType.Int, 5))
-        sdap.SelectCommand.Parameters.Item("@clave_materia_revalidacion_normal").Value = clave_materia_revalidada
+        sdap.SelectCommand.Parameters.Item("@clave_materia_revalidacion_normal").Value = clave_materia_normal
         ' AddWithValue with a DataTable is sent as a table-valued parameter. The columns of
         ' dtDependencias must match the table type the procedure declares for @param.
         sdap.SelectCommand.Parameters.AddWithValue("@param", dtDependencias)

@@ -218,7 +218,7 @@ Es_Materia_a_Reinscribir:
                                     materiaInscrita = list_matinscritas.Item(cont_mat_inscritas)
 
                                     If (materiaInscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_NORMAL OrElse materiaInscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_TEMPORAL) AndAlso _
-                                        str_mat_revalidada.MateriaLlevada = materiaInscrita.RegresaMateriaPlanEstudio() OrElse str_mat_revalidada.MateriaRevalidada = materiaInscrita.RegresaMateriaPlanEstudio() Then
+                                        (str_mat_revalidada.MateriaLlevada = materiaInscrita.RegresaMateriaPlanEstudio() OrElse str_mat_revalidada.MateriaRevalidada = materiaInscrita.RegresaMateriaPlanEstudio()) Then
 
                                         If band_mat_reprobada = True Then
                                             ' Es Materia Reprobada y esta cargada ya la pone como Reprobada para que se modifique.
@@ -409,7 +409,7 @@ Es_Materia_a_Reinscribir:
         ' used and fills estadoInscripcion, whatever state is returned later.
         EstaMateriaInscrita(lMateriasInscritas, claveMateria, lRevalidadasEncontradas, estadoInscripcion, estadoInscrita)
 
-        If registros Is Nothing Then
+        If registros.Length = 0 Then
             If cicloActual = cicloInscripcion AndAlso periodoActual = periodoInscripcion Then
                 If estadosInscrita.Contains(estadoInscrita) Then
                     Return estadoInscrita
@@ -477,9 +477,9 @@ Es_Materia_a_Reinscribir:
     '20AGO2014
     'Agrega a la lista una clave de materia si aun no existe en ella.
     Public Function Inserta_Lista_Tmp(ByVal l As ArrayList, ByVal cve_materia As String) As ArrayList
-        ' A list that is Nothing or empty comes back unchanged; the key is added only when the
-        ' list already holds at least one other key and none of them is equal to it.
-        If Not l Is Nothing AndAlso l.Count > 0 Then
+        ' A list that is Nothing comes back unchanged; the key is added when no key in the list
+        ' is equal to it.
+        If Not l Is Nothing Then
             Dim cont_lmat_pre_inscritas As Short
             For cont_lmat_pre_inscritas = 0 To l.Count - 1
                 If cve_materia = l.Item(cont_lmat_pre_inscritas) Then

@@ -358,21 +358,13 @@ Partial Public Class ForAll
     ''' <remarks></remarks>
     Private Function EstaAbiertoArchivo(ByVal filename As String, ByVal RUTA As String) As Boolean
         Try
-            ' The filename argument is not used. The scan ends the first process named notepad,
-            ' whatever file that process has open. This returns True only when listing or ending a
-            ' process throws, and both log writers then skip their write.
-            Dim allClipboards() As Process = Process.GetProcesses()
-
-            For Each clip As Process In allClipboards
-                If clip.ProcessName.Equals("notepad") Then
-                    clip.Kill()
-                    Exit For
-                End If
-            Next
+            ' The file is open while another writer holds it, and then it cannot be opened for
+            ' exclusive writing. Both log writers skip their write when this returns True.
+            Using New IO.FileStream(filename, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.None)
+            End Using
         Catch ex As Exception
-            ' The failure is logged through Inserta_Archivo_Texto_Extra, which calls this method
-            ' again before it writes.
-            Inserta_Archivo_Texto_Extra(ex.Message.ToString(), RUTA + REG_ERRORES, RUTA)
+            ' Not logged: both log writers call this method before they write, so logging the
+            ' failure from here would come back to it.
             Return True
         End Try
 
@@ -497,7 +489,9 @@ Partial Public Class ForAll
         Else
             key = "Hardware\Description\System\CentralProcessor\0"
             ' A missing registry key or value throws here, and nothing in this method catches it.
-            value = Registry.LocalMachine.OpenSubKey(key).GetValue("Identifier").ToString()
+            Using subclave As RegistryKey = Registry.LocalMachine.OpenSubKey(key)
+                value = subclave.GetValue("Identifier").ToString()
+            End Using
 
             ' An identifier containing "x86" selects Program Files. Any other identifier selects
             ' Program Files (x86).

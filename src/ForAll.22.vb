@@ -174,10 +174,10 @@ Partial Public Class ForAll
         End While
         ' Only the first group is used, so listaGrupos must hold at least one item or this throws.
         Dim grupoIngles As InformacionDUI.ClassDUI.GRUPOSINGLES = listaGrupos(0)
-        ' Every pass writes into the same single row, so the inserted row keeps the values of the
-        ' last schedule entry. With an empty schedule list the row is inserted with every column
-        ' null.
+        ' Each schedule entry gets its own row, inserted in order ahead of the rows kept above.
+        ' With an empty schedule list one row is inserted with every column null.
         For i As Short = 0 To CShort(grupoIngles.lista_DIASXHORAINGLES.Count - 1)
+            If i > 0 Then renglon = DS.Tables(0).NewRow()
             renglon("clave_grupo") = grupoIngles.grupo
             renglon("clave_materia") = Regresa_CLave_Materia(list_materias, grupoIngles.materia)
             renglon("materias") = grupoIngles.materia
@@ -195,9 +195,9 @@ Partial Public Class ForAll
             renglon("periodo") = cicloEscolar.Periodo
             renglon("id_idioma_materia") = 1
             renglon("nombre") = "español"
+            DS.Tables(0).Rows.InsertAt(renglon, i)
         Next
-        ' Position 0 puts the new row ahead of the rows kept above.
-        DS.Tables(0).Rows.InsertAt(renglon, 0)
+        If grupoIngles.lista_DIASXHORAINGLES.Count = 0 Then DS.Tables(0).Rows.InsertAt(renglon, 0)
     End Sub
 
     ''' <summary>
@@ -343,8 +343,8 @@ Partial Public Class ForAll
             adaptador.Dispose()
             sqlconexion.Close()
             If dsSobrecupo IsNot Nothing And dsSobrecupo.Tables.Count > 0 Then
-                ' Only a first cell above -1 counts as data. Any exception also gives Nothing, so
-                ' callers cannot tell a failure from no data.
+                ' Only a first cell above -1 counts as data. An exception also gives Nothing, and
+                ' sets errror.
                 If dsSobrecupo.Tables(0).Rows(0)(0) > -1 Then
                     Return dsSobrecupo
                 End If
@@ -352,6 +352,7 @@ Partial Public Class ForAll
             End If
             Return Nothing
         Catch ex As Exception
+            errror = "Ocurrió un error al ordenar el sobrecupo."
             Return Nothing
         End Try
     End Function
@@ -456,13 +457,14 @@ Partial Public Class ForAll
             adaptador.Fill(dtOpciones)
             adaptador.Dispose()
             ' This closes the caller's connection. An empty result and any error both give
-            ' Nothing.
+            ' Nothing; an error also sets errror.
             sqlconexion.Close()
             If dtOpciones IsNot Nothing And dtOpciones.Rows.Count > 0 Then
                 Return dtOpciones
             End If
             Return Nothing
         Catch ex As Exception
+            errror = "Ocurrió un error al consultar las opciones de electivas."
             Return Nothing
         End Try
     End Function

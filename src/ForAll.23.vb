@@ -303,6 +303,8 @@ Partial Public Class ForAll
         ''' once. For example, existente {"A","0","B"} into insertar {"B"} gives {"B","A"}.
         ''' </summary>
         Private Function InsertaLista(ByVal listaExistente As ArrayList, ByRef listaInsertar As ArrayList) As ArrayList
+            ' An object made with the parameterless constructor has no list yet; it gets one here.
+            If listaInsertar Is Nothing Then listaInsertar = New ArrayList
             If listaExistente IsNot Nothing AndAlso listaExistente.Count > 0 Then
                 Dim existe As Boolean = False
                 For i As Short = 0 To listaExistente.Count - 1

@@ -208,7 +208,7 @@ Partial Public Class ForAll
             For i As Short = 0 To list_matrevalidadas.Count - 1
                 matRevalidadaa = list_matrevalidadas(i)
                 If matRevalidadaa.MateriaRevalidada = clave_materia AndAlso matRevalidadaa.Plan = int_ultimo_plan Then
-                    If Busca_ClaveTipoMateria(matRevalidadaa.MateriaLlevada, list_materias) = 6 AndAlso Not Busca_ClaveTipoMateria(matRevalidadaa.MateriaLlevada, list_materias) = 7 Then
+                    If Busca_ClaveTipoMateria(matRevalidadaa.MateriaLlevada, list_materias) = "6" AndAlso Not Busca_ClaveTipoMateria(matRevalidadaa.MateriaLlevada, list_materias) = "7" Then
                         'si se encuentra la materia revalidada, no tiene caso buscar todas
                         Return True
                     End If
@@ -424,7 +424,7 @@ Partial Public Class ForAll
         If matrevalidadas_revalidan Is Nothing OrElse matrevalidadas_revalidan.Count = 0 Then Return
         For Each matrevutilizada As MAT_REVALIDADAA In matrevalidadas_revalidan
             ' Types 4 and 7 go to the elective list, all others to the main list.
-            If Busca_ClaveTipoMateria(matrevutilizada.MateriaLlevada, list_materias) = 4 OrElse Busca_ClaveTipoMateria(matrevutilizada.MateriaLlevada, list_materias) = 7 Then
+            If Busca_ClaveTipoMateria(matrevutilizada.MateriaLlevada, list_materias) = "4" OrElse Busca_ClaveTipoMateria(matrevutilizada.MateriaLlevada, list_materias) = "7" Then
                 list_mat_revalidadas_encontrada_electiva = Inserta_lMatRevalidadas_Encontradas(matrevutilizada.MateriaLlevada, matrevutilizada.MateriaRevalidada, edo, list_mat_revalidadas_encontrada_electiva, Busca_ClaveTipoMateria(matrevutilizada.MateriaLlevada, list_materias), CShort(matrevutilizada.Plan), matrevutilizada.Incluyente())
                 InsertaPlanMateriaRevalidada(list_mat_revalidadas_encontrada_electiva, matrevutilizada)
             Else

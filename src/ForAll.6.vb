@@ -219,6 +219,7 @@ Partial Public Class ForAll
             ' A single result set whose first cell is -1 is the procedure's error signal. Only
             ' more than one result set counts as success.
             If ds_autorizadas IsNot Nothing AndAlso ds_autorizadas.Tables.Count = 1 AndAlso ds_autorizadas.Tables(0).Rows(0).Item(0) = -1 Then
+                [error] = "Ocurrió un error al buscar las autorizaciones de las materias pre-inscritas"
             ElseIf ds_autorizadas IsNot Nothing AndAlso ds_autorizadas.Tables.Count > 1 Then
                 sqlcomm_autorizaciones.Dispose()
                 Return ds_autorizadas
@@ -414,14 +415,15 @@ Partial Public Class ForAll
         Catch ex As Exception
             hubo_error = True
             errore = "Ocurrió un Error al Consultar las Horarios"
+            sqlconexion.Close()
+            Return Nothing
         End Try
         If sqlconexion.State = ConnectionState.Open Then
             sqlconexion.Close()
         End If
         sqlcomm_grupos.Dispose()
         sqlconexion.Close()
-        ' This overwrites the message set in the catch, so callers only ever see this text on
-        ' failure.
+        ' Reached without an exception: no groups were found.
         errore = "NO Fueron Encontrado Grupos"
         hubo_error = True
         Return Nothing

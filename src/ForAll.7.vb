@@ -634,8 +634,9 @@ Partial Public Class ForAll
                     End If
                 End If
 
+                ' With the requirements met, the answer is that of the full-level check.
                 If val_req_nivel_10_a_16 = True Then
-                    Return ""
+                    Return err
                 End If
                 Return err
             Else

@@ -257,6 +257,7 @@ Partial Public Class ForAll
                         nivel_actual = Busca_Nivel_Materia(clave_regresar, DT_MateriasxPlanEstudios)
                         If nivel_actual > nivel_anterior AndAlso materia_sin_niveles_aprobada = False Then
                             clave_regresar = AUX_clave
+                            nivel_actual = nivel_anterior
                         End If
                     End If
 

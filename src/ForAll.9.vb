@@ -242,6 +242,7 @@ Partial Public Class ForAll
         Dim error1 As String = ""
 
         materiaPlan = ConsultaClaveMateriaInglesxPlanEstudio_BD(str_carrera, i_plan, cn, str_clavemateria, error1)
+        If error1 <> "" Then errore = error1
 
         ' A result of -1 from the lookup falls back to the subject's own key.
         If materiaPlan = -1 Then

@@ -334,7 +334,7 @@ Partial Public Class ForAll
                 Next
             Next
         End If
-        If contador = lmaterias_revalidadas_ini.Count Then
+        If contador = If(lmaterias_revalidadas_ini Is Nothing, 0, lmaterias_revalidadas_ini.Count) Then
             Return True
         Else
             Return False

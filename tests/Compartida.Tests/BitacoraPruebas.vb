@@ -15,6 +15,10 @@ Public Class BitacoraPruebas
         Dim f As New ForAll()
         Dim bitacora = Path.Combine(Directory.GetCurrentDirectory(), "SIAE_log.txt")
         File.Delete(bitacora)
+        ' Un editor abierto (un proceso llamado notepad) sigue abierto después de escribir.
+        Dim notepad = Path.Combine(Path.GetTempPath(), "notepad")
+        File.Copy("/bin/sleep", notepad, True)
+        Dim editor = Diagnostics.Process.Start(notepad, "60")
         Try
             Assert.Equal("", f.regresaRUTAValida())
             f.Inserta_Archivo_Texto("No Existen Materias Inscritas 015 20231234", "SIAE_log.txt")
@@ -22,7 +26,14 @@ Public Class BitacoraPruebas
             Assert.Equal({"No Existen Materias Inscritas 015 20231234", "Falló la conexión: tiempo de espera agotado"},
                          File.ReadAllLines(bitacora))
             Assert.False(File.Exists("otro_log.txt"))
+            Assert.False(editor.HasExited)
+            ' Con la bitácora abierta por otro, el mensaje no se escribe y la llamada vuelve.
+            Using New FileStream(bitacora, FileMode.Append, FileAccess.Write, FileShare.None)
+                f.Inserta_Archivo_Texto("Sin lugar", "SIAE_log.txt")
+            End Using
+            Assert.Equal(2, File.ReadAllLines(bitacora).Length)
         Finally
+            editor.Kill()
             File.Delete(bitacora)
         End Try
     End Sub

@@ -125,6 +125,7 @@ Public Class CasosAdelantoPruebas
         Da("", Caso.APARTIR_NIVEL_9, pre, 3006, 901, 9)
         Kardex(3005, "A", 801)
         Assert.True(req9())
+        Da("Es requisito preinscribir el total de las materias del nivel que debe llevar, para poder adelantar materias.", Caso.NIVEL_9, Lista(901, 902), 3005, 1001, 10, C13.REQUISITO_TODAS_NIVEL)
         Da("", Caso.NIVEL_9, pre, 3005, 901, 10)
         Da("", Caso.NIVEL_9, pre, 3005, 1001, 10)
         Da("", Caso.APARTIR_NIVEL_9, pre, 3005, 901, 9)
@@ -150,8 +151,8 @@ Public Class CasosAdelantoPruebas
         Da("Es requisito tener liberadas las Prácticas Profesionales.", n10, pre, 3008, 1001, 10, C13.ERROR, xGen:=10)
         Da("", n10, pre, 3009, 1001, 10, xGen:=10)
         Da("", n10, pre, 3007, 1001, 10, xGen:=10, cadena:="inscritas")
-        ' Un nivel que no es el último revisa hacia atrás con las reglas del nivel 9 (el caso queda en ERROR por la señal).
-        Da("", n10, pre, 3007, 901, 10, C13.ERROR, xGen:=10)
+        ' Un nivel que no es el último revisa hacia atrás con las reglas del nivel 9; la señal no deja el caso en ERROR.
+        Da("", n10, pre, 3007, 901, 10, xGen:=10)
         Using abierta = bd.Conexion()
             abierta.Open()
             Dim err = ""

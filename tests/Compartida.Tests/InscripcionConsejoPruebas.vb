@@ -105,6 +105,10 @@ Public Class InscripcionConsejoPruebas
         otroTipo.Inserta_Actualiza_lInscripcionxConsejo(lista, otroTipo.Regresa_lMateriasCondicionales())
         Assert.Equal({primera, otra, otroTipo}, lista.Cast(Of IXC)().ToArray())
         Assert.Equal("0,101,102,103", Claves(lista(0)))
+        ' Un objeto hecho sin argumentos aún no tiene lista: la recibe con las claves que se le dan.
+        Dim sinLista As New IXC()
+        sinLista.Inserta_Actualiza_lInscripcionxConsejo(lista, New ArrayList From {"106"})
+        Assert.Equal("106", Claves(lista(3)))
     End Sub
 
     <Fact>

@@ -235,13 +235,13 @@ Public Class ListaPreinscritasPruebas
     End Sub
 
     <Fact>
-    Public Sub InsertaListaTmp_AgregaSoloClavesNuevasAListaConClaves()
+    Public Sub InsertaListaTmp_AgregaSoloClavesNuevas()
         Dim l As New ArrayList From {"1001", "1002"}
         Assert.Same(l, f.Inserta_Lista_Tmp(l, "1003"))
         f.Inserta_Lista_Tmp(l, "1002")
         Assert.Equal(New Object() {"1001", "1002", "1003"}, l.ToArray())
         Dim vacia As New ArrayList
-        Assert.Empty(f.Inserta_Lista_Tmp(vacia, "1001"))
+        Assert.Equal(New Object() {"1001"}, f.Inserta_Lista_Tmp(vacia, "1001").ToArray())
         Assert.Null(f.Inserta_Lista_Tmp(Nothing, "1001"))
     End Sub
 End Class

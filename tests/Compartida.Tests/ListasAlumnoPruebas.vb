@@ -145,6 +145,11 @@ Public Class ListasAlumnoPruebas
         Assert.Equal("", [error])
         Dim p = CType(pre(0), ForAll.MAT_PRE_INSCRITAA)
         Assert.Equal("3001>1002:1", p.ClaveMateria & ">" & p.ClaveMateriaPlan & ":" & p.Nivel)
+        ' Un cliente de autenticación consulta también cuando sólo cambia el periodo.
+        Dim otroPeriodo = New Calcular_Ciclo_Periodo.CiclosEscolaresFacade(bd.CadenaConexion).Crear("2024-2025", "S2")
+        dsPre = Nothing
+        Assert.NotNull(f.Regresa_lMateriasPRE_INSCRITAS(bd.Conexion(), "ECO", 2006, ForAll.APLICACION.Dll_Autentica, otroPeriodo, ciclo, 2022, "250013", 2016, kardex, Nothing, plan,
+                                                        New ArrayList, [error], Nothing, ForAll.PROCESO_REALIZAR.PREINSCRIBIR, Nothing, autorizadas, Nothing, False, dsPre))
 
         bd.Ejecuta("alter table RevalidacionesTemporales rename to t_fuera")
         Try

@@ -79,16 +79,17 @@ Public Class ListasRequisitosPruebas
         Assert.Equal("700 702 6 2", e1.RegresaMateriaPlanEstudio() & " " & e1.Regresa_ClaveMateriaElectivaOpcion() & " " & e1.Regresa_Nivel() & " " & CInt(e1.RegresaTipoModalidad()))
         Assert.Null(fa.Genera_Lista_Materias_ElectivasxOpcion(Nothing, elec))
 
-        ' Siguientes: se descartan los renglones previos al primer tipo hallado; la lista ByRef de optativas se rehace vacía.
+        ' Siguientes: se descartan los renglones sin tipo y la llevada sin calificación queda en ENC; la lista ByRef de
+        ' optativas se rehace vacía.
         Dim ds As New DataSet
-        ds.Tables.Add(Tabla("clave_materia,clave_materia_siguiente,nivel,materia_comun,tipo_materia", {103, 299, 4, 0, "OBLI"}, {101, 201, 2, 3, "OPTA"}, {102, 202, 3, 0, "OBLI"}))
-        ds.Tables.Add(Tabla("clave_materia_siguiente,tipo_materia", {202, "OBLI"}, {201, "OPTA"}))
+        ds.Tables.Add(Tabla("clave_materia,clave_materia_siguiente,nivel,materia_comun,tipo_materia", {103, 299, 4, 0, "OBLI"}, {101, 201, 2, 3, "OPTA"}, {102, 202, 3, 0, "OBLI"}, {104, 203, 3, 0, "OBLI"}))
+        ds.Tables.Add(Tabla("clave_materia_siguiente,tipo_materia", {202, "OBLI"}, {201, "OPTA"}, {203, "OBLI"}))
         Dim viejaOpta As New ArrayList From {New MF(1, N.I, E.NOC)}
         Dim opta = viejaOpta
         Dim sig = fa.Genera_lista_mat_siguientes(ds, New ArrayList From {"x"}, opta, Tabla1())
         Assert.Empty(opta)
         Assert.Null(viejaOpta(0))
-        Assert.Equal({"101>201 II/I True OPTA/OPTA", "102>202 III/I False OBLI/OBLI"},
+        Assert.Equal({"101>201 II/I True OPTA/OPTA", "102>202 III/I False OBLI/OBLI", "104>203 III/" & N.ENC.ToString() & " False OBLI/OBLI"},
                      sig.Cast(Of MatSig)().Select(Function(s) s.mllevada & ">" & s.msiguiente & " " & s.nivel_siguiente.ToString() & "/" & s.nivel_llevada.ToString() & " " & s.mcomun & " " & s.mtipo_base & "/" & s.mtipo_siguiente).ToArray())
     End Sub
 

@@ -65,14 +65,13 @@ Public Class OportunidadInglesServicioPruebas
         f.AgregaRenglonDatatable(Nothing, ds, ciclo, New List(Of InformacionDUI.ClassDUI.GRUPOSINGLES) From {grupo}, ingles, materias)
         Dim horario = ds.Tables(0)
         Assert.Equal(14, horario.Columns.Count)
-        Assert.Equal(1, horario.Rows.Count)
-        ' En el horario se quitan los renglones de inglés y el del grupo va primero, con su último horario.
+        Assert.Equal(2, horario.Rows.Count)
+        ' En el horario se quitan los renglones de inglés y los del grupo van primero, uno por cada horario.
         horario.Rows.Clear()
         horario.Rows.Add("901") : horario.Rows.Add("401") : horario.Rows.Add("902")
         f.AgregaRenglonDatatable(horario, ds, ciclo, New List(Of InformacionDUI.ClassDUI.GRUPOSINGLES) From {grupo}, ingles, materias)
-        Assert.Equal({"903", "401"}, horario.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("clave_materia"))).ToArray())
-        Dim r0 = horario.Rows(0)
-        Assert.Equal("I01 VI 11.00 12.30 2024-2025 S1", String.Join(" ", {r0("clave_grupo"), r0("dias"), r0("hora_inicio"), r0("hora_final"), r0("clave_ciclo_escolar"), r0("periodo")}))
+        Assert.Equal({"903", "903", "401"}, horario.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("clave_materia"))).ToArray())
+        Assert.Equal({"I01 LU 07.30 09.00 2024-2025 S1", "I01 VI 11.00 12.30 2024-2025 S1"}, horario.Rows.Cast(Of DataRow).Take(2).Select(Function(r0) String.Join(" ", {r0("clave_grupo"), r0("dias"), r0("hora_inicio"), r0("hora_final"), r0("clave_ciclo_escolar"), r0("periodo")})).ToArray())
     End Sub
 
     <Fact>

@@ -11,7 +11,7 @@ Public Class PlanesEstudioPruebas
         If CInt(bd.Valor("select count(*) from PlanesEstudios")) = 0 Then bd.Ejecuta(
             "insert into PlanesEstudios values ('101', 2006, '1-10', 'S', 'Plan 2006'), ('101', 2023, '1-10', 'S', 'Plan 2023'), ('102', 2010, '2-6', 'A', 'Anual');" &
             "insert into MateriasxPlanEstudios (clave_carrera, clave_plan_estudios, clave_materia, nivel) values ('101', 2006, 501, 2), ('101', 2006, 502, 5), ('101', 2006, 503, 9);" &
-            "insert into NivelesCorte values (1, '3, 6, 9', 'Tres'), (2, '4', 'Uno'); insert into PlanesCarrerasxCorte values ('101', 2006, 1), ('102', 2010, 2);" &
+            "insert into NivelesCorte values (1, '3, 6, 9', 'Tres'), (2, '4', 'Uno'), (3, '4, 7, 10', 'Diez'); insert into PlanesCarrerasxCorte values ('101', 2006, 1), ('102', 2010, 2), ('103', 2010, 3);" &
             "insert into AlumnosDatosFacultad (clave_unica, clave_carrera, clave_plan_estudios, generacion, nivel) values (1001, '101', 2023, 2022, 4)")
     End Sub
 
@@ -108,5 +108,9 @@ Public Class PlanesEstudioPruebas
         Assert.False(corte)
         Assert.Equal(4S, f.Regresa_Nivel_Ultimo_Corte(4, "102", 2010, corte, cn))
         Assert.True(corte)
+        ' El nivel 1 no está en el corte "4, 7, 10".
+        corte = False
+        Assert.Equal(1S, f.Regresa_Nivel_Ultimo_Corte(1, "103", 2010, corte, cn))
+        Assert.False(corte)
     End Sub
 End Class

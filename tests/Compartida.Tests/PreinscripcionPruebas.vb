@@ -89,14 +89,16 @@ Public Class PreinscripcionPruebas
         Assert.Equal(0, sinCondiciones.Rows.Count)
 
         Dim err As String = ""
-        Dim optativa = Function(materia As String, plan As String, dt As DataTable) f.Inserta_Materia_Optativa_BD("200003", materia, ciclo.Ciclo, ciclo.Periodo, "2024-08-01", "1234", plan, 3, ForAll.TIPO_MODALIDAD_PRE.NORMAL, "1", 1, 2022, 2013, "001", "alumno", 1, 1, 1,
-                                                                                   ForAll.PROCESO_CALENDARIO.NADA, 0, dt, id, bd.Conexion(), ForAll.TIPO_AUTORIZA.OPTATIVA_LIBRE, err)
-        Assert.True(optativa("701", "601", pendientes), err)
+        Dim optativa = Function(materia As String, plan As String, dt As DataTable, normal As Short) f.Inserta_Materia_Optativa_BD("200003", materia, ciclo.Ciclo, ciclo.Periodo, "2024-08-01", "1234", plan, 3, ForAll.TIPO_MODALIDAD_PRE.NORMAL, "1", 1, 2022, 2013, "001", "alumno", 1, 1, 1,
+                                                                                   ForAll.PROCESO_CALENDARIO.NADA, normal, dt, id, bd.Conexion(), ForAll.TIPO_AUTORIZA.OPTATIVA_LIBRE, err)
+        Assert.True(optativa("701", "601", pendientes, 501), err)
         Assert.Equal("Insertó correctamente la PRE-INSCRIPCION", err)
+        ' La materia normal que cubre es la que se pasa, no la revalidada.
+        Assert.Equal(501L, CLng(bd.Valor("select clave_materia_revalidacion_normal from AlumnosPre_Inscripciones where clave_unica = 200003 and clave_materia = 701")))
         Assert.Equal(1L, CLng(bd.Valor("select count(*) from InscripcionxConsejoTecnicoPendientes where clave_unica = 200003 and clave_materia = 601 and clave_materia_pendiente = 301 and id_InscripcionxConsejoTecnico = 55")))
-        Assert.False(optativa("701", "601", sinCondiciones))
+        Assert.False(optativa("701", "601", sinCondiciones, 0))
         Assert.Equal("Ya existe PRE-INSCRIPCION de la Materia ", err)
-        Assert.False(optativa("702", "602", sinCondiciones))
+        Assert.False(optativa("702", "602", sinCondiciones, 0))
         Assert.Equal("Ocurrió un ERROR, al insertar la PREINSCRIPCION" & vbNewLine & vbNewLine & "Ya tiene ACREDITADA la Materia", err)
 
         Dim electiva = Function(materia As String, plan As String) f.Inserta_Materia_Optativa_Electiva_BD("200003", materia, ciclo, "2024-08-01", "1234", ForAll.TIPO_AUTORIZA.ELECTIVA_LIBRE, plan, 3, ForAll.TIPO_MODALIDAD_PRE.NORMAL, "1", 1, 2022, 2013, "001", "alumno", 1, 1, 1,

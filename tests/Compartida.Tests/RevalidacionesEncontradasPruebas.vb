@@ -116,6 +116,7 @@ Public Class RevalidacionesEncontradasPruebas
         Assert.False(f.Existen_Materias_lmaterias_revalidadas2(ab, ac))
         Assert.False(f.Existen_Materias_lmaterias_revalidadas2(ab, Nothing))
         Assert.True(f.Existen_Materias_lmaterias_revalidadas2(New ArrayList, ac))
+        Assert.True(f.Existen_Materias_lmaterias_revalidadas2(Nothing, ac))
     End Sub
 
     <Fact>

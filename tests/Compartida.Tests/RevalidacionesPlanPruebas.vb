@@ -39,11 +39,12 @@ Public Class RevalidacionesPlanPruebas
     <Fact>
     Public Sub RevalidaElectiva_SoloLibreDelUltimoPlanYTablasDeElectivas()
         Dim f As New ForAll()
-        Dim catalogo As New ArrayList From {Rev(500, 201, "2013"), Rev(501, 202, "2013"), Rev(502, 201, "2006")}
+        Dim catalogo As New ArrayList From {Rev(500, 201, "2013"), Rev(501, 202, "2013"), Rev(502, 201, "2006"), Rev(503, 203, "2013")}
         Dim materias As New ArrayList From {Materia(201, 6), Materia(202, 4)}
         Assert.True(f.Busca_Revalida_Electiva("500", 2013, "001", catalogo, 2013, materias))
         Assert.False(f.Busca_Revalida_Electiva("501", 2013, "001", catalogo, 2013, materias)) ' tipo 4
         Assert.False(f.Busca_Revalida_Electiva("502", 2013, "001", catalogo, 2013, materias)) ' otro plan
+        Assert.False(f.Busca_Revalida_Electiva("503", 2013, "001", catalogo, 2013, materias)) ' llevada fuera del catálogo
 
         Dim dt = NivelesPruebas.Tabla({"clave_materia"}, {"300"}, {"301"})
         Assert.Equal("True", f.Revalida_Electiva_Complementaria(dt, "301"))
@@ -55,7 +56,7 @@ Public Class RevalidacionesPlanPruebas
     <Fact>
     Public Sub ClaveARegresar_NoAprobadaDeMenorNivelYRevalidacionesDeTablas()
         Dim f As New ForAll()
-        Dim plan = NivelesPruebas.Tabla({"clave_materia", "nivel"}, {"501", 3}, {"502", 5}, {"503", 2})
+        Dim plan = NivelesPruebas.Tabla({"clave_materia", "nivel"}, {"501", 3}, {"502", 5}, {"503", 2}, {"505", 4})
         ' La materia llevada 900 revalida a 501, 502 y 503 en el plan 2013; 800 a 504 en otro plan.
         Dim catalogo As New ArrayList From {Rev(501, 900, "2013"), Rev(502, 900, "2013"), Rev(503, 900, "2013"), Rev(504, 800, "2006")}
         Dim edo = ForAll.EDOMATERIAS.CUR, esta As Boolean
@@ -64,6 +65,9 @@ Public Class RevalidacionesPlanPruebas
         Assert.Equal(ForAll.EDOMATERIAS.REV_CUR, edo)
         Assert.Equal(3, encontradas.Count)
         Assert.Equal("900", DirectCast(encontradas(0), ForAll.MAT_REV_USADAA).Clave)
+        ' Vuelta a 501 (nivel 3) tras 502 (nivel 5), tampoco la reemplaza 505 (nivel 4).
+        Dim tres As New ArrayList From {Rev(501, 900, "2013"), Rev(502, 900, "2013"), Rev(505, 900, "2013")}
+        Assert.Equal("501", f.Busca_Clave_Regresar_Revalidacion("900", "2013", "001", EstadoKardexPruebas.Kardex(), plan, 0, 0, tres, edo, esta, New ArrayList))
 
         ' 501 ya aprobada: no se anota y la reemplaza la siguiente no aprobada aunque sea de nivel mayor.
         Dim ds = EstadoKardexPruebas.Kardex({501, "A", 1, 1})
