@@ -94,16 +94,15 @@ Partial Public Class ForAll
 
             conexion.Close()
 
-            ' This expects at least three result tables. Only SqlException is caught, so an index
-            ' error from fewer tables reaches the caller. The dataset becomes Nothing only when
-            ' all three are empty.
+            ' This expects at least three result tables; fewer end in the catch. The dataset
+            ' becomes Nothing only when all three are empty.
             If ds.Tables(0).Rows.Count <= 0 AndAlso ds.Tables(1).Rows.Count <= 0 AndAlso ds.Tables(2).Rows.Count <= 0 Then
                 ds = Nothing
             End If
 
             ' The dataset is Nothing here only when all three tables are empty.
             Return ds
-        Catch ex As SqlException
+        Catch ex As Exception
             ' [errror] is written only here. On success or on an empty result it keeps the
             ' caller's value.
             errror = "Ocurrió un excepción..."
