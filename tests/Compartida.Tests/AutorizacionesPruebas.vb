@@ -1,4 +1,4 @@
-' J15: autorizaciones del personal para una materia (AutorizacionesMaterias, RevalidacionesTemporales, condiciones).
+' autorizaciones del personal para una materia (AutorizacionesMaterias, RevalidacionesTemporales, condiciones).
 Public Class AutorizacionesPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

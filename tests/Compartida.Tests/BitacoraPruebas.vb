@@ -5,7 +5,7 @@ Imports System.IO
 Public Class BitacoraColeccion
 End Class
 
-' J28: Inserta_Archivo_Texto y regresaRUTAValida. regresaRUTAValida lee HKLM\Hardware\Description\System\
+' Inserta_Archivo_Texto y regresaRUTAValida. regresaRUTAValida lee HKLM\Hardware\Description\System\
 ' CentralProcessor\0 (Identifier), que en Mono pone stubs/preparar.sh. Sin ninguna de sus carpetas de Windows, la ruta
 ' es "" y el registro va a SIAE_log.txt de la carpeta de trabajo, sea cual sea el archivo que se pida.
 <Collection("SIAE_log.txt")>

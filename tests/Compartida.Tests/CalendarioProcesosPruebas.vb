@@ -1,4 +1,4 @@
-' J12: calendario de procesos, tipo de proceso y ciclos (CalendarioProcesos, ModalidadInscripcion).
+' calendario de procesos, tipo de proceso y ciclos (CalendarioProcesos, ModalidadInscripcion).
 Public Class CalendarioProcesosPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -1,7 +1,7 @@
 Imports C13 = Compartida.ForAll.CASOS_2013
 Imports Caso = Compartida.ForAll.CASO_ALUMNO_ADELANTADO
 
-' J19: reglas de adelanto de materias (casos del alumno, niveles 9 y 10) contra el sustituto de SQL Server.
+' reglas de adelanto de materias (casos del alumno, niveles 9 y 10) contra el sustituto de SQL Server.
 Public Class CasosAdelantoPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

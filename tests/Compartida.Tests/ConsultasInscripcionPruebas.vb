@@ -1,4 +1,4 @@
-' J22: consultas de inscripciones, grupos, horario, calificaciones, cupos, profesor y pago contra el sustituto de SQL Server.
+' consultas de inscripciones, grupos, horario, calificaciones, cupos, profesor y pago contra el sustituto de SQL Server.
 Public Class ConsultasInscripcionPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -1,4 +1,4 @@
-' J17: límite de inscripción de Contaduría contra el sustituto de SQL Server.
+' límite de inscripción de Contaduría contra el sustituto de SQL Server.
 Public Class ContaduriaPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Mail
 
-' J27: Envia_CorreoHTML y Envia_CorreoHTMLV2 contra el sustituto SMTP (stubs/Smtp), que guarda cada mensaje como .eml.
+' Envia_CorreoHTML y Envia_CorreoHTMLV2 contra el sustituto SMTP (stubs/Smtp), que guarda cada mensaje como .eml.
 ' Cada envío lo hace un programa que llama con su propio app.config (ServidorSMTP = 127.0.0.1, PuertoSMTP = el puerto
 ' libre del sustituto): un AppDomain con ese archivo de configuración. En el mismo AppDomain no se puede: bajo Mono la
 ' configuración ya leída no cambia (AppSettings es de sólo lectura y RefreshSection no hace nada).

@@ -1,6 +1,6 @@
-' J13: cargar los datos de un alumno (Carga_Datasets_Varios y sus consultas) y completar sus variables.
+' cargar los datos de un alumno (Carga_Datasets_Varios y sus consultas) y completar sus variables.
 
-' Un plan pequeño (Economía, planes 2006 y 2016) que usan también las pruebas de J14.
+' Un plan pequeño (Economía, planes 2006 y 2016) que usan también las pruebas de las listas del alumno.
 Public Module PlanEconomiaPrueba
     Public Sub Sembrar(bd As BaseDatosPrueba)
         If CInt(bd.Valor("select count(*) from Carreras where clave_carrera = 'ECO'")) > 0 Then Return

@@ -1,4 +1,5 @@
-' Miembros de J1, J4, J5 y J7 que llegan a la base (sustituto de SQL Server).
+' Miembros de las listas de inscritas y de revalidaciones encontradas, de la búsqueda de revalidaciones y del
+' catálogo de materias que llegan a la base (sustituto de SQL Server).
 Public Class DbMiembrosListasPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -1,4 +1,4 @@
-' J18: electivas libres (L), complementarias (C) y de profundización (K) contra el sustituto de SQL Server.
+' electivas libres (L), complementarias (C) y de profundización (K) contra el sustituto de SQL Server.
 Public Class ElectivasPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -1,4 +1,4 @@
-' J21: inscribir en un grupo, actualizar, dar de baja y lista de espera contra el sustituto de SQL Server.
+' inscribir en un grupo, actualizar, dar de baja y lista de espera contra el sustituto de SQL Server.
 Public Class InscripcionPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

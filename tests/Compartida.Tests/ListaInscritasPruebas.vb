@@ -1,4 +1,4 @@
-' J1: lista de materias inscritas (ArrayList de ForAll.MAT_INSCRITAA).
+' lista de materias inscritas (ArrayList de ForAll.MAT_INSCRITAA).
 Public Class ListaInscritasPruebas
     Private ReadOnly f As New ForAll()
 

@@ -9,7 +9,7 @@ Imports EI = Compartida.ForAll.EDO_INSCRIPCION
 Imports TMat = Compartida.ForAll.TIPOMATERIAS
 
 ''' <summary>
-''' J2: la lista de materias preinscritas (ArrayList de ForAll.MAT_PRE_INSCRITAA).
+''' la lista de materias preinscritas (ArrayList de ForAll.MAT_PRE_INSCRITAA).
 ''' </summary>
 Public Class ListaPreinscritasPruebas
     Private ReadOnly f As New ForAll()

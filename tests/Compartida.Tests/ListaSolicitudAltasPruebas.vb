@@ -1,4 +1,4 @@
-' J3: lista de solicitudes de alta (ArrayList de ForAll.MAT_SOL_ALTAS).
+' lista de solicitudes de alta (ArrayList de ForAll.MAT_SOL_ALTAS).
 Public Class ListaSolicitudAltasPruebas
     Private ReadOnly f As New ForAll()
 

@@ -1,4 +1,4 @@
-' J14: armar las listas del alumno desde la base (Regresa_lMaterias* y sus consultas) y el paso de revalidaciones.
+' armar las listas del alumno desde la base (Regresa_lMaterias* y sus consultas) y el paso de revalidaciones.
 Public Class ListasAlumnoPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba
@@ -24,7 +24,7 @@ Public Class ListasAlumnoPruebas
             " values ({0}, 'ECO', 2006, 2022, '2024-2025', 'S1', {1}, {2}, '{5}', 'P1', {3}, 1, {4}, 1)", clave, materia, revNormal, CInt(modalidad), CInt(edo), grupo))
     End Sub
 
-    ' Kardex y tabla de materias del plan (clave_materia, nivel) del alumno, como los carga el programa (J13).
+    ' Kardex y tabla de materias del plan (clave_materia, nivel) del alumno, como los carga el programa.
     Private Function Cargar(clave As Integer, ByRef kardex As DataSet) As DataTable
         Dim datos As DataSet = Nothing
         f.Carga_Datasets_Varios(clave.ToString(), "ECO", "2006", kardex, datos, 2022S, bd.Conexion())

@@ -1,4 +1,4 @@
-' J23–J26: número de oportunidad, inglés, servicio social, equivalencias e impartición anual contra el sustituto de SQL Server.
+' número de oportunidad, inglés, servicio social, equivalencias e impartición anual contra el sustituto de SQL Server.
 Public Class OportunidadInglesServicioPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

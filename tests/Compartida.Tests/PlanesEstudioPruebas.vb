@@ -1,4 +1,4 @@
-' J9: una materia contra los planes de estudio de la carrera (PlanesEstudios, cortes de niveles y bibliotecas hermanas).
+' una materia contra los planes de estudio de la carrera (PlanesEstudios, cortes de niveles y bibliotecas hermanas).
 Public Class PlanesEstudioPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

@@ -1,4 +1,4 @@
-' J20: pre-inscribir, revalidar temporalmente y borrar una pre-inscripción contra el sustituto de SQL Server.
+' pre-inscribir, revalidar temporalmente y borrar una pre-inscripción contra el sustituto de SQL Server.
 Public Class PreinscripcionPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba

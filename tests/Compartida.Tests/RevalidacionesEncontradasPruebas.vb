@@ -8,7 +8,7 @@ Imports EI = Compartida.ForAll.EDO_INSCRIPCION
 Imports TMat = Compartida.ForAll.TIPOMATERIAS
 
 ''' <summary>
-''' J4: la lista de revalidaciones encontradas (ArrayList de ForAll.MAT_REV_USADAA) y el catálogo
+''' la lista de revalidaciones encontradas (ArrayList de ForAll.MAT_REV_USADAA) y el catálogo
 ''' de revalidaciones (ArrayList de ForAll.MAT_REVALIDADAA).
 ''' </summary>
 Public Class RevalidacionesEncontradasPruebas

@@ -1,4 +1,4 @@
-' J16: solicitudes de autorización de los alumnos (SolicitudesAutorizacion).
+' solicitudes de autorización de los alumnos (SolicitudesAutorizacion).
 Public Class SolicitudesAutorizacionPruebas
     Implements IClassFixture(Of BaseDatosPrueba)
     Private ReadOnly bd As BaseDatosPrueba
