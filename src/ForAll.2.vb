@@ -287,7 +287,6 @@ Partial Public Class ForAll
         sqlAdaptador.SelectCommand.Parameters("@tipoElectiva").Value = tipoElectiva
 
         Try
-            Dim baceptada As Boolean = False
             sqlconection.Open()
             sqlAdaptador.Fill(ds)
             If Not ds Is Nothing AndAlso ds.Tables.Count > 0 Then
@@ -518,7 +517,7 @@ Partial Public Class ForAll
         Return ""
 
     End Function
-#Region "Busqueda de PreIncritas por BD"
+#Region "Busqueda de PreInscritas por BD"
     ''' <summary>
     ''' Fill into a DataTable keeps only the first result set; column 0 is returned and column 1
     ''' goes to idModalidadElectica.

@@ -57,7 +57,6 @@ Partial Public Class ForAll
                                                              id_logaplicacion As ForAll.LOGAPLICACION, id_logtramite As ForAll.LOGTRAMITE, id_logproceso As ForAll.LOGPROCESO, idTipoProceso As ForAll.PROCESO_CALENDARIO, eliminar_todo As Boolean, ByRef [error] As String) As Boolean
 
 
-        Dim ds As New DataSet
         Dim sp As String
         Dim msgError, mensajeNoTiene As String
         sp = "AlumnosPre_Inscripciones_Elimina5"
@@ -191,7 +190,7 @@ Partial Public Class ForAll
 
         Dim i, j, k As Int16
         If Not list_matinscritas Is Nothing AndAlso list_matinscritas.Count > 0 Then
-            Dim obj_mat_insc As New MAT_INSCRITAA
+            Dim obj_mat_insc As MAT_INSCRITAA
             For i = 0 To list_matinscritas.Count - 1
                 obj_mat_insc = DirectCast((list_matinscritas(i)), MAT_INSCRITAA)
                 'Actualiza Materia Inscrita encontrada
@@ -211,7 +210,7 @@ Partial Public Class ForAll
         End If
 
         If Not list_mat_preinscritas Is Nothing AndAlso list_mat_preinscritas.Count > 0 Then
-            Dim obj_mat_preinscrita As New MAT_PRE_INSCRITAA
+            Dim obj_mat_preinscrita As MAT_PRE_INSCRITAA
             For j = 0 To list_mat_preinscritas.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritas(j)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
@@ -228,7 +227,7 @@ Partial Public Class ForAll
 
         ''****************09/abr/08      linea agregada nivel usuario
         If Not list_mat_preinscritas_inicial Is Nothing AndAlso list_mat_preinscritas_inicial.Count > 0 Then
-            Dim obj_mat_preinscrita As New MAT_PRE_INSCRITAA
+            Dim obj_mat_preinscrita As MAT_PRE_INSCRITAA
             For j = 0 To list_mat_preinscritas_inicial.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritas_inicial(j)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
@@ -244,7 +243,7 @@ Partial Public Class ForAll
         '**************************************************************************
 
         If Not list_mat_preinscritasxsesion Is Nothing AndAlso list_mat_preinscritasxsesion.Count > 0 Then
-            Dim obj_mat_preinscrita As New MAT_PRE_INSCRITAA
+            Dim obj_mat_preinscrita As MAT_PRE_INSCRITAA
             For k = 0 To list_mat_preinscritasxsesion.Count - 1
                 obj_mat_preinscrita = DirectCast((list_mat_preinscritasxsesion(k)), MAT_PRE_INSCRITAA)
                 'Actualiza Materia Preinscrita encontrada
@@ -297,11 +296,11 @@ Partial Public Class ForAll
                 ' AP1 needs opportunity 1 and exam type 1, 2, 3, 12 or 13. AP2 needs opportunity 2
                 ' and type 1, 2 or 3. Any other passed row is AP3; for example, opportunity 2 with
                 ' type 12 gives AP3.
-                If CShort(ds_kardex.Tables(0).Rows(int_i)("numero_oportunidad")) = 1 AndAlso (CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 1 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 2 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 3 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 12 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 13) Then
+                If CShort(ds_kardex.Tables(0).Rows(int_i)("numero_oportunidad")) = 1 AndAlso (CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.ORDINARIO OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.EXTRA OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.TITULO OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.ACREDITACION OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.DOC_OFICIAL) Then
                     ciclo = ds_kardex.Tables(0).Rows(int_i)("clave_ciclo_escolar")
                     periodo = ds_kardex.Tables(0).Rows(int_i)("periodo")
                     Return EDOMATERIAS.AP1
-                ElseIf CShort(ds_kardex.Tables(0).Rows(int_i)("numero_oportunidad")) = 2 AndAlso (CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 1 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 2 OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = 3) Then
+                ElseIf CShort(ds_kardex.Tables(0).Rows(int_i)("numero_oportunidad")) = 2 AndAlso (CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.ORDINARIO OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.EXTRA OrElse CShort(ds_kardex.Tables(0).Rows(int_i)("clave_tipo_examen")) = TIPOEXAMEN.TITULO) Then
                     ciclo = ds_kardex.Tables(0).Rows(int_i)("clave_ciclo_escolar")
                     periodo = ds_kardex.Tables(0).Rows(int_i)("periodo")
                     Return EDOMATERIAS.AP2
@@ -428,19 +427,19 @@ Partial Public Class ForAll
     ''' match wins. Tests against 0 and tests against NOC are separate conditions.
     ''' </summary>
     Private Function Esta_Materia_Reprobada_Con_Ordinario(ByVal res_tit As EDOMATERIAS, ByVal res_ext As EDOMATERIAS, ByVal res_ord As EDOMATERIAS, ByVal res_reg As EDOMATERIAS) As EDOMATERIAS
-        If CType(res_tit, EDOMATERIAS) = 0 AndAlso CType(res_ext, EDOMATERIAS) = 0 AndAlso CType(res_ord, EDOMATERIAS) = 0 AndAlso res_reg = EDOMATERIAS.NOC Then
+        If res_tit = 0 AndAlso res_ext = 0 AndAlso res_ord = 0 AndAlso res_reg = EDOMATERIAS.NOC Then
             Return EDOMATERIAS.NOC
-        ElseIf CType(res_tit, EDOMATERIAS) = 0 AndAlso CType(res_ext, EDOMATERIAS) = 0 AndAlso CType(res_ord, EDOMATERIAS) <> 0 AndAlso (CType(res_reg, EDOMATERIAS) <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
+        ElseIf res_tit = 0 AndAlso res_ext = 0 AndAlso res_ord <> 0 AndAlso (res_reg <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
             Return res_ord
-        ElseIf CType(res_tit, EDOMATERIAS) = 0 AndAlso CType(res_ext, EDOMATERIAS) <> 0 AndAlso CType(res_ord, EDOMATERIAS) <> 0 AndAlso (CType(res_reg, EDOMATERIAS) <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
+        ElseIf res_tit = 0 AndAlso res_ext <> 0 AndAlso res_ord <> 0 AndAlso (res_reg <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
             Return res_ext
-        ElseIf CType(res_tit, EDOMATERIAS) <> 0 AndAlso CType(res_ext, EDOMATERIAS) <> 0 AndAlso CType(res_ord, EDOMATERIAS) <> 0 AndAlso (CType(res_reg, EDOMATERIAS) <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
+        ElseIf res_tit <> 0 AndAlso res_ext <> 0 AndAlso res_ord <> 0 AndAlso (res_reg <> 0 OrElse res_reg = EDOMATERIAS.NOC) Then
             Return res_tit
-        ElseIf CType(res_tit, EDOMATERIAS) <> 0 AndAlso (CType(res_ext, EDOMATERIAS) <> 0 OrElse CType(res_ext, EDOMATERIAS) = 0) AndAlso CType(res_ord, EDOMATERIAS) <> 0 AndAlso res_reg = EDOMATERIAS.NOC Then
+        ElseIf res_tit <> 0 AndAlso (res_ext <> 0 OrElse res_ext = 0) AndAlso res_ord <> 0 AndAlso res_reg = EDOMATERIAS.NOC Then
             Return res_tit
-        ElseIf CType(res_reg, EDOMATERIAS) <> 0 Then
+        ElseIf res_reg <> 0 Then
             Return res_reg
-        ElseIf (res_tit = EDOMATERIAS.REP OrElse res_tit = EDOMATERIAS.REV_CUR) AndAlso CType(res_ord, EDOMATERIAS) = 0 AndAlso res_ext = EDOMATERIAS.NOC Then
+        ElseIf (res_tit = EDOMATERIAS.REP OrElse res_tit = EDOMATERIAS.REV_CUR) AndAlso res_ord = 0 AndAlso res_ext = EDOMATERIAS.NOC Then
             Return res_tit
         Else
             Return EDOMATERIAS.NOC
@@ -462,13 +461,13 @@ Partial Public Class ForAll
     ''' returns False, including a non-numeric key or a connection that is already open on entry.
     ''' </summary>
     Public Function Es_Materia_Taller_TE(ByVal clave_materia As String, ByVal SqlConnection As SqlConnection) As Boolean
-        Dim sp As String
+        Dim consulta As String
         Dim dt As New DataTable
         Dim sqlda As SqlDataAdapter
-        sp = " select clave_materia  FROM materias  WHERE (clave_area = 0 or clave_departamento = 0) and clave_materia = @clave_materia"
+        consulta = " select clave_materia  FROM materias  WHERE (clave_area = 0 or clave_departamento = 0) and clave_materia = @clave_materia"
 
 
-        sqlda = New SqlDataAdapter(sp, SqlConnection)
+        sqlda = New SqlDataAdapter(consulta, SqlConnection)
         With sqlda.SelectCommand
             .CommandType = CommandType.Text
             .Parameters.Add("@clave_materia", SqlDbType.Int).Value = clave_materia

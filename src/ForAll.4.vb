@@ -20,7 +20,7 @@ Partial Public Class ForAll
     ''' are found it also adds or updates an entry in lInscripcionxConsejoLocal.
     ''' </summary>
     Public Function Existen_Materias_Pendiendtes_Ultimo_Nivel_TE(ByVal clave_unica As String, ByVal sqlconexion As SqlClient.SqlConnection, ByVal clave_materia As String, ByVal plan As String, ByVal carrera As String, ByVal generacion As Int16, ByRef lInscripcionxConsejoLocal As ArrayList, ByVal claveMateriaRev As String) As String
-        Dim Obj As SqlClient.SqlDataAdapter
+        Dim sqlAdaptador As SqlClient.SqlDataAdapter
         Dim dt As New DataTable
         Dim nombremateria As String = ""
         Dim sql As String = " select distinct m.nombre, k.clave_materia  " & _
@@ -34,23 +34,23 @@ Partial Public Class ForAll
                                 " and k.cve_carrera = @carrera and generacion = @generacion" & _
                                 ") " & _
                                 " and k.clave_materia <> @clave_materia"
-        Obj = New SqlClient.SqlDataAdapter(sql, sqlconexion)
-        Obj.SelectCommand.CommandType = CommandType.Text
-        Obj.SelectCommand.Parameters.AddWithValue("@clave_unica", clave_unica)
-        Obj.SelectCommand.Parameters.AddWithValue("@plan", plan)
-        Obj.SelectCommand.Parameters.AddWithValue("@carrera", carrera)
-        Obj.SelectCommand.Parameters.AddWithValue("@generacion", generacion)
-        Obj.SelectCommand.Parameters.AddWithValue("@clave_materia", clave_materia)
-        Dim liprefuerzo As INSCRIPCIONXCONSEJO
+        sqlAdaptador = New SqlClient.SqlDataAdapter(sql, sqlconexion)
+        sqlAdaptador.SelectCommand.CommandType = CommandType.Text
+        sqlAdaptador.SelectCommand.Parameters.AddWithValue("@clave_unica", clave_unica)
+        sqlAdaptador.SelectCommand.Parameters.AddWithValue("@plan", plan)
+        sqlAdaptador.SelectCommand.Parameters.AddWithValue("@carrera", carrera)
+        sqlAdaptador.SelectCommand.Parameters.AddWithValue("@generacion", generacion)
+        sqlAdaptador.SelectCommand.Parameters.AddWithValue("@clave_materia", clave_materia)
+        Dim inscripcionCondicional As INSCRIPCIONXCONSEJO
         Try
             sqlconexion.Open()
-            Obj.Fill(dt)
+            sqlAdaptador.Fill(dt)
             If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                 ' The Return at the end of this branch skips the state check below, so this Close
                 ' is what leaves the connection closed when pending subjects are found.
                 sqlconexion.Close()
-                If Not Obj Is Nothing Then
-                    Obj.Dispose() : Obj = Nothing
+                If Not sqlAdaptador Is Nothing Then
+                    sqlAdaptador.Dispose() : sqlAdaptador = Nothing
                 End If
                 nombremateria = ""
                 If dt.Rows.Count > 0 Then
@@ -65,17 +65,17 @@ Partial Public Class ForAll
                         ' it with "" and every row's key, the first included, is added through
                         ' InsertalMateriasCondicionales.
                         If dt.Rows.Count = 1 Then
-                            liprefuerzo = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, CType(dt.Rows.Item(i).Item("clave_materia"), String), claveMateriaRev)
+                            inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, CType(dt.Rows.Item(i).Item("clave_materia"), String), claveMateriaRev)
                         Else
                             If i = 0 Then
-                                liprefuerzo = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, "", claveMateriaRev)
-                                liprefuerzo.InsertalMateriasCondicionales(CType(dt.Rows.Item(i).Item("clave_materia"), String))
+                                inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, 0, TIPOSCONDICION.FALTAN_MAT_PENDIENTES, "", claveMateriaRev)
+                                inscripcionCondicional.InsertalMateriasCondicionales(CType(dt.Rows.Item(i).Item("clave_materia"), String))
                             Else
-                                liprefuerzo.InsertalMateriasCondicionales(CType(dt.Rows.Item(i).Item("clave_materia"), String))
+                                inscripcionCondicional.InsertalMateriasCondicionales(CType(dt.Rows.Item(i).Item("clave_materia"), String))
                             End If
                         End If
                     Next
-                    liprefuerzo.Inserta_Actualiza_lInscripcionxConsejo(lInscripcionxConsejoLocal, liprefuerzo.Regresa_lMateriasCondicionales)
+                    inscripcionCondicional.Inserta_Actualiza_lInscripcionxConsejo(lInscripcionxConsejoLocal, inscripcionCondicional.Regresa_lMateriasCondicionales)
                 End If
 
                 ' Only the wording changes between one pending subject and several, picking
@@ -218,7 +218,6 @@ Partial Public Class ForAll
     ''' MAT_PRE_INSCRITAA, or the cast fails.
     ''' </summary>
     Function Valida_Permitir_Borrar_Materia(ByVal lista_materias As ArrayList, ByVal nivel_preinscrita As Int16, ByVal nivel_adelantada As Int16, ByVal nivel_a_llevar As Int16, ByVal DT_Ingles As DataTable, ByVal esInscripcion As Boolean) As String
-        Dim regresar_msg As String = ""
         If Not lista_materias Is Nothing AndAlso lista_materias.Count > 0 Then
             If nivel_preinscrita = nivel_a_llevar Then
                 Dim Nivel As Int16
@@ -255,7 +254,6 @@ Partial Public Class ForAll
                                                       ByRef lplanes As ArrayList, ByRef seAbriraPlanEstudios As Boolean, ByVal nivel_preinscrita As Int16, ByVal cadena As String, ByVal opcionPreinscripcion As OPCION_PREINSCRIPCION) As VALIDA_NIVEL_PLAN_ESTUDIO
 
         Dim estruct As Calcular_NivelPlanEstudios.calcular.Struct_Planes
-        Dim resp_nivel_plan_estudios As VALIDA_NIVEL_PLAN_ESTUDIO
         Dim objeto As New Calcular_NivelPlanEstudios.calcular
         Dim ajustarnivel As New Ajustar_Nivel.CAjustarNivel
 
@@ -274,9 +272,7 @@ Partial Public Class ForAll
         ' The pre-registered level is shifted between the student's periodo_lectivo and the plan's
         ' own before being compared with the plan's level range.
         Dim nvl_pre_inscrita As Short = ajustarnivel.AjustaNivelxPeriodoLectivo(nivel_preinscrita, periodo_lectivo, estruct.periodoLectivo)
-        resp_nivel_plan_estudios = Validar_Rango_Niveles_PlanEstudios(mostrarMensaje, mensaje, nvl_pre_inscrita, estruct.rango_niveles, estruct.ultimo_plan, clave_materia, DTIngles, grado, opcionPreinscripcion)
-
-        Return resp_nivel_plan_estudios
+        Return Validar_Rango_Niveles_PlanEstudios(mostrarMensaje, mensaje, nvl_pre_inscrita, estruct.rango_niveles, estruct.ultimo_plan, clave_materia, DTIngles, grado, opcionPreinscripcion)
 
     End Function
 
@@ -342,8 +338,6 @@ Partial Public Class ForAll
     ''' gives False.
     ''' </summary>
     Function Busca_Materia_Revalidada_encontrada(ByVal clave_materia As String, ByVal list_mat_revalidadas_encontrada As ArrayList) As Boolean
-        Dim encontrado_mat_revalidada As Boolean = False
-        Dim revalido_materia As Boolean = False
         Dim mat_rev_usadas As MAT_REV_USADAA
 
         If Not list_mat_revalidadas_encontrada Is Nothing AndAlso list_mat_revalidadas_encontrada.Count > 0 Then

@@ -73,14 +73,14 @@ Partial Public Class ForAll
 
                 obj_mat_inscrita = New MAT_INSCRITAA(obj_mat_preinscrita.ClaveMateriaPlan, obj_mat_preinscrita.NumOportunidad, clave_materia, obj_mat_preinscrita.ModalidadPreinscripcion, obj_mat_preinscrita.Nivel, obj_mat_preinscrita.TipoMateria, Regresa_Edo_Inscripcion_vs_Edo_Proceso(obj_tipo_proceso), clave_paquete, clave_grupo, obj_mat_preinscrita.TipoMateriaRevalidacionNormal)
 
-                lista_inscritas.Add(CType(obj_mat_inscrita, MAT_INSCRITAA))
+                lista_inscritas.Add(obj_mat_inscrita)
 
                 Return True
             Else
                 ' lista_inscritas is ByRef, so the caller receives this newly created list.
                 lista_inscritas = New ArrayList
                 Dim obj_mat_inscritaN As MAT_INSCRITAA = New MAT_INSCRITAA(obj_mat_preinscrita.ClaveMateriaPlan, obj_mat_preinscrita.NumOportunidad, clave_materia, obj_mat_preinscrita.ModalidadPreinscripcion, obj_mat_preinscrita.Nivel, obj_mat_preinscrita.TipoMateria, Regresa_Edo_Inscripcion_vs_Edo_Proceso(obj_tipo_proceso), clave_paquete, clave_grupo, obj_mat_preinscrita.TipoMateriaRevalidacionNormal)
-                lista_inscritas.Add(CType(obj_mat_inscritaN, MAT_INSCRITAA))
+                lista_inscritas.Add(obj_mat_inscritaN)
                 Return True
             End If
         Catch ex As Exception
@@ -91,14 +91,14 @@ Partial Public Class ForAll
     End Function
 
     ''' <summary> Elimina una materia de una lista de materia inscritas </summary>
-    ''' <param name="clave">Clave de la materiaq ue se va a eliminar</param>
+    ''' <param name="clave">Clave de la materia que se va a eliminar</param>
     ''' <param name="lista_inscritas">Lista de las materias inscritas de un alumno</param>
     ''' <param name="lmaterias_revalidadas_encontradas">Lista de materias revalidadas de la materia que se están eliminando</param>
-    ''' <returns>Regresa la lista de materias inscritas (quitando la materia que se está eliminado)</returns>
+    ''' <returns>Regresa la lista de materias inscritas (quitando la materia que se está eliminando)</returns>
     Public Function Elimina_materias_lMaterias_Inscritas(ByVal clave As String, ByVal lista_inscritas As ArrayList, ByVal lmaterias_revalidadas_encontradas As ArrayList) As ArrayList
         Try
             If Not lista_inscritas Is Nothing Then
-                Dim obj_aux_mat_inscrita As MAT_INSCRITAA = New MAT_INSCRITAA
+                Dim obj_aux_mat_inscrita As MAT_INSCRITAA
                 ' Only the first match is removed. The immediate Return is what keeps RemoveAt
                 ' from shifting items under the running loop index.
                 For i_cont As Integer = 0 To lista_inscritas.Count - 1
@@ -150,7 +150,7 @@ Partial Public Class ForAll
 #Region "Solicitud de altas"
     Public Function Existe_Materia_Lista_Solicitadas(ByVal list_mat_solicita_alta As ArrayList, ByVal clave_materia As String) As Boolean
         If Not list_mat_solicita_alta Is Nothing AndAlso list_mat_solicita_alta.Count > 0 Then
-            Dim obj_aux_sol_alta As MAT_SOL_ALTAS = New MAT_SOL_ALTAS
+            Dim obj_aux_sol_alta As MAT_SOL_ALTAS
             Dim i_cont As Short
             ' The Short counter caps the list at 32768 entries; CType raises OverflowException
             ' beyond that.
@@ -169,7 +169,7 @@ Partial Public Class ForAll
     ''' </summary>
     Public Function MarcarUsada_Lista_Mat_Solicita_Altas(ByVal list_mat_solicita_alta As ArrayList, ByVal clave_materia As String, ByVal usada As Boolean) As ArrayList
         If Not list_mat_solicita_alta Is Nothing AndAlso list_mat_solicita_alta.Count > 0 Then
-            Dim obj_aux_sol_alta As MAT_SOL_ALTAS = New MAT_SOL_ALTAS
+            Dim obj_aux_sol_alta As MAT_SOL_ALTAS
             Dim obj_mat_sol_alta As MAT_SOL_ALTAS
             Dim i_cont As Short
             For i_cont = 0 To CType(list_mat_solicita_alta.Count - 1, Short)
@@ -196,14 +196,14 @@ Partial Public Class ForAll
             Dim obj_aux_mat_inscrita As MAT_INSCRITAA
             Dim obj_mat_inscrita As MAT_INSCRITAA
             Dim encontrado As Boolean = False
-            Dim tipoEncontradaIncioSesion As EDOMATERIAS = EDOMATERIAS.CUR
+            Dim tipoEncontradaInicioSesion As EDOMATERIAS = EDOMATERIAS.CUR
             For i_cont As Short = 0 To CType(lMatInscritas.Count - 1, Short)
                 obj_aux_mat_inscrita = CType(lMatInscritas(i_cont), MAT_INSCRITAA)
                 If obj_aux_mat_inscrita.RegresaMateriaPlanEstudio = claveMateria Then
                     encontrado = True
                 ElseIf Me.Existe_Materia_lmaterias_revalidadas2(claveMateria, lMateriasRevalidadadasEncontradas, EDOMATERIAS.CUR, EDOMATERIAS.REV_CUR, obj_aux_mat_inscrita) Then
                     encontrado = True
-                    tipoEncontradaIncioSesion = EDOMATERIAS.REV_CUR
+                    tipoEncontradaInicioSesion = EDOMATERIAS.REV_CUR
                 End If
                 If encontrado Then
                     encontrado = False
@@ -213,7 +213,7 @@ Partial Public Class ForAll
                     ' An empty claveMateriaRevalidada skips registering the revalidated pair and
                     ' only changes the enrolment state.
                     If claveMateriaRevalidada <> "" Then
-                        lMateriasRevalidadadasEncontradas = Inserta_Materia_lmaterias_revalidadas(lMateriasRevalidadadasEncontradas, claveMateria, claveMateriaRevalidada, tipoEncontradaIncioSesion, CType(obj_mat_inscrita.Regresa_ClaveTipoMateria, TIPOS_MATERIAS), False)
+                        lMateriasRevalidadadasEncontradas = Inserta_Materia_lmaterias_revalidadas(lMateriasRevalidadadasEncontradas, claveMateria, claveMateriaRevalidada, tipoEncontradaInicioSesion, CType(obj_mat_inscrita.Regresa_ClaveTipoMateria, TIPOS_MATERIAS), False)
                     End If
                     lMatInscritas.Insert(i_cont, obj_mat_inscrita)
                     Exit For
@@ -268,7 +268,7 @@ Partial Public Class ForAll
         If Not lmaterias_revalidadas Is Nothing AndAlso lmaterias_revalidadas.Count > 0 Then
             Dim aux_materia_rev As MAT_REV_USADAA
             For Each obj_materia_rev As MAT_REV_USADAA In lmaterias_revalidadas
-                aux_materia_rev = CType(obj_materia_rev, MAT_REV_USADAA)
+                aux_materia_rev = obj_materia_rev
                 If aux_materia_rev.Clave = clave_materia AndAlso (Not inscrita.HasValue OrElse aux_materia_rev.CLaveRevalidada = inscrita.Value.RegresaMateriaPlanEstudio) Then
                     If aux_materia_rev.Estado = edo_materia OrElse aux_materia_rev.Estado = edo_materia2 Then
                         existe = True
@@ -282,13 +282,12 @@ Partial Public Class ForAll
 
     Public Function Existe_Materia_lmaterias_revalidadas(ByVal clave_materia As String, ByVal lmaterias_revalidadas_encontradas As ArrayList, ByVal tipo_uso As EDOBUSCAPRE) As Boolean
         Dim existe As Boolean = False
-        Dim edoActual As EDOMATERIAS = EDOMATERIAS.NOC
         Dim aux_materia_rev As MAT_REV_USADAA
         Select Case tipo_uso
             Case EDOBUSCAPRE.PREINSCRITA
                 If Not lmaterias_revalidadas_encontradas Is Nothing AndAlso lmaterias_revalidadas_encontradas.Count > 0 Then
                     For Each obj_materia_rev As MAT_REV_USADAA In lmaterias_revalidadas_encontradas
-                        aux_materia_rev = CType(obj_materia_rev, MAT_REV_USADAA)
+                        aux_materia_rev = obj_materia_rev
                         If aux_materia_rev.CLaveRevalidada = clave_materia AndAlso aux_materia_rev.Estado = EDOMATERIAS.PRE Then
                             existe = True
                             Exit For
@@ -325,9 +324,9 @@ Partial Public Class ForAll
             Dim aux_materia_rev_fin As MAT_REV_PRE
 
             For Each obj_materia_rev_ini As MAT_REV_PRE In lmaterias_revalidadas_ini
-                aux_materia_rev_ini = CType(obj_materia_rev_ini, MAT_REV_PRE)
+                aux_materia_rev_ini = obj_materia_rev_ini
                 For Each obj_materia_rev_fin As MAT_REV_PRE In lmaterias_revalidadas_fin
-                    aux_materia_rev_fin = CType(obj_materia_rev_fin, MAT_REV_PRE)
+                    aux_materia_rev_fin = obj_materia_rev_fin
                     If aux_materia_rev_ini.Regresa_ClaveRevalidada = aux_materia_rev_fin.Regresa_ClaveRevalidada Then
                         contador += 1
                     End If
@@ -349,8 +348,8 @@ Partial Public Class ForAll
     Public Function Actualiza_edo_lmaterias_revalidadas(ByVal lmaterias_revalidadas_encontradas As ArrayList, ByVal clave_buscar As String, ByVal edo As EDOMATERIAS) As ArrayList
         Dim i_cont As Short = 0
         If Not lmaterias_revalidadas_encontradas Is Nothing AndAlso lmaterias_revalidadas_encontradas.Count > 0 Then
-            Dim obj_mat_rev_aux As MAT_REV_USADAA = New MAT_REV_USADAA
-            Dim obj_mat_rev As MAT_REV_USADAA = New MAT_REV_USADAA
+            Dim obj_mat_rev_aux As MAT_REV_USADAA
+            Dim obj_mat_rev As MAT_REV_USADAA
             For i_cont = 0 To CType(lmaterias_revalidadas_encontradas.Count - 1, Short)
                 obj_mat_rev_aux = CType(lmaterias_revalidadas_encontradas.Item(i_cont), MAT_REV_USADAA)
                 If obj_mat_rev_aux.Clave = clave_buscar OrElse obj_mat_rev_aux.CLaveRevalidada = clave_buscar Then
@@ -366,8 +365,7 @@ Partial Public Class ForAll
     Public Function Inserta_Materia_lmaterias_revalidadas(ByVal LMateriasRevalidadasEncontradas As ArrayList, ByVal clave As String, ByVal claveRevalidada As String, ByVal estado As EDOMATERIAS, ByVal tipoMateria As TIPOS_MATERIAS, ByVal incluyente As Boolean) As ArrayList
         Dim encontrada As Boolean = False
         If Not LMateriasRevalidadasEncontradas Is Nothing AndAlso LMateriasRevalidadasEncontradas.Count > 0 Then
-            Dim obj_mat_rev_aux As MAT_REV_USADAA = New MAT_REV_USADAA
-            Dim obj_mat_rev As MAT_REV_USADAA = New MAT_REV_USADAA
+            Dim obj_mat_rev_aux As MAT_REV_USADAA
 
             For i_cont As Short = 0 To CType(LMateriasRevalidadasEncontradas.Count - 1, Short)
                 obj_mat_rev_aux = CType(LMateriasRevalidadasEncontradas.Item(i_cont), MAT_REV_USADAA)
@@ -451,13 +449,13 @@ Partial Public Class ForAll
                     Next
                 End If
             End If
-            'Se limita a que pueda preincribir mínimo todas las materias del nivel que le toca llevar
+            'Se limita a que pueda preinscribir mínimo todas las materias del nivel que le toca llevar
             If contadorNivel + contadorKardex < total_materiasxnivel Then
                 obj_casos_2013 = CASOS_2013.REQUISITO_TODAS_NIVEL
                 Return "Es requisito preinscribir el total de las materias del nivel que debe llevar, para poder adelantar materias."
             End If
         Else
-            'Se limita a que pueda preincribir mínimo todas las materias del nivel que le toca llevar
+            'Se limita a que pueda preinscribir mínimo todas las materias del nivel que le toca llevar
             obj_casos_2013 = CASOS_2013.REQUISITO_TODAS_NIVEL
             ' With no pre-enrolled subjects the request is always refused, even when the kardex
             ' alone already covers the level.
