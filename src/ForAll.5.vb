@@ -155,7 +155,7 @@ Partial Public Class ForAll
                                 ' several rows, the object is built empty from the first row and
                                 ' every row's pending subject, the first included, is added to it.
                                 If totalRows = 1 Then
-                                    inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), DS_Materias_Autorizadas.Tables(3).Rows(i).Item("clave_materia_pendiente"), 0) 'En el caso de la CEA se cambio el llenado automatico 147bis por 147BIS en todo el sistema una opcion subirlo las claves de estas matreias a mayusculas en Columbus son solo CEA y no se estan dando de alta sus condiciones en otros semestre.
+                                    inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), DS_Materias_Autorizadas.Tables(3).Rows(i).Item("clave_materia_pendiente"), 0) 'En el caso de la CEA se cambio el llenado automatico 147bis por 147BIS en todo el sistema una opcion subirlo las claves de estas materias a mayusculas en Columbus son solo CEA y no se estan dando de alta sus condiciones en otros semestre.
                                 Else
                                     If i_ = 0 Then
                                         inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), "", 0)
@@ -242,15 +242,15 @@ Partial Public Class ForAll
     End Function
 
     ''' <summary>
-    ''' El mtodo verifica que el Dataset contenga datos, a su vez si hay informacin, buscar si dentro del primer objeto DataTable se encuentra la 'clave_materia'
+    ''' El método verifica que el Dataset contenga datos, a su vez si hay información, buscar si dentro del primer objeto DataTable se encuentra la 'clave_materia'
     ''' </summary>
-    ''' <param name="DS_Materias_Autorizadas">Objeto DataSet que contiene los objetos DataTable donde verificara si existe la clave de la materia en el Primer DataTable</param>
+    ''' <param name="DT_Materias_Autorizadas">Objeto DataSet que contiene los objetos DataTable donde verificara si existe la clave de la materia en el Primer DataTable</param>
     ''' <param name="clave_materia">A buscar si se encuentra en el DataTable</param>
     ''' <returns>'Verdadero' Si la materia existe en el DataTable / 'Falso' Si la materia no se encuentra dentro del DataTable</returns>
-    Private Function Existe_Materia_Caso_3ra_Vez_y_Revalidacion(ByVal DS_Materias_Autorizadas As DataTable, ByVal clave_materia As String) As Boolean
-        If DS_Materias_Autorizadas.Rows.Count > 0 Then
-            For i As Short = 0 To DS_Materias_Autorizadas.Rows.Count - 1
-                If DS_Materias_Autorizadas.Rows(i).Item("clave_materia_inscribir") = clave_materia Then
+    Private Function Existe_Materia_Caso_3ra_Vez_y_Revalidacion(ByVal DT_Materias_Autorizadas As DataTable, ByVal clave_materia As String) As Boolean
+        If DT_Materias_Autorizadas.Rows.Count > 0 Then
+            For i As Short = 0 To DT_Materias_Autorizadas.Rows.Count - 1
+                If DT_Materias_Autorizadas.Rows(i).Item("clave_materia_inscribir") = clave_materia Then
                     Return True
                 End If
             Next
@@ -329,13 +329,13 @@ Partial Public Class ForAll
         End If
 
         'obteniendo si el plan mas alto tiene nivel. 1 sin nivel 2 con nivel
-        Dim facade As NIVELES = Regresa_Nivel_Final(str_facultad, str_clave_grado, DT_PLANES_3)
+        Dim nivel_final As NIVELES = Regresa_Nivel_Final(str_facultad, str_clave_grado, DT_PLANES_3)
 
         If ultimo_plan = plan_estudios_alumno Then
             bandera_ultimo_plan = True
             Return ultimo_plan
         Else
-            If nivel_materias_ultimo_plan > facade Then 'el nivel maximo en ese plan es mayor que el ultimo nivel registrado
+            If nivel_materias_ultimo_plan > nivel_final Then 'el nivel maximo en ese plan es mayor que el ultimo nivel registrado
                 Return ultimo_plan
             Else
                 For m As Short = 0 To DT_PlanesEstudiosCarreras.Rows.Count - 1
@@ -398,8 +398,7 @@ Partial Public Class ForAll
                 ' Takes the number after the first "-" in orden_niveles of row 0. For example,
                 ' "1-10" gives 10, or 11 in this faculty for grade "L". A value with no "-" is
                 ' parsed whole, so "8" gives 8. An empty table or non-numeric text throws.
-                Dim conteo As Integer = CInt(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).Substring(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).IndexOf("-") + 1)) + 1
-                Return conteo
+                Return CInt(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).Substring(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).IndexOf("-") + 1)) + 1
             Else
                 Return CInt(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).Substring(CStr(DT_Plan_estudios.Rows(0).Item("orden_niveles")).IndexOf("-") + 1))
             End If

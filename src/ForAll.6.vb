@@ -212,7 +212,7 @@ Partial Public Class ForAll
         sqlcomm_autorizaciones.SelectCommand.Parameters("@generacion").Value = generacion
         Try
             '21 de febrero se agrego un parametro de entrada(@ciclo char(9), @periodo char(2), @carrera CHAR(3), @plan INT, @clave INT, @generacion_o_bloque INT)
-            Dim en_tiempoctualizado As Boolean = True
+            Dim en_tiempo_actualizado As Boolean = True
             sqlconection.Open()
             sqlcomm_autorizaciones.Fill(ds_autorizadas)
             sqlconection.Close()
@@ -236,11 +236,11 @@ Partial Public Class ForAll
     End Function
 
     Public Function Existe_Autorizacion(ByVal cicloEscolar As Calcular_Ciclo_Periodo.CicloEscolar, ByVal str_carrera As String, ByVal plan As Short, ByVal generacion As Short, ByVal str_clave As String, ByVal clave_materia As String, ByRef [error] As String, ByVal SqlConnection As SqlClient.SqlConnection, ByRef lInscripcionXConsejoLocal As ArrayList, ByVal list_materias As ArrayList, ByRef rpeAutorizo As String) As Boolean
-        Dim idx As ForAll.TIPO_MODALIDAD_PRE = Existe_Autorizacion_Revalidacion(SqlConnection, cicloEscolar, str_carrera, plan, generacion, str_clave, clave_materia, ForAll.TIPO_MODALIDAD_PRE.NO_ESPECIFICADO, [error], lInscripcionXConsejoLocal, list_materias, rpeAutorizo)
+        Dim tipo_modalidad As ForAll.TIPO_MODALIDAD_PRE = Existe_Autorizacion_Revalidacion(SqlConnection, cicloEscolar, str_carrera, plan, generacion, str_clave, clave_materia, ForAll.TIPO_MODALIDAD_PRE.NO_ESPECIFICADO, [error], lInscripcionXConsejoLocal, list_materias, rpeAutorizo)
         ' Compared with 0, not with NO_ESPECIFICADO. When nothing matches, the starting
         ' NO_ESPECIFICADO comes back, so the result depends on that member's numeric value. The
         ' call also fills lInscripcionXConsejoLocal and rpeAutorizo as side effects.
-        If idx <> 0 Then
+        If tipo_modalidad <> 0 Then
             Return True
         Else
             Return False
@@ -251,22 +251,22 @@ Partial Public Class ForAll
         ' Codes 01–04 form one shift and 05–08 the other. They must match exactly, zero-padded, so
         ' "5" matches neither. Example: inscribed "06" with "02" to enrol gives the message. An
         ' inscribed code outside both sets imposes no restriction and returns "".
-        Dim versp As New ArrayList
-        Dim versm As New ArrayList
-        versp.Add("05")
-        versp.Add("06")
-        versp.Add("07")
-        versp.Add("08")
-        versm.Add("01")
-        versm.Add("02")
-        versm.Add("03")
-        versm.Add("04")
-        If versp.Contains(paqueteInscrito) Then
-            If versp.Contains(paqueteInscribir) = False Then
+        Dim turno_vespertino As New ArrayList
+        Dim turno_matutino As New ArrayList
+        turno_vespertino.Add("05")
+        turno_vespertino.Add("06")
+        turno_vespertino.Add("07")
+        turno_vespertino.Add("08")
+        turno_matutino.Add("01")
+        turno_matutino.Add("02")
+        turno_matutino.Add("03")
+        turno_matutino.Add("04")
+        If turno_vespertino.Contains(paqueteInscrito) Then
+            If turno_vespertino.Contains(paqueteInscribir) = False Then
                 Return "No es posible inscribir la materia en un turno diferente a la materia que tiene inscrita del mismo nivel."
             End If
-        ElseIf versm.Contains(paqueteInscrito) Then
-            If versm.Contains(paqueteInscribir) = False Then
+        ElseIf turno_matutino.Contains(paqueteInscrito) Then
+            If turno_matutino.Contains(paqueteInscribir) = False Then
                 Return "No es posible inscribir la materia en un turno diferente a la materia que tiene inscrita del mismo nivel."
             End If
         End If
@@ -277,22 +277,22 @@ Partial Public Class ForAll
     ''' against "005"–"008".
     ''' </summary>
     Private Function Verificar_Turno_PaqueteV2(ByVal grupoInscribir As String, ByVal grupoInscrito As String) As String
-        Dim versp As New ArrayList
-        Dim versm As New ArrayList
-        versp.Add("005")
-        versp.Add("006")
-        versp.Add("007")
-        versp.Add("008")
-        versm.Add("001")
-        versm.Add("002")
-        versm.Add("003")
-        versm.Add("004")
-        If versp.Contains(grupoInscrito) Then
-            If versp.Contains(grupoInscribir) = False Then
+        Dim turno_vespertino As New ArrayList
+        Dim turno_matutino As New ArrayList
+        turno_vespertino.Add("005")
+        turno_vespertino.Add("006")
+        turno_vespertino.Add("007")
+        turno_vespertino.Add("008")
+        turno_matutino.Add("001")
+        turno_matutino.Add("002")
+        turno_matutino.Add("003")
+        turno_matutino.Add("004")
+        If turno_vespertino.Contains(grupoInscrito) Then
+            If turno_vespertino.Contains(grupoInscribir) = False Then
                 Return "No es posible inscribir la materia en un turno diferente a la materia que tiene inscrita del mismo nivel."
             End If
-        ElseIf versm.Contains(grupoInscrito) Then
-            If versm.Contains(grupoInscribir) = False Then
+        ElseIf turno_matutino.Contains(grupoInscrito) Then
+            If turno_matutino.Contains(grupoInscribir) = False Then
                 Return "No es posible inscribir la materia en un turno diferente a la materia que tiene inscrita del mismo nivel."
             End If
         End If

@@ -234,7 +234,7 @@ Partial Public Class ForAll
 
                 ' Below level 5 no subject can be advanced. The only exception is English, which
                 ' already returned above.
-                If nivel_adelantar >= 5 Then
+                If nivel_adelantar >= NIVEL_PERMITIDO_ADELANTAR Then
                     Dim DT As DataTable
                     DT = Regresa_Promedio_TE(claveUnica, carrera, plan, generacion, sqlconexion)
 
@@ -311,9 +311,9 @@ Partial Public Class ForAll
                         ' Two or more entries already at the advance level reject the request. For
                         ' example, two pre-enrolled subjects at level 6 with nivel_adelantar 6
                         ' give a count of 2.
-                        If num_pre_inscritas_x_nivel >= 2 Then
+                        If num_pre_inscritas_x_nivel >= LIMITE_MATERIAS_ADELANTAR Then
                             obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
-                            Return "No es posible adelantar mas de " & 2 & " materias."
+                            Return "No es posible adelantar mas de " & LIMITE_MATERIAS_ADELANTAR & " materias."
                         End If
                     End If
                 Else
@@ -341,9 +341,9 @@ Partial Public Class ForAll
         If num_pre_inscritas_x_nivel = -1 Then
             obj_casos_2013 = CASOS_2013.ERROR
             Return "Error al validar los requisitos"
-        ElseIf num_pre_inscritas_x_nivel >= 2 Then
+        ElseIf num_pre_inscritas_x_nivel >= LIMITE_MATERIAS_ADELANTAR Then
             obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
-            Return "No es posible adelantar mas de " & 2 & " materias."
+            Return "No es posible adelantar mas de " & LIMITE_MATERIAS_ADELANTAR & " materias."
         Else
             Return ""
         End If
@@ -388,8 +388,8 @@ Partial Public Class ForAll
 
         If list_materias_obtener IsNot Nothing Then
             'Valida cuantas materias desea llevar en el nivel
-            If list_materias_obtener.Count >= 9 Then
-                [error] = "Excede el límite de " & 9 & " materias " & cadena & " por semestre."
+            If list_materias_obtener.Count >= LIMITE_MATERIAS_TOTAL Then
+                [error] = "Excede el límite de " & LIMITE_MATERIAS_TOTAL & " materias " & cadena & " por semestre."
                 obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
             Else
                 ' Non-elective subjects at or above the advance level are rejected unless they are
@@ -453,8 +453,8 @@ Partial Public Class ForAll
 
         If list_materias_obtener IsNot Nothing Then
             'Valida cuantas materias desea llevar en el nivel
-            If list_materias_obtener.Count >= 9 Then
-                [error] = "Excede el límite de " & 9 & " materias " & cadena & " por semestre."
+            If list_materias_obtener.Count >= LIMITE_MATERIAS_TOTAL Then
+                [error] = "Excede el límite de " & LIMITE_MATERIAS_TOTAL & " materias " & cadena & " por semestre."
                 obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
             Else
                 If clave_tipo_materia <> TIPOS_MATERIAS.E_LIBRE Then
@@ -535,8 +535,8 @@ Partial Public Class ForAll
 
         If list_materias_obtener IsNot Nothing Then
             'Valida cuantas materias desea llevar en el nivel
-            If list_materias_obtener.Count >= 9 Then
-                [error] = "Excede el límite de " & 9 & " materias " & cadena & " por semestre."
+            If list_materias_obtener.Count >= LIMITE_MATERIAS_TOTAL Then
+                [error] = "Excede el límite de " & LIMITE_MATERIAS_TOTAL & " materias " & cadena & " por semestre."
                 obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
             Else
                 If clave_tipo_materia <> TIPOS_MATERIAS.E_LIBRE Then
@@ -614,9 +614,9 @@ Partial Public Class ForAll
                         End If
                     Next
 
-                    If num_pre_inscritas_x_nivel >= 2 Then
+                    If num_pre_inscritas_x_nivel >= LIMITE_MATERIAS_ADELANTAR Then
                         obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
-                        Return "No es posible adelantar mas de " & 2 & " materias."
+                        Return "No es posible adelantar mas de " & LIMITE_MATERIAS_ADELANTAR & " materias."
                     End If
                 End If
 
@@ -658,9 +658,9 @@ Partial Public Class ForAll
         If num_pre_inscritas_x_nivel = -1 Then
             obj_casos_2013 = CASOS_2013.ERROR
             Return "Error al validar los requisitos"
-        ElseIf num_pre_inscritas_x_nivel >= 2 Then
+        ElseIf num_pre_inscritas_x_nivel >= LIMITE_MATERIAS_ADELANTAR Then
             obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
-            Return "No es posible adelantar mas de " & 2 & " materias."
+            Return "No es posible adelantar mas de " & LIMITE_MATERIAS_ADELANTAR & " materias."
         Else
             Dim val_req_nivel_10_a_16 As Boolean
             ' A subject that is not ahead must still meet the level 9 requirements. The rejection

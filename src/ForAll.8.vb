@@ -159,15 +159,15 @@ Partial Public Class ForAll
                         ' AP1 needs attempt 1 with exam type 1, 2, 3, 12 or 13. AP2 needs
                         ' attempt 2 with type 1, 2 or 3. Every other approved row becomes AP3,
                         ' including attempt 1 with any other type.
-                        If CShort(ds_kardex.Tables(0).Rows(i)("numero_oportunidad")) = 1 AndAlso (Not (CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 1 AndAlso
-                                                                                                  CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 2 AndAlso
-                                                                                                  CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 3 AndAlso
-                                                                                                    CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 12) OrElse
-                                                                                                    CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) = 13) Then
+                        If CShort(ds_kardex.Tables(0).Rows(i)("numero_oportunidad")) = 1 AndAlso (Not (CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.ORDINARIO AndAlso
+                                                                                                  CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.EXTRA AndAlso
+                                                                                                  CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.TITULO AndAlso
+                                                                                                    CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.ACREDITACION) OrElse
+                                                                                                    CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) = TIPOEXAMEN.DOC_OFICIAL) Then
                             edo_materia = EDOMATERIAS.AP1
-                        ElseIf CShort(ds_kardex.Tables(0).Rows(i)("numero_oportunidad")) = 2 AndAlso (Not (CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 1 AndAlso
-                                                                                                        CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> 2) OrElse
-                                                                                                        CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) = 3) Then
+                        ElseIf CShort(ds_kardex.Tables(0).Rows(i)("numero_oportunidad")) = 2 AndAlso (Not (CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.ORDINARIO AndAlso
+                                                                                                        CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) <> TIPOEXAMEN.EXTRA) OrElse
+                                                                                                        CShort(ds_kardex.Tables(0).Rows(i)("clave_tipo_examen")) = TIPOEXAMEN.TITULO) Then
                             edo_materia = EDOMATERIAS.AP2
                         Else
                             edo_materia = EDOMATERIAS.AP3
@@ -448,7 +448,6 @@ Partial Public Class ForAll
                 Return clave_materia_inscribir
             Case TIPO_MODALIDAD_PRE.REV_NORMAL
                 If list_matrevalidadas IsNot Nothing AndAlso list_matrevalidadas.Count > 0 Then
-                    Dim clave_regresar As String = ""
                     Dim materia_aunque_no_esta_materia_tambien_busca_materia_sustituta As Boolean = False
                     Dim esta_materia_revalidada As Boolean = False
 
@@ -467,9 +466,8 @@ Partial Public Class ForAll
                         ' it is.
                         clave_materia_revalidada = Busca_Clave_Regresar_Revalidacion(cve_materia, ultimo_plan, carrera, DS_kardex, DT_MateriasxPlanEstudios, ultimo_nivel_actual, ultimo_nivel_anterior, list_matrevalidadas, edo_materia, esta_materia_revalidada, list_mat_revalidadas_encontrada)
                     End If
-                    clave_regresar = clave_materia_revalidada
 
-                    Return clave_regresar
+                    Return clave_materia_revalidada
                 End If
                 ' A REV_NORMAL request without a revalidation list gives "-1", unlike the ""
                 ' returned for a list with no match.
