@@ -100,14 +100,14 @@ Partial Public Class ForAll
     End Function
 
     Public Function Consulta_Materias_Revalidadas_BD(ByVal carrera As String, ByVal plan As Short, ByVal areaEspecializacion As Short, ByVal sqlconection As SqlClient.SqlConnection) As DataTable
-        Dim DT_mtrvlds As New DataTable
+        Dim DT_revalidadas As New DataTable
 
         ' A private connection is built from the connection string, so the passed connection is
         ' neither opened nor closed and its state does not matter here.
         Using sqlConexion_ As New SqlClient.SqlConnection(sqlconection.ConnectionString)
             Using sqlComando_ As New SqlClient.SqlCommand("Consulta_Materias_Revalidadas", sqlConexion_)
                 sqlComando_.CommandType = CommandType.StoredProcedure
-                sqlComando_.Parameters.AddWithValue("@carrera", CStr(carrera))
+                sqlComando_.Parameters.AddWithValue("@carrera", carrera)
                 sqlComando_.Parameters.AddWithValue("@plan", plan)
                 sqlComando_.Parameters.AddWithValue("@areaEspecializacion", areaEspecializacion)
 
@@ -117,7 +117,7 @@ Partial Public Class ForAll
                     '-------Ejecuta transaccion
                     Using DR As SqlDataReader = sqlComando_.ExecuteReader
                         '------Carga capsulas a los datatables
-                        DT_mtrvlds.Load(DR)
+                        DT_revalidadas.Load(DR)
                     End Using
                 Catch ex As Exception
                     ' Any failure returns Nothing, and the callers then return Nothing instead of
@@ -127,7 +127,7 @@ Partial Public Class ForAll
             End Using
         End Using
 
-        Return DT_mtrvlds
+        Return DT_revalidadas
     End Function
 
 #End Region
@@ -265,7 +265,6 @@ Partial Public Class ForAll
 
     Public Function Consulta_Materias_Siguientes_BD(ByVal plan As String, ByVal carrera As String, ByVal sqlconection As SqlClient.SqlConnection) As DataSet
         Dim bandera As Boolean
-        Dim Boleano_Error As Boolean
         Dim DS_matsig As New DataSet
         Dim DA_matsig As New SqlClient.SqlDataAdapter("Consulta_MateriasSiguientesxPlanxCarrera_AI", sqlconection)
 

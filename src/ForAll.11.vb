@@ -53,8 +53,8 @@ Partial Public Class ForAll
     ''' </summary>
     Private Function Regresa_Area_Materia(ByVal clave_materia As String, ByVal list_materias As ArrayList) As AREAS
         If Not list_materias Is Nothing Then
-            For Each obj_obj As Object In list_materias
-                Dim obj_materia As MATERIAS = DirectCast(obj_obj, MATERIAS)
+            For Each obj_elemento As Object In list_materias
+                Dim obj_materia As MATERIAS = DirectCast(obj_elemento, MATERIAS)
                 If obj_materia.clave_materia = clave_materia Then Return obj_materia.area
             Next
         Else
@@ -361,7 +361,7 @@ Partial Public Class ForAll
                     Dim num_rows_x_tomadas As Short = 0
                     Dim SS_cubierto As Boolean = False
                     Dim PP_cubierta As Boolean = False
-                    If ds_requisitos_nivel_10.Tables(0).Rows.Count > 0 Then num_rows_x_nivel = ds_requisitos_nivel_10.Tables(0).Rows.Count
+                    If ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows.Count > 0 Then num_rows_x_nivel = ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows.Count
                     ' Any row in table 0 ends the method here, with or without a message. So the
                     ' Servicio Social and Prácticas Profesionales checks below run only when table
                     ' 0 is empty.
@@ -372,22 +372,22 @@ Partial Public Class ForAll
                         ' reported. All names are joined with ",  ", e.g. rows A, B, C give
                         ' "A,  B,  C".
                         If nivel_adelantar > nivel Then Bandera_requisitos = False
-                        For i As Short = 0 To ds_requisitos_nivel_10.Tables(0).Rows.Count - 1
+                        For i As Short = 0 To ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows.Count - 1
                             If i = 0 Then
                                 If Not Bandera_requisitos Then
-                                    If ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nivel") < ForAll.NIVELES.IX Then
-                                        str_niveles = ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
+                                    If ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nivel") < ForAll.NIVELES.IX Then
+                                        str_niveles = ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nombre")
                                     End If
                                 Else
-                                    str_niveles = ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
+                                    str_niveles = ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nombre")
                                 End If
                             Else
                                 If Not Bandera_requisitos Then
-                                    If ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nivel") < ForAll.NIVELES.IX Then
-                                        str_niveles = If(str_niveles = "", "", str_niveles & ",  ") & ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
+                                    If ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nivel") < ForAll.NIVELES.IX Then
+                                        str_niveles = If(str_niveles = "", "", str_niveles & ",  ") & ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nombre")
                                     End If
                                 Else
-                                    str_niveles = str_niveles & ",  " & ds_requisitos_nivel_10.Tables(0).Rows(i).Item("nombre")
+                                    str_niveles = str_niveles & ",  " & ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.MAT_FALTAN_LLEVAR).Rows(i).Item("nombre")
                                 End If
                             End If
                         Next
@@ -400,14 +400,14 @@ Partial Public Class ForAll
                     ' The service and internship flags come from tables 2 and 3; a missing row
                     ' counts as not covered.
                     If area = 0 Then
-                        If ds_requisitos_nivel_10.Tables(2).Rows.Count > 0 Then
-                            SS_cubierto = ds_requisitos_nivel_10.Tables(2).Rows(0).Item(0)
+                        If ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.SS_LIBERADO).Rows.Count > 0 Then
+                            SS_cubierto = ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.SS_LIBERADO).Rows(0).Item(0)
                         End If
                         If Not SS_cubierto Then
                             Return "Es requisito tener liberado el Servicio Social."
                         Else
-                            If ds_requisitos_nivel_10.Tables(3).Rows.Count > 0 Then
-                                PP_cubierta = ds_requisitos_nivel_10.Tables(3).Rows(0).Item(0)
+                            If ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.PP_LIBERADA).Rows.Count > 0 Then
+                                PP_cubierta = ds_requisitos_nivel_10.Tables(TAB_REQU_NIV_10.PP_LIBERADA).Rows(0).Item(0)
                             End If
                             If Not PP_cubierta Then
                                 Return "Es requisito tener liberadas las Prácticas Profesionales."
@@ -485,13 +485,13 @@ Partial Public Class ForAll
         Dim dt_nivel_ultimo_corte As DataTable = Regresa_Nivel_Ultimo_Corte_TE(nivel_llevar, carrera, plan, sqlconexion)
         If Not dt_nivel_ultimo_corte Is Nothing Then
             If dt_nivel_ultimo_corte.Rows.Count > 0 Then
-                Dim X As String = dt_nivel_ultimo_corte.Rows(0).Item("niveles")
+                Dim str_niveles As String = dt_nivel_ultimo_corte.Rows(0).Item("niveles")
                 ' Keeps the last entry of the comma list: "3, 6, 9" gives 9. Text that is not a
                 ' number throws on conversion to Short and is not caught here.
-                If X.IndexOf(",") <> -1 Then
-                    nivel_llevar = X.Substring(X.LastIndexOf(",") + 1).Trim
+                If str_niveles.IndexOf(",") <> -1 Then
+                    nivel_llevar = str_niveles.Substring(str_niveles.LastIndexOf(",") + 1).Trim
                 Else
-                    nivel_llevar = X.Trim
+                    nivel_llevar = str_niveles.Trim
                 End If
                 encontro_corte = True
             End If

@@ -252,8 +252,8 @@ Partial Public Class ForAll
         If lista IsNot Nothing Then
             ' A list holding 9 or more courses fails. Lists of 0 to 8, or Nothing, pass.
             ' obj_casos_2013 is set only when the limit is hit.
-            If lista.Count >= 9 Then
-                [error] = "Excede el límite de " & CStr(9) & " materias " & cadena & " por semestre."
+            If lista.Count >= LIMITE_MATERIAS_TOTAL Then
+                [error] = "Excede el límite de " & CStr(LIMITE_MATERIAS_TOTAL) & " materias " & cadena & " por semestre."
                 obj_casos_2013 = CASOS_2013.EXCEDE_LIM_MATERIAS
             End If
         End If
@@ -415,7 +415,7 @@ Partial Public Class ForAll
                 ' The first cell of the first row holds the status. 2 means several courses share
                 ' one mail. -1 means no mail and clears [error]. 0 means sent but not answered. 1
                 ' means answered.
-                If CInt(dataTable.Rows(0).Item(0)) = 2 Then
+                If CInt(dataTable.Rows(0).Item(0)) = VALIDA_ELIMINA.MAS_2_MATERIAS Then
                     [error] = "Tiene varias materias, asignadas al mismo envío de correo." & vbCrLf & vbCrLf & "Las materias son: " & vbCrLf & vbCrLf
                     ' Every returned row is listed by its nombre column, so the message names all
                     ' courses tied to the same mail.
@@ -423,16 +423,16 @@ Partial Public Class ForAll
                         [error] &= dataTable.Rows(i).Item("nombre") & vbCrLf
                     Next
                     resultado = VALIDA_ELIMINA.MAS_2_MATERIAS
-                ElseIf CInt(dataTable.Rows(0).Item(0)) = -1 Then
+                ElseIf CInt(dataTable.Rows(0).Item(0)) = VALIDA_ELIMINA.NO_TIENE_CORREO Then
                     If dataTable IsNot Nothing Then
                         dataTable = Nothing
                     End If
                     [error] = ""
                     resultado = VALIDA_ELIMINA.NO_TIENE_CORREO
-                ElseIf CInt(dataTable.Rows(0).Item(0)) = 0 Then
+                ElseIf CInt(dataTable.Rows(0).Item(0)) = VALIDA_ELIMINA.CORREO_SIN_RESPONDER Then
                     [error] = "Tiene registrado correo ENVIADO: " & dataTable.Rows(0).Item("fechaHoraEnviado") & ". Pero aún no tiene RESPUESTA."
                     resultado = VALIDA_ELIMINA.CORREO_SIN_RESPONDER
-                ElseIf CInt(dataTable.Rows(0).Item(0)) = 1 Then
+                ElseIf CInt(dataTable.Rows(0).Item(0)) = VALIDA_ELIMINA.CORREO_RESPONDIDO Then
                     [error] = "Tiene registrado envío de correo y RESPONDIDO: " & dataTable.Rows(0).Item("fechaHoraRespondido") & "."
                     resultado = VALIDA_ELIMINA.CORREO_RESPONDIDO
                 End If

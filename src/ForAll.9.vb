@@ -5,7 +5,7 @@ Imports Generar_Nivel_Actual
 Partial Public Class ForAll
 
 
-#Region "PROCESO DE MATERIALS PREINSCRITAS E INSCRITAS"
+#Region "PROCESO DE MATERIAS PREINSCRITAS E INSCRITAS"
     ''' <summary>
     ''' Works on the entry at indice. For the five modalities listed below, it looks up the
     ''' current-plan key and stores it on the entry. Enrolled entries already approved may be
@@ -21,15 +21,15 @@ Partial Public Class ForAll
                     Dim clave_materiaplan As String = ""
                     Dim esta_aprobada As Boolean = False
                     If Not lista Is Nothing Then
-                        Dim mat_inscrita As New MAT_INSCRITAA
-                        Dim numoportunidad As Short = 0
+                        Dim mat_inscrita As MAT_INSCRITAA
+                        Dim clave_tipo_autorizacion As Short = 0
                         mat_inscrita = lista(indice)
                         ' The entry is taken out here and put back at the same index below, after
                         ' its plan key is set.
                         lista.RemoveAt(indice)
                         If mat_inscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_NORMAL OrElse mat_inscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.ADELANTADA OrElse mat_inscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.CONDICIONADA OrElse mat_inscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE._3RA_VEZ OrElse mat_inscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_TEMPORAL Then
 
-                            clave_materiaplan = Busca_Clave_Materia_Inscribir(tipo_lista, mat_inscrita.RegresaMateriaRevalidada, mat_inscrita.RegresaTipoModalidad, int_ultimo_plan, str_carrera, EDOMATERIAS.CUR, numoportunidad, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, DS_Kardex, mat_inscrita.Regresa_ClaveTipoMateria)
+                            clave_materiaplan = Busca_Clave_Materia_Inscribir(tipo_lista, mat_inscrita.RegresaMateriaRevalidada, mat_inscrita.RegresaTipoModalidad, int_ultimo_plan, str_carrera, EDOMATERIAS.CUR, clave_tipo_autorizacion, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, DS_Kardex, mat_inscrita.Regresa_ClaveTipoMateria)
 
                             ' Callers stop iterating as soon as [error] is non-empty.
                             If [error] <> "" Then Return lista
@@ -43,7 +43,7 @@ Partial Public Class ForAll
                             End If
                             ' Reassigning a ByVal parameter does not reach the caller; only
                             ' changes the helper makes inside the list object do.
-                            If numoportunidad = 13 Then list_mat_electivas_opcion = Actualiza_List_Mat_Electivas_Opcion(list_mat_electivas_opcion, mat_inscrita.RegresaMateriaRevalidada, False, True)
+                            If clave_tipo_autorizacion = TIPO_AUTORIZA.ELECTIVA_COMPLEMENTARIA Then list_mat_electivas_opcion = Actualiza_List_Mat_Electivas_Opcion(list_mat_electivas_opcion, mat_inscrita.RegresaMateriaRevalidada, False, True)
                         Else
                             lista.Insert(indice, mat_inscrita)
                         End If
@@ -53,12 +53,12 @@ Partial Public Class ForAll
                 Case LMATERIAS.PRE_INSCRITAS, LMATERIAS.LPREINSCRITAS
                     Dim clave_materiaplan As String = ""
                     If Not lista Is Nothing Then
-                        Dim mat_preinscrita As New MAT_PRE_INSCRITAA
-                        Dim numoportunidad As Short = 0
+                        Dim mat_preinscrita As MAT_PRE_INSCRITAA
+                        Dim clave_tipo_autorizacion As Short = 0
                         mat_preinscrita = lista(indice)
                         lista.RemoveAt(indice)
                         If mat_preinscrita.ModalidadPreinscripcion = TIPO_MODALIDAD_PRE.REV_NORMAL OrElse mat_preinscrita.ModalidadPreinscripcion = TIPO_MODALIDAD_PRE.ADELANTADA OrElse mat_preinscrita.ModalidadPreinscripcion = TIPO_MODALIDAD_PRE.CONDICIONADA OrElse mat_preinscrita.ModalidadPreinscripcion = TIPO_MODALIDAD_PRE._3RA_VEZ OrElse mat_preinscrita.ModalidadPreinscripcion = TIPO_MODALIDAD_PRE.REV_TEMPORAL Then
-                            clave_materiaplan = Busca_Clave_Materia_Inscribir(tipo_lista, mat_preinscrita.ClaveMateria, mat_preinscrita.ModalidadPreinscripcion, int_ultimo_plan, str_carrera, EDOMATERIAS.PRE, numoportunidad, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, DS_Kardex, mat_preinscrita.TipoMateriaRevalidacionNormal)
+                            clave_materiaplan = Busca_Clave_Materia_Inscribir(tipo_lista, mat_preinscrita.ClaveMateria, mat_preinscrita.ModalidadPreinscripcion, int_ultimo_plan, str_carrera, EDOMATERIAS.PRE, clave_tipo_autorizacion, DT_MateriasxPlanEstudios, plan, generacion, DT, list_mat_revalidadas_encontrada, [error], str_clave, cicloEscolarinscripcion, list_matrevalidadas, SqlConnection, DS_Kardex, mat_preinscrita.TipoMateriaRevalidacionNormal)
 
                             If [error] <> "" Then Return lista
                             ' Only REV_NORMAL and REV_TEMPORAL take their level from the plan
@@ -68,7 +68,7 @@ Partial Public Class ForAll
                                 mat_preinscrita.Nivel(nivel_materia)
                             End If
                             mat_preinscrita.ClaveMateriaPlan(clave_materiaplan)
-                            If numoportunidad = 13 Then list_mat_electivas_opcion = Actualiza_List_Mat_Electivas_Opcion(list_mat_electivas_opcion, mat_preinscrita.ClaveMateria, False, True)
+                            If clave_tipo_autorizacion = TIPO_AUTORIZA.ELECTIVA_COMPLEMENTARIA Then list_mat_electivas_opcion = Actualiza_List_Mat_Electivas_Opcion(list_mat_electivas_opcion, mat_preinscrita.ClaveMateria, False, True)
                         End If
                         ' The entry goes back at the same index whatever its modality, so
                         ' pre-enrolled lists keep their length and order.
@@ -205,9 +205,9 @@ Partial Public Class ForAll
                 ' Modality 4 converts clave_materia with CInt. Modalities 1, 2 and 3 pass the
                 ' column value as read, and any other modality leaves the first argument empty. A
                 ' null num_oportunidad makes CInt throw in these branches.
-                If CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = 4 Then
+                If CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = TIPO_MODALIDAD_PRE.NORMAL Then
                     mat_inscrita = New MAT_INSCRITAA(CInt(DT_Inscritas.Rows(i)("clave_materia")), CInt(DT_Inscritas.Rows(i)("num_oportunidad")), CInt(DT_Inscritas.Rows(i)("clave_materia")), DT_Inscritas.Rows(i)("id_tipo_modalidad"), 0, TIPOMATERIAS.NO_VALIDO, DT_Inscritas.Rows(i)("id_edo_inscripcion"), DT_Inscritas.Rows(i)("clave_paquete"), DT_Inscritas.Rows(i)("clave_grupo"), DT_Inscritas.Rows(i)("clave_tipo"))
-                ElseIf CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = 2 OrElse CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = 3 OrElse CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = 1 Then
+                ElseIf CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = TIPO_MODALIDAD_PRE.CONDICIONADA OrElse CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = TIPO_MODALIDAD_PRE.ADELANTADA OrElse CInt(DT_Inscritas.Rows(i)("id_tipo_modalidad")) = TIPO_MODALIDAD_PRE._3RA_VEZ Then
                     mat_inscrita = New MAT_INSCRITAA(DT_Inscritas.Rows(i)("clave_materia"), CInt(DT_Inscritas.Rows(i)("num_oportunidad")), CInt(DT_Inscritas.Rows(i)("clave_materia")), DT_Inscritas.Rows(i)("id_tipo_modalidad"), 0, TIPOMATERIAS.NO_VALIDO, DT_Inscritas.Rows(i)("id_edo_inscripcion"), DT_Inscritas.Rows(i)("clave_paquete"), DT_Inscritas.Rows(i)("clave_grupo"), DT_Inscritas.Rows(i)("clave_tipo"))
                 Else
                     mat_inscrita = New MAT_INSCRITAA("", CInt(DT_Inscritas.Rows(i)("num_oportunidad")), CInt(DT_Inscritas.Rows(i)("clave_materia")), DT_Inscritas.Rows(i)("id_tipo_modalidad"), 0, TIPOMATERIAS.NO_VALIDO, DT_Inscritas.Rows(i)("id_edo_inscripcion"), DT_Inscritas.Rows(i)("clave_paquete"), DT_Inscritas.Rows(i)("clave_grupo"), DT_Inscritas.Rows(i)("clave_tipo"))
@@ -233,30 +233,26 @@ Partial Public Class ForAll
         Return 0
     End Function
     Public Function InsertaIngles_list_matinscritas(ByVal list_matinscritas As ArrayList, ByVal idIngles As Int64, ByVal claveMateria As Integer, ByVal lista_materia As ArrayList, ByVal claveCarrera As String, ByVal plan As Short, ByVal sqlconexion As SqlClient.SqlConnection, ByRef errore As String, ByVal clave_tipo_materia As Short) As ArrayList
-        Dim id_prequisito As Short = 4
-        Dim str_carrera As String = claveCarrera
-        Dim i_plan As Short = plan
-        Dim cn As SqlConnection = sqlconexion
-        Dim str_clavemateria As String = claveMateria
+        Dim id_tipo_modalidad As Short = TIPO_MODALIDAD_PRE.NORMAL
         Dim materiaPlan As Integer
         Dim error1 As String = ""
 
-        materiaPlan = ConsultaClaveMateriaInglesxPlanEstudio_BD(str_carrera, i_plan, cn, str_clavemateria, error1)
+        materiaPlan = ConsultaClaveMateriaInglesxPlanEstudio_BD(claveCarrera, plan, sqlconexion, claveMateria, error1)
         If error1 <> "" Then errore = error1
 
         ' A result of -1 from the lookup falls back to the subject's own key.
         If materiaPlan = -1 Then
             materiaPlan = claveMateria
         End If
-        ' id_prequisito becomes 5 only when the plan key differs from claveMateria. For example,
+        ' id_tipo_modalidad becomes 5 only when the plan key differs from claveMateria. For example,
         ' 120 mapped to 120 keeps 4, while 120 mapped to 345 gives 5.
         If claveMateria <> materiaPlan Then
-            id_prequisito = 5
+            id_tipo_modalidad = TIPO_MODALIDAD_PRE.REV_NORMAL
         End If
 
         ' Built as opportunity 1, OBLI_COM and INSCRITA, with package "XXX" and idIngles as the
         ' group.
-        Dim mat_ingles As New MAT_INSCRITAA(materiaPlan, 1, claveMateria, id_prequisito, 0, TIPOMATERIAS.OBLI_COM, EDO_INSCRIPCION.INSCRITA, "XXX", idIngles.ToString, clave_tipo_materia)
+        Dim mat_ingles As New MAT_INSCRITAA(materiaPlan, 1, claveMateria, id_tipo_modalidad, 0, TIPOMATERIAS.OBLI_COM, EDO_INSCRIPCION.INSCRITA, "XXX", idIngles.ToString, clave_tipo_materia)
 
         ' Adds to the caller's list in place and returns that same list, so list_matinscritas must
         ' not be Nothing.
