@@ -44,7 +44,7 @@ Partial Public Class ForAll
         da.SelectCommand.Parameters("@id_logproceso").Value = id_logproceso
         da.SelectCommand.Parameters.Add("@id_logtipo_proceso", SqlDbType.Int, 2)
         ' A zero idTipoProceso is sent as NULL rather than 0.
-        da.SelectCommand.Parameters("@id_logtipo_proceso").Value = If(idTipoProceso <> 0, CObj(idTipoProceso), DBNull.Value)
+        da.SelectCommand.Parameters("@id_logtipo_proceso").Value = If(idTipoProceso <> PROCESO_CALENDARIO.NADA, CObj(idTipoProceso), DBNull.Value)
 
         Try
             sqlconexion.Open()
@@ -391,7 +391,6 @@ Partial Public Class ForAll
     ''' </summary>
     Private Function Calcula_Numero_Oportunidad(ByVal dt_kardex As DataTable, ByRef clave_materia As String, ByRef op_kard As Short, ByRef oportunidad_regu As Short) As Short
         Dim entro_extraordinario As Short = 0
-        Dim entro_ordinario As Short = 0
         Dim ciclo_extra As String = ""
         Dim periodo_extra As String = ""
         op_kard = 0
@@ -403,48 +402,48 @@ Partial Public Class ForAll
         For index As Short = 0 To dt_kardex.Rows.Count - 1
             Select Case CShort(dt_kardex.Rows(index).Item("clave_tipo_examen"))
                 Case TIPOEXAMEN.EXTRA
-                    Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
+                    Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_extraordinario)
                 Case TIPOEXAMEN.NIVELACION
                     If ciclo_extra = "" AndAlso periodo_extra = "" Then
-                        Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
+                        Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_extraordinario)
                     Else
                         If ciclo_extra = dt_kardex.Rows(index).Item("clave_ciclo_escolar") AndAlso periodo_extra = dt_kardex.Rows(index).Item("periodo") Then
                         Else
-                            Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
+                            Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_extraordinario)
                         End If
                     End If
                 Case TIPOEXAMEN.ACREDITACION
                     If ciclo_extra = "" AndAlso periodo_extra = "" Then
-                        Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
+                        Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_extraordinario)
                     Else
                         If ciclo_extra = dt_kardex.Rows(index).Item("clave_ciclo_escolar") AndAlso periodo_extra = dt_kardex.Rows(index).Item("periodo") Then
                         Else
-                            Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_ordinario)
+                            Regresa_Datos_Para_Numero_Oportunidad(dt_kardex.Rows(index), ciclo_extra, periodo_extra, op_kard, entro_extraordinario)
                         End If
                     End If
                 Case TIPOEXAMEN.ORDINARIO
                     oportunidad_regu += 1
             End Select
         Next
-        If entro_ordinario = 0 Then
-            entro_ordinario = 1
-        ElseIf entro_ordinario = 1 Then
-            entro_ordinario += 1
-        ElseIf entro_ordinario >= 2 Then
-            entro_ordinario = -1
+        If entro_extraordinario = 0 Then
+            entro_extraordinario = 1
+        ElseIf entro_extraordinario = 1 Then
+            entro_extraordinario += 1
+        ElseIf entro_extraordinario >= 2 Then
+            entro_extraordinario = -1
         End If
-        Return entro_ordinario
+        Return entro_extraordinario
     End Function
 
     ''' <summary>
     ''' Keeps the cycle and period of the counted row so the next levelling or accreditation row is
     ''' compared against it. op_kard ends holding the attempt number of the last counted row.
     ''' </summary>
-    Private Sub Regresa_Datos_Para_Numero_Oportunidad(ByVal dt_row As DataRow, ByRef ciclo As String, ByRef periodo As String, ByRef op_kard As Short, ByRef entro_ordinario As Short)
+    Private Sub Regresa_Datos_Para_Numero_Oportunidad(ByVal dt_row As DataRow, ByRef ciclo As String, ByRef periodo As String, ByRef op_kard As Short, ByRef entro_extraordinario As Short)
         ciclo = dt_row.Item("clave_ciclo_escolar")
         periodo = dt_row.Item("periodo")
         op_kard = dt_row.Item("numero_oportunidad")
-        entro_ordinario += 1
+        entro_extraordinario += 1
     End Sub
 
     ''' <summary>

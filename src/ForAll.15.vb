@@ -21,7 +21,6 @@ Partial Public Class ForAll
         Dim dset As DataSet
         dset = Nothing
         sdadp = New SqlDataAdapter("Busca_HorariosxClaveUnica3", sqlconexion)
-        sdadp = New SqlDataAdapter("Busca_HorariosxClaveUnica3", sqlconexion)
         ' CommandTimeout is in seconds. 200000 s is about 55.5 hours, so a slow query is
         ' effectively never cut off.
         sdadp.SelectCommand.CommandTimeout = 200000
@@ -351,7 +350,7 @@ Partial Public Class ForAll
 
         sdap.SelectCommand.Parameters.Add(New SqlParameter("@id_logtipo_proceso", SqlDbType.Int, 2))
         ' A process type of 0 is sent as NULL, not as 0.
-        sdap.SelectCommand.Parameters.Item("@id_logtipo_proceso").Value = If(idTipoProceso <> 0, idTipoProceso, DBNull.Value)
+        sdap.SelectCommand.Parameters.Item("@id_logtipo_proceso").Value = If(idTipoProceso <> PROCESO_CALENDARIO.NADA, idTipoProceso, DBNull.Value)
 
         Try
             sqlconexion.Open()
@@ -483,7 +482,7 @@ Partial Public Class ForAll
 #Region "InscripcionXConsejo"
 
     ''' <summary>
-    ''' Inserta los elementos de una lista (recibida como parámetro) a una la ilista global.
+    ''' Inserta los elementos de una lista (recibida como parámetro) a una la lista global.
     ''' </summary>
     ''' <param name="lInscripcionxConsejo">Lista global (Referencia).</param>
     ''' <param name="lInscripcionxConsejoLocal">Lista de origen.</param>
@@ -558,9 +557,7 @@ Partial Public Class ForAll
         For index As Short = 0 To list_mat_revalidadas_encontrada.Count - 1
             materiaR = list_mat_revalidadas_encontrada(index)
             If materiaR.CLaveRevalidada() = clave_materia Then
-                materiaR = list_mat_revalidadas_encontrada(index)
                 If materiaR.Clave() <> clave_materia Then
-                    materiaR = list_mat_revalidadas_encontrada(index)
                     ' Each name ends with a line break. With two matches for subjects A and B the
                     ' result is "A" & vbNewLine & "B" & vbNewLine.
                     nombresMateria &= Busca_Nombre_Materia2(materiaR.Clave(), list_materias) & vbNewLine

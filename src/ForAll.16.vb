@@ -3,7 +3,7 @@ Imports System.Data.DataRow
 
 Partial Public Class ForAll
 
-    Private Function Valida_Creditos(creditos_op_necesarios As Short, creditos_ob_necesarios As Short, creditos_op_actuales As Short, creditos_ob_actuales As Short, creditos_ultim_nvel As Short, creditos_pre_insc_ob As Short, creditos_pre_insc_op As Short, _
+    Private Function Valida_Creditos(creditos_op_necesarios As Short, creditos_ob_necesarios As Short, creditos_op_actuales As Short, creditos_ob_actuales As Short, creditos_ultimo_nivel As Short, creditos_pre_insc_ob As Short, creditos_pre_insc_op As Short, _
                                     creditos_materia As Short, ByRef mensaje_optativos As String, ByRef mensaje_obligatorios As String, modalidad_plan As Short) As Boolean
 
         ' Preinscribed optional credits count as already earned. For example, with 12 needed, 6
@@ -20,12 +20,12 @@ Partial Public Class ForAll
         ' example, with 40 needed and 8 in the last level, the message appears only when current
         ' plus preinscribed is 30 or less.
         If modalidad_plan = 2 AndAlso creditos_materia = 0 Then
-            If ((creditos_ob_necesarios - creditos_ultim_nvel) - 1) > (creditos_pre_insc_ob + creditos_ob_actuales) Then
-                mensaje_obligatorios = "Tienes: " & (creditos_ob_actuales + creditos_pre_insc_ob).ToString & " de " & ((creditos_ob_necesarios - creditos_ultim_nvel) - creditos_materia).ToString & " Materias necesarias."
+            If ((creditos_ob_necesarios - creditos_ultimo_nivel) - 1) > (creditos_pre_insc_ob + creditos_ob_actuales) Then
+                mensaje_obligatorios = "Tienes: " & (creditos_ob_actuales + creditos_pre_insc_ob).ToString & " de " & ((creditos_ob_necesarios - creditos_ultimo_nivel) - creditos_materia).ToString & " Materias necesarias."
             End If
         Else
-            If ((creditos_ob_necesarios - creditos_ultim_nvel) - creditos_materia) > (creditos_pre_insc_ob + creditos_ob_actuales) Then
-                mensaje_obligatorios = "Tienes: " & (creditos_ob_actuales + creditos_pre_insc_ob).ToString & " de " & ((creditos_ob_necesarios - creditos_ultim_nvel) - creditos_materia).ToString & " obligatorios necesarios."
+            If ((creditos_ob_necesarios - creditos_ultimo_nivel) - creditos_materia) > (creditos_pre_insc_ob + creditos_ob_actuales) Then
+                mensaje_obligatorios = "Tienes: " & (creditos_ob_actuales + creditos_pre_insc_ob).ToString & " de " & ((creditos_ob_necesarios - creditos_ultimo_nivel) - creditos_materia).ToString & " obligatorios necesarios."
             End If
         End If
 
@@ -43,7 +43,7 @@ Partial Public Class ForAll
 
 
     '/// <summary>
-    '/// Metodo que regresa el texto que se usara como botonque indica el proceso final a realizar
+    '/// Metodo que regresa el texto que se usara como boton que indica el proceso final a realizar
     '/// </summary>
     Public Function Regresa_Texto_Obj_Proceso_Final(obj_proceso_final_realizar As PROCESO_FINAL_REALIZAR, tipo As Short) As String
         ' Type 1 gives nouns and any other type gives verbs. Values not handled give "".
@@ -147,7 +147,7 @@ Partial Public Class ForAll
         Next
         ' The list is always created above, so only Count decides the result.
         If Not list_matrequisito_faltantes Is Nothing AndAlso list_matrequisito_faltantes.Count > 0 Then
-            Dim objInscripcionxConsejo As New INSCRIPCIONXCONSEJO
+            Dim objInscripcionxConsejo As INSCRIPCIONXCONSEJO
             ' A single missing requisite is stored as the condition subject itself. Several are
             ' stored as an empty subject plus a list of conditional subjects.
             If list_matrequisito_faltantes.Count = 1 Then

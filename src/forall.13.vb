@@ -126,7 +126,7 @@ Partial Public Class ForAll
             .AddWithValue("@id_tipo_electiva", id_tipo_electiva)
             .AddWithValue("@clave_materia_revalidacion_normal", clave_materia_revalidacion_normal)
             .AddWithValue("@id_InscripcionxConsejoTecnico", id_InscripcionxConsejoTecnico)
-            ' NINGUNO is sent as SQL NULL so that the procedure receives no process type at all.
+            ' NADA is sent as SQL NULL so that the procedure receives no process type at all.
             .AddWithValue("@id_logtipo_proceso", If(idTipoProceso = ForAll.PROCESO_CALENDARIO.NADA, DBNull.Value, idTipoProceso))
             ' A DataTable passed through AddWithValue becomes a table-valued parameter, so its
             ' columns must match the table type declared in the database.
@@ -171,7 +171,7 @@ Partial Public Class ForAll
         Catch ex As Exception
             ' The message is chosen by searching the raw exception text for "Parametros", so
             ' changing that wording in the database changes which message the user sees.
-            If ex.Message.ToString().Contains("Parametros") Then
+            If ex.Message.Contains("Parametros") Then
                 [error] = "No fué posible acceder al Parámetro..."
             Else
                 [error] = "Ocurrió un excepción al preinscribir..."
@@ -536,45 +536,45 @@ Partial Public Class ForAll
     ''' empty result, or any other code, also leaves the empty string.
     ''' </summary>
     Function Valida_Niveles_Ingles_Completos_BD(ByVal clave_unica As String, ByVal clave_carrera As String, ByVal sqlconexion As SqlConnection, ByVal plan As Int16, ByVal generacion As Int16) As String
-        Dim dap_valida_nivele_completos_ingles As New SqlDataAdapter("Valida_Niveles_Ingles_Completos", sqlconexion)
-        Dim dst_valida_nivele_completos_ingles As DataTable = Nothing
+        Dim dap_valida_niveles_completos_ingles As New SqlDataAdapter("Valida_Niveles_Ingles_Completos", sqlconexion)
+        Dim dst_valida_niveles_completos_ingles As DataTable = Nothing
         Dim msgValidaNivelIngles As String = ""
         ' This timeout is 200000 seconds, about 55.6 hours.
-        dap_valida_nivele_completos_ingles.SelectCommand.CommandTimeout = 200000
-        dap_valida_nivele_completos_ingles.SelectCommand.CommandType = CommandType.StoredProcedure
+        dap_valida_niveles_completos_ingles.SelectCommand.CommandTimeout = 200000
+        dap_valida_niveles_completos_ingles.SelectCommand.CommandType = CommandType.StoredProcedure
 
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters.Add("@clave_unica", SqlDbType.Int, 7)
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters("@clave_unica").Value = clave_unica
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters.Add("@clave_unica", SqlDbType.Int, 7)
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters("@clave_unica").Value = clave_unica
 
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters.Add("@clave_carrera", SqlDbType.Char, 3)
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters("@clave_carrera").Value = clave_carrera
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters.Add("@clave_carrera", SqlDbType.Char, 3)
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters("@clave_carrera").Value = clave_carrera
 
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters.Add("@clave_plan_estudios", SqlDbType.Int, 4)
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters("@clave_plan_estudios").Value = plan
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters.Add("@clave_plan_estudios", SqlDbType.Int, 4)
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters("@clave_plan_estudios").Value = plan
 
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters.Add("@generacion", SqlDbType.Int, 4)
-        dap_valida_nivele_completos_ingles.SelectCommand.Parameters("@generacion").Value = generacion
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters.Add("@generacion", SqlDbType.Int, 4)
+        dap_valida_niveles_completos_ingles.SelectCommand.Parameters("@generacion").Value = generacion
 
         Try
             sqlconexion.Open()
-            dst_valida_nivele_completos_ingles = New DataTable()
-            dap_valida_nivele_completos_ingles.Fill(dst_valida_nivele_completos_ingles)
-            dap_valida_nivele_completos_ingles.Dispose()
+            dst_valida_niveles_completos_ingles = New DataTable()
+            dap_valida_niveles_completos_ingles.Fill(dst_valida_niveles_completos_ingles)
+            dap_valida_niveles_completos_ingles.Dispose()
             sqlconexion.Close()
 
-            If dst_valida_nivele_completos_ingles IsNot Nothing Then
-                If dst_valida_nivele_completos_ingles.Rows.Count > 0 Then
+            If dst_valida_niveles_completos_ingles IsNot Nothing Then
+                If dst_valida_niveles_completos_ingles.Rows.Count > 0 Then
                     ' The dispose here comes before the early Return, because that Return skips
                     ' the cleanup below.
-                    If dst_valida_nivele_completos_ingles.Rows(0).Item(0) = 1 Then
-                        If dst_valida_nivele_completos_ingles IsNot Nothing Then
-                            dst_valida_nivele_completos_ingles.Dispose()
-                            dst_valida_nivele_completos_ingles = Nothing
+                    If dst_valida_niveles_completos_ingles.Rows(0).Item(0) = 1 Then
+                        If dst_valida_niveles_completos_ingles IsNot Nothing Then
+                            dst_valida_niveles_completos_ingles.Dispose()
+                            dst_valida_niveles_completos_ingles = Nothing
                         End If
                         Return ""
-                    ElseIf dst_valida_nivele_completos_ingles.Rows(0).Item(0) = 0 Then
+                    ElseIf dst_valida_niveles_completos_ingles.Rows(0).Item(0) = 0 Then
                         msgValidaNivelIngles = "Aún no tienes aprobados todos los niveles de inglés."
-                    ElseIf dst_valida_nivele_completos_ingles.Rows(0).Item(0) = -1 Then
+                    ElseIf dst_valida_niveles_completos_ingles.Rows(0).Item(0) = -1 Then
                         msgValidaNivelIngles = "Ocurrió una excepción, al validar los niveles de inglés"
                     End If
                 End If
@@ -588,11 +588,11 @@ Partial Public Class ForAll
         If sqlconexion.State = ConnectionState.Open Then
             sqlconexion.Close()
         End If
-        dap_valida_nivele_completos_ingles.Dispose()
+        dap_valida_niveles_completos_ingles.Dispose()
 
-        If dst_valida_nivele_completos_ingles IsNot Nothing Then
-            dst_valida_nivele_completos_ingles.Dispose()
-            dst_valida_nivele_completos_ingles = Nothing
+        If dst_valida_niveles_completos_ingles IsNot Nothing Then
+            dst_valida_niveles_completos_ingles.Dispose()
+            dst_valida_niveles_completos_ingles = Nothing
         End If
 
         Return msgValidaNivelIngles
