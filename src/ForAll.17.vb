@@ -200,15 +200,15 @@ Es_Materia_a_Reinscribir:
                         Return EDOMATERIAS.REP
                     Else
                         ' Revisa si es una materia revalidada.
-                        Dim str_mat_revalidada As MAT_REVALIDADAA
+                        Dim mat_revalidada As MAT_REVALIDADAA
                         Dim cont_lmat_revalidada As Short
 
                         ' list_matrevalidadas must not be Nothing on this path; list_matinscritas
                         ' must also be non-Nothing once a revalidation record matches.
                         For cont_lmat_revalidada = 0 To list_matrevalidadas.Count - 1
-                            str_mat_revalidada = list_matrevalidadas.Item(cont_lmat_revalidada)
+                            mat_revalidada = list_matrevalidadas.Item(cont_lmat_revalidada)
 
-                            If str_mat_revalidada.MateriaLlevada = str_clave_materia OrElse str_mat_revalidada.MateriaRevalidada() = str_clave_materia Then
+                            If mat_revalidada.MateriaLlevada = str_clave_materia OrElse mat_revalidada.MateriaRevalidada() = str_clave_materia Then
 
                                 ' Como la encontro. Revisa si fue revalidada y la tienen ya inscrita
                                 Dim materiaInscrita As MAT_INSCRITAA
@@ -218,7 +218,7 @@ Es_Materia_a_Reinscribir:
                                     materiaInscrita = list_matinscritas.Item(cont_mat_inscritas)
 
                                     If (materiaInscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_NORMAL OrElse materiaInscrita.RegresaTipoModalidad = TIPO_MODALIDAD_PRE.REV_TEMPORAL) AndAlso _
-                                        (str_mat_revalidada.MateriaLlevada = materiaInscrita.RegresaMateriaPlanEstudio() OrElse str_mat_revalidada.MateriaRevalidada = materiaInscrita.RegresaMateriaPlanEstudio()) Then
+                                        (mat_revalidada.MateriaLlevada = materiaInscrita.RegresaMateriaPlanEstudio() OrElse mat_revalidada.MateriaRevalidada = materiaInscrita.RegresaMateriaPlanEstudio()) Then
 
                                         If band_mat_reprobada = True Then
                                             ' Es Materia Reprobada y esta cargada ya la pone como Reprobada para que se modifique.
@@ -228,7 +228,7 @@ Es_Materia_a_Reinscribir:
                                         ' Updates the enrollment and preinscription lists for the
                                         ' revalidated key before returning, so every ByRef list
                                         ' reflects the substitution.
-                                        Actualiza_ClaveMateria_Revalidada(str_clave_materia, str_mat_revalidada.MateriaLlevada, obj_estado_inscripcion, list_matinscritas, list_mat_preinscritas, list_mat_revalidadas_encontrada, list_mat_preinscritas_inicial, list_mat_preinscritasxsesion, clave_tipo_materia, str_mat_revalidada.Incluyente)
+                                        Actualiza_ClaveMateria_Revalidada(str_clave_materia, mat_revalidada.MateriaLlevada, obj_estado_inscripcion, list_matinscritas, list_mat_preinscritas, list_mat_revalidadas_encontrada, list_mat_preinscritas_inicial, list_mat_preinscritasxsesion, clave_tipo_materia, mat_revalidada.Incluyente)
 
                                         'LE ASIGNA EL ESTADO CUR = PARA QUE NO COBRE NINGUNA MATERIA
                                         Return EDOMATERIAS.REV_CUR
@@ -315,7 +315,7 @@ Es_Materia_a_Reinscribir:
         ObtenerInformacionAprobada(registros, ciclo, periodo, claveTipoExamen, estado)
 
         If estado = EDOMATERIAS.NOC Then
-            ObtenerInformacionRebrobada(registros, ciclo, periodo, claveTipoExamen, estado)
+            ObtenerInformacionReprobada(registros, ciclo, periodo, claveTipoExamen, estado)
         End If
     End Sub
 
@@ -349,7 +349,7 @@ Es_Materia_a_Reinscribir:
         End If
     End Sub
 
-    Private Sub ObtenerInformacionRebrobada(ByVal registros As DataRow(), ByRef ciclo As String, ByRef periodo As String, _
+    Private Sub ObtenerInformacionReprobada(ByVal registros As DataRow(), ByRef ciclo As String, ByRef periodo As String, _
                                             ByRef claveTipoExamen As TIPOEXAMEN, ByRef estado As EDOMATERIAS)
         Dim numeroReprobadas As Short = 0
         Dim numeroOportunidad As Short = 0

@@ -86,12 +86,12 @@ Partial Public Class ForAll
     End Function
     Public Function Actualiza_Edo_lMateriasRevalidadasEncontradas_de_MateriasInscritas(ByVal list_mat_revalidadas_encontrada As System.Collections.ArrayList, _
                                     ByVal list_matinscritas As System.Collections.ArrayList) As System.Collections.ArrayList
-        'Este no esta completo, es decir, lo debo de cambiar si hay otra modalidad de reinscripcio
+        'Este no esta completo, es decir, lo debo de cambiar si hay otra modalidad de reinscripcion
         'revalidacion normal, revalidacion temporal, revalidacion especial con esto, varia donde estan las materias y a quien se deben
         'borrar. Pero son push, push, push son las mismas, por ahora , pues para revalidadas especiales talvez cambie
         Dim Mat_Ins As New MAT_INSCRITAA()
         Dim mat_rev_achecar As New MAT_REV_USADAA()
-        Dim materia_dupplicada_usadar As Boolean = False
+        Dim materia_no_coincide As Boolean = False
         Dim i As Short = 0
         If Not (list_matinscritas Is Nothing) AndAlso (list_matinscritas.Count > 0) Then
 
@@ -101,12 +101,12 @@ Partial Public Class ForAll
 
                     For k As Short = 0 To list_mat_revalidadas_encontrada.Count - 1
                         mat_rev_achecar = list_mat_revalidadas_encontrada(k)
-                        ' materia_dupplicada_usadar is True only when none of the three key pairs
+                        ' materia_no_coincide is True only when none of the three key pairs
                         ' match. The state is changed when any one of them matches, or when both
                         ' revalidated keys are equal.
-                        materia_dupplicada_usadar = (mat_rev_achecar.Clave() <> Mat_Ins.RegresaMateriaPlanEstudio()) AndAlso (mat_rev_achecar.CLaveRevalidada() <> Mat_Ins.RegresaMateriaPlanEstudio()) AndAlso (mat_rev_achecar.Clave() <> Mat_Ins.RegresaMateriaRevalidada())
+                        materia_no_coincide = (mat_rev_achecar.Clave() <> Mat_Ins.RegresaMateriaPlanEstudio()) AndAlso (mat_rev_achecar.CLaveRevalidada() <> Mat_Ins.RegresaMateriaPlanEstudio()) AndAlso (mat_rev_achecar.Clave() <> Mat_Ins.RegresaMateriaRevalidada())
 
-                        If materia_dupplicada_usadar = False OrElse mat_rev_achecar.CLaveRevalidada() = Mat_Ins.RegresaMateriaRevalidada() Then
+                        If materia_no_coincide = False OrElse mat_rev_achecar.CLaveRevalidada() = Mat_Ins.RegresaMateriaRevalidada() Then
                             'valido el que esta en lista_materia Revalidadas Encontradas y el que esta en la lista_materia Inscrita
                             'si tienen la misma clave entonces elimino la materia Revalidada la paso al fondo de toda la lista
                             list_mat_revalidadas_encontrada.RemoveAt(k)
@@ -115,7 +115,7 @@ Partial Public Class ForAll
                             If Not (Mat_Ins.RegresaTipoModalidad() = TIPO_MODALIDAD_PRE.REV_TEMPORAL OrElse Mat_Ins.RegresaTipoModalidad() = TIPO_MODALIDAD_PRE.REV_NORMAL) Then
                                 mat_rev_achecar.Estado(EDOMATERIAS.CUR)
                             Else
-                                'Para Revalidacion Temporal  ó Nomal
+                                'Para Revalidacion Temporal  ó Normal
                                 mat_rev_achecar.Estado(EDOMATERIAS.REV_CUR)
                             End If
                             list_mat_revalidadas_encontrada.Insert(k, mat_rev_achecar)
@@ -158,7 +158,7 @@ Partial Public Class ForAll
             If cont > 1 Then
                 devolvio_data = Hay_MateriasInscritas_Revalidadas_TE(sqlconection, clave_materia_preinscrita, clave_unica, ciclo, _
                              periodo, plan, generacion, carrera, [error])
-                'Regrar TRUE si hay dos o mas materias cursadas por una sola Preinscrita revalidada normal, temporal o especial
+                'Regresa TRUE si hay dos o mas materias cursadas por una sola Preinscrita revalidada normal, temporal o especial
                 If devolvio_data = True Then
                     Return True
                 End If
@@ -174,8 +174,8 @@ Partial Public Class ForAll
                                 ByVal clave_materia As String, ByVal clave_unica As String, ByVal ciclo As String, _
                                 ByVal periodo As String, ByVal plan As Short, ByVal generacion As Short, ByVal carrera As String, ByRef [error] As String) As Boolean
 
-        Dim dtImprimeCalificaciones As DataTable = New DataTable()
-        Dim strquery As String = ""
+        Dim dtConteoInscripciones As DataTable = New DataTable()
+        Dim strquery As String
         strquery = "select count(*) " & _
                    " from AlumnosInscripciones " & _
                    " where clave_ciclo_escolar = @ciclo and periodo = @periodo " & _
@@ -200,13 +200,13 @@ Partial Public Class ForAll
             ' open. On failure it returns False with [error] set, so a False result alone does not
             ' mean "no rows".
             sqlconection.Open()
-            sqlcmdselect.Fill(dtImprimeCalificaciones)
+            sqlcmdselect.Fill(dtConteoInscripciones)
             sqlconection.Close()
-            If Not (dtImprimeCalificaciones Is Nothing) Then
-                If dtImprimeCalificaciones.Rows.Count > 0 Then
+            If Not (dtConteoInscripciones Is Nothing) Then
+                If dtConteoInscripciones.Rows.Count > 0 Then
                     ' True only for two or more matching rows. A count of 1 means a single
                     ' enrolled subject, which is not the "two for one" case.
-                    If dtImprimeCalificaciones.Rows(0).Item(0) > 1 Then
+                    If dtConteoInscripciones.Rows(0).Item(0) > 1 Then
                         Return True
                     End If
                 End If

@@ -19,12 +19,12 @@ Partial Public Class ForAll
         ' fallback below. An empty grade therefore gives 50, not the 0 for "L".
         ANCHO_AJUSTE = Ajusta_ANCHOxGrado(str_clave_grado, str_carrera, str_facultad, str_plan)
         If str_clave_grado = "" Then
-            str_clave_grado = DS_datosAlumno.Tables(0).Rows(0)("clave_grado")
+            str_clave_grado = DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("clave_grado")
         End If
         If str_carrera = "" Then
-            str_carrera = DS_datosAlumno.Tables(0).Rows(0)("clave_carrera")
+            str_carrera = DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("clave_carrera")
         End If
-        area_especializacion = CType(DS_datosAlumno.Tables(0).Rows(0)("area_especializacion"), Int16)
+        area_especializacion = CType(DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("area_especializacion"), Int16)
 
         ' Falls back to the current cycle only when both cycle and period are empty. If just
         ' one is set, both are left as they are.
@@ -54,11 +54,11 @@ Partial Public Class ForAll
         Return DS_datosAlumno.Tables(7).Rows(0)(0)
     End Function
     Private Function Regresa_Tipo_Ingreso(ByVal DS_datosAlumno As System.Data.DataSet) As Integer
-        Return DS_datosAlumno.Tables(0).Rows(0)("tipo_ingreso")
+        Return DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("tipo_ingreso")
 
     End Function
     Private Function Regresa_Registro_Bandera_Portal_Alumno(ByVal DS_datosAlumno As System.Data.DataSet) As Boolean
-        Return DS_datosAlumno.Tables(0).Rows(0)("RegistroPortalAlumos")
+        Return DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("RegistroPortalAlumos")
     End Function
 
     Private Function Regresa_Generacion(ByVal generacion As Int32, ByVal DS_datosAlumno As System.Data.DataSet) As Int32
@@ -66,14 +66,14 @@ Partial Public Class ForAll
         ' 1900 marks a generation that was not supplied, so only then is it read from the
         ' student data.
         If generacion = 1900 Then
-            generacion = DS_datosAlumno.Tables(0).Rows(0)("generacion")
+            generacion = DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("generacion")
         End If
         Return generacion
     End Function
 
     Private Function Regresa_Plan_Estudios(ByVal str_plan As String, ByVal DS_datosAlumno As System.Data.DataSet) As String
         If str_plan = "" OrElse str_plan = "0" Then
-            str_plan = DS_datosAlumno.Tables(0).Rows(0)("clave_plan_estudios")
+            str_plan = DS_datosAlumno.Tables(DS_ALUMNO.CARRERA).Rows(0)("clave_plan_estudios")
         End If
         Return str_plan
     End Function
@@ -99,8 +99,8 @@ Partial Public Class ForAll
     Public Function Genera_lMateria_PreInscrita_Inicial(ByVal lMatPreinscritas As ArrayList, ByRef lMatPreinscritasInicial As ArrayList) As ArrayList
         lMatPreinscritasInicial = New ArrayList
 
-        For Each mateInscrita As ForAll.MAT_PRE_INSCRITAA In lMatPreinscritas
-            With mateInscrita
+        For Each materiaPreinscrita As ForAll.MAT_PRE_INSCRITAA In lMatPreinscritas
+            With materiaPreinscrita
                 lMatPreinscritasInicial.Add(New ForAll.MAT_PRE_INSCRITAA(.ClaveMateria, .Fecha, .Autorizo, .Area, .ClaveMateriaPlan, .ModalidadPreinscripcion, .NumOportunidad, .Nivel, _
                                                                          TIPOMATERIAS.NO_VALIDO, .Autorizada, .ModalidadSS, .ElectivaLibre, .ClaveMateriaRevalidacionNormal, .TipoMateriaRevalidacionNormal, _
                                                                          .Incluyente, .Modular))
@@ -219,7 +219,7 @@ Partial Public Class ForAll
     ''' the Busca_Capacidades_Materia_comun procedure.
     ''' </summary>
     Public Function Busca_Capacidades_Materia_comun_BD(ByVal claveMateria As String, ByVal cicloEscolar As CicloEscolar, ByRef huboError As Boolean, ByVal carrera As String, ByVal plan As Int16, ByVal sqlconexion As String, ByRef [error] As String) As DataSet
-        Dim TE As DataSet = Nothing
+        Dim dsCapacidades As DataSet = Nothing
         Try
             Using conn As New SqlConnection(sqlconexion)
                 Using comm As New SqlCommand("Busca_Capacidades_Materia_comun", conn)
@@ -236,17 +236,17 @@ Partial Public Class ForAll
                     comm.Parameters("@materia").Value = CInt(claveMateria)
                     Using adpt As New SqlDataAdapter(comm)
                         conn.Open()
-                        TE = New DataSet
-                        adpt.Fill(TE)
+                        dsCapacidades = New DataSet
+                        adpt.Fill(dsCapacidades)
                     End Using
                 End Using
             End Using
             ' Nothing is returned both when no rows come back and when an error occurs.
             ' Callers tell the two apart through huboError.
-            If TE Is Nothing OrElse TE.Tables.Count = 0 OrElse TE.Tables(0).Rows.Count = 0 Then
+            If dsCapacidades Is Nothing OrElse dsCapacidades.Tables.Count = 0 OrElse dsCapacidades.Tables(0).Rows.Count = 0 Then
                 Return Nothing
             End If
-            Return TE
+            Return dsCapacidades
         Catch ex As Exception
             ' huboError is only ever set to True, never reset, so the caller must pass it in
             ' as False. A non-numeric claveMateria fails in CInt and is reported here as well.
