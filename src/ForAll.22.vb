@@ -116,7 +116,6 @@ Partial Public Class ForAll
     ''' AnioFin and the end is day 15 month 08 of AnioFin.
     ''' </summary>
     Public Function CalcularVigenciasIngles(esInicial As Boolean, cicloEscolarInscripcion As Calcular_Ciclo_Periodo.CicloEscolar) As DateTime
-        Dim fecha As DateTime
         Dim anio As String = ""
         Dim mes As String = ""
         Dim dia As String = ""
@@ -128,8 +127,7 @@ Partial Public Class ForAll
             mes = If(esPrimerSemestre, "02", "08")
         End If
         dia = If(esInicial, "16", "15")
-        fecha = New DateTime(CInt(anio), CInt(mes), CInt(dia))
-        Return fecha
+        Return New DateTime(CInt(anio), CInt(mes), CInt(dia))
     End Function
 
     ''' <summary>
@@ -205,10 +203,8 @@ Partial Public Class ForAll
     ''' inside IN. For example, "1, 2" gives "estatus  in( 1, 2 )".
     ''' </summary>
     Public Function Filtrar_DataTable_SolicitudAutorizaciones(DT As DataTable, estatus As String) As DataRow()
-        Dim tabla As DataTable = DT
         Dim filtro As String = "estatus  in( " & estatus & " )"
-        Dim renglones As DataRow() = tabla.Select(filtro)
-        Return renglones
+        Return DT.Select(filtro)
     End Function
 
     ''' <summary>
