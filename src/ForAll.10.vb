@@ -136,7 +136,6 @@ Partial Public Class ForAll
 #Region "Lista_Materias_Inscritas"
     Public Function Regresa_lMateriasINSCRITAS(ByVal SqlConnection As SqlConnection, ByVal carrera As String, ByVal plan_estudios As Short, ByVal cicloEscolarActual As Calcular_Ciclo_Periodo.CicloEscolar, ByVal cicloEscolarinscripcion As Calcular_Ciclo_Periodo.CicloEscolar, ByVal generacion As Short, ByVal CLAVE_ALUMNO As String, ByVal int_ultimo_plan As Short, ByVal DS_kardex As DataSet, ByVal list_mat_electivas_opcion As ArrayList, ByVal DT_MateriasxPlanEstudios As DataTable, ByVal list_mat_revalidadas_encontrada As ArrayList, ByRef [error] As String, ByVal list_matrevalidadas As ArrayList, ByVal obj_proceso_realizar As PROCESO_REALIZAR, ByRef list_matinscritas_preinscritas As ArrayList, ByVal list_matinscritas As ArrayList, ByRef list_mat_solicita_alta As ArrayList, ByVal esWEB As Boolean) As ArrayList
         Dim DT_minscritas As DataTable = Nothing
-        Dim lstMatInscrita As ArrayList = Nothing
 
         'Se agrego el parametro esWEB para preguntar en proceso de baja si es una aplicacion WEB no agregar las materias inscritas para el ciclo Actual
         'Componentes para el Proceso de Baja
@@ -517,7 +516,6 @@ Partial Public Class ForAll
 
     Public Function Regresa_lMateriasPRE_INSCRITAS(ByVal SqlConnection As SqlConnection, ByVal carrera As String, ByVal plan_estudios As Short, ByVal TIPO_APLICACION As APLICACION, ByVal cicloEscolarActual As Calcular_Ciclo_Periodo.CicloEscolar, ByVal cicloEscolarinscripcion As Calcular_Ciclo_Periodo.CicloEscolar, ByVal generacion As Short, ByVal CLAVE_ALUMNO As String, ByVal int_ultimo_plan As Short, ByVal DS_kardex As DataSet, ByVal list_mat_electivas_opcion As ArrayList, ByVal DT_MateriasxPlanEstudios As DataTable, ByVal list_mat_revalidadas_encontrada As ArrayList, ByRef [error] As String, ByVal list_matrevalidadas As ArrayList, ByVal obj_proceso_realizar As PROCESO_REALIZAR, ByVal list_mat_preinscritas As ArrayList, ByRef bandera_preinscritas_autorizadas As Short, ByVal list_materias As ArrayList, ByVal esWin As Boolean, ByRef DS_PreInscritas As DataSet) As ArrayList
 
-        Dim DT_preinscritas As DataTable = Nothing
         Dim list_matpreinscritas As ArrayList = Nothing
 
         If (TIPO_APLICACION = APLICACION.Dll_Autentica) Or (TIPO_APLICACION = APLICACION.Win_Autentica) Then

@@ -85,7 +85,6 @@ Partial Public Class ForAll
         DA_Pre.SelectCommand.CommandTimeout = 20000
         DA_Pre.SelectCommand.CommandType = CommandType.StoredProcedure
         Try
-            Dim entro As Boolean = True
             ' Open throws if the connection is already open. That exception, like any failure in
             ' Fill, is swallowed and Nothing is returned, so callers must pass in a closed
             ' connection.
@@ -107,7 +106,6 @@ Partial Public Class ForAll
                 DS_pre_inscrita.Dispose()
                 DS_pre_inscrita = Nothing
             End If
-            Dim str_excepcion As String = ex.Message
         End Try
         DA_Pre.Dispose()
         sqlconection.Close()

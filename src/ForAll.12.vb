@@ -94,7 +94,6 @@ Partial Public Class ForAll
                 Dim cont_req As Int16 = 0
                 Dim cont_pre As Int16 = 0
                 Dim cont_ins As Int16 = 0
-                Dim cont_int As Double = 0
 
                 If dsMateria_NIVEL_9.Tables(0).Rows.Count > 0 Then
                     ' The counters are Int16, so a value above 32767 throws, and the Catch turns

@@ -84,7 +84,6 @@ Partial Public Class ForAll
         sdad.SelectCommand.Parameters.Add(New SqlParameter("@generacion", SqlDbType.Int, 4)).Value = generacion
         sdad.SelectCommand.Parameters.Add(New SqlParameter("@claveMateria", SqlDbType.Int, 5)).Value = claveMateria
 
-        Dim response As Boolean = True
 
         Try
             conexion.Open()
@@ -211,7 +210,6 @@ Partial Public Class ForAll
         'PETICION PARA MANDAR LA GENERACION PARA PODER RECABAR RECURSAMIENTOS EN ALUMNOS DE CARRERAS ANTIGUAS
         sdadp.SelectCommand.Parameters.Add(New SqlParameter("@generacion", SqlDbType.Int, 4))
         sdadp.SelectCommand.Parameters.Item("@generacion").Value = generacion
-        Dim bol As Boolean = True
         Try
             sqlconection.Open()
             sdadp.Fill(dset)
@@ -284,7 +282,6 @@ Partial Public Class ForAll
     Public Function Inserta_Materia_Optativa_BD(ByVal clave_unica As String, ByVal clave_materia_inscribir As String, ByVal ciclo As String, ByVal periodo As String, ByVal fecha As String, ByVal rpe_autoriza As String, ByVal clave_materia_revalidada As String, ByVal nivel As Short, ByVal tipo_modalidad As Short, ByVal tipo_materia As String, ByVal num_oportunidad As Short, ByVal generacion As Short, ByVal plan As Short, ByVal carrera As String, ByVal usuario As String, ByVal id_logaplicacion As Short, ByVal id_logtramite As Short, ByVal id_logproceso As Short, ByVal idTipoProceso As PROCESO_CALENDARIO, ByVal clave_materia_normal As Short, ByVal dtDependencias As System.Data.DataTable, ByVal id_InscripcionxConsejoTecnico As Long, ByVal sqlconexion As SqlConnection, ByVal tipo_autorizacion As Short, ByRef [error] As String) As Boolean
         'id_tipo_modalidad
         Dim ds As New DataSet
-        Dim dset As DataSet = New DataSet
         Dim sdap As SqlDataAdapter
         sdap = New SqlDataAdapter("Inserta_Materia_Optativa91", sqlconexion)
         sdap.SelectCommand.CommandType = CommandType.StoredProcedure

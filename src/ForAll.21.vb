@@ -375,7 +375,6 @@ Partial Public Class ForAll
     Public Sub Inserta_Archivo_Texto(ByVal mensaje_registro As String, ByVal nom_archivo As String)
         Dim myTextListener As TextWriterTraceListener = Nothing 'original System.Diagnostics.TextWriterTraceListener 
         Dim sw As System.IO.FileStream = Nothing 'original System.IO.FileStream
-        Dim rta As String = ""
 
         ' The nom_archivo argument is overwritten, so every message goes to SIAE_log.txt in the
         ' resolved folder. When no folder is found RUTA is empty, and the file name is then
@@ -432,7 +431,6 @@ Partial Public Class ForAll
     Private Sub Inserta_Archivo_Texto_Extra(ByVal mensaje_registro As String, ByVal nom_archivo As String, ByVal RUTA As String)
         Dim myTextListener As TextWriterTraceListener = Nothing 'original System.Diagnostics.TextWriterTraceListener 
         Dim sw As System.IO.FileStream = Nothing 'original System.IO.FileStream
-        Dim rta As String = ""
 
         If Not EstaAbiertoArchivo(nom_archivo, RUTA) Then
             Try
@@ -720,7 +718,6 @@ Partial Public Class ForAll
                 Return DS_insert_log
             End If
         Catch ex As Exception
-            Dim msg As String = ex.ToString()
         Finally
             If sqlconexion.State = ConnectionState.Open Then
                 sqlconexion.Close()

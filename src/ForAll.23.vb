@@ -924,7 +924,7 @@ Partial Public Class ForAll
         Private clave_materia_elect_opc As String
         Private nombre_materia_elect_opc As String
         Private nivel As Short
-        Private preisncrita As Boolean
+        Private preinscrita As Boolean
         Private inscrita As Boolean
         Private id_tipo_modalidad As EDO_INSCRIPCION
 
@@ -934,7 +934,7 @@ Partial Public Class ForAll
             clave_materia_elect_opc = clave_materia_elect_opc1
             nombre_materia_elect_opc = nombre_clave_materia_elect_opc1
             nivel = nivel1
-            preisncrita = preinscrita1
+            preinscrita = preinscrita1
             inscrita = inscrita1
             id_tipo_modalidad = id_tipo_modalidad1
         End Sub
@@ -944,7 +944,7 @@ Partial Public Class ForAll
         End Sub
 
         Public Sub Asigna_PreInscrita(ByVal valor As Boolean)
-            preisncrita = valor
+            preinscrita = valor
         End Sub
 
         Public Sub Agrega_ClaveMateriaElectivaOpcion(ByVal clave_materia_elec_opc1 As String)

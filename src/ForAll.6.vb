@@ -212,7 +212,6 @@ Partial Public Class ForAll
         sqlcomm_autorizaciones.SelectCommand.Parameters("@generacion").Value = generacion
         Try
             '21 de febrero se agrego un parametro de entrada(@ciclo char(9), @periodo char(2), @carrera CHAR(3), @plan INT, @clave INT, @generacion_o_bloque INT)
-            Dim en_tiempo_actualizado As Boolean = True
             sqlconection.Open()
             sqlcomm_autorizaciones.Fill(ds_autorizadas)
             sqlconection.Close()

@@ -110,7 +110,6 @@ Partial Public Class ForAll
     End Function
     Public Function Consulta_MateriasxInscritasxCicloxPeriodo_BD(ByVal str_clave_unica As String, cicloEscolar As Calcular_Ciclo_Periodo.CicloEscolar, carrera As String, plan As Short, generacion As Short, sqlconection As SqlConnection) As DataTable
         Dim DT As New DataTable
-        Dim str_estado As String = ""
         Dim da As SqlDataAdapter
         da = New SqlDataAdapter("MateriaInscritaxClaveAlumnoxCicloxPeriodo_AI2", sqlconection)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
