@@ -404,7 +404,7 @@ Partial Public Class ForAll
                                                 vbCrLf & " Fecha: " & Today.Date.ToShortDateString() & " Hora: " & Now.TimeOfDay.ToString(), RUTA + REG_ERRORES, RUTA)
                             End If
                         Catch ex As Exception
-                            Inserta_Archivo_Texto_Extra(ex.Message.ToString() & vbCrLf & "  Fecha: " & Today.Date.ToShortDateString() & " Hora: " & Now.TimeOfDay.ToString(), RUTA + REG_ERRORES, RUTA)
+                            Inserta_Archivo_Texto_Extra(ex.Message & vbCrLf & "  Fecha: " & Today.Date.ToShortDateString() & " Hora: " & Now.TimeOfDay.ToString(), RUTA + REG_ERRORES, RUTA)
                         End Try
                     Else
                         Inserta_Archivo_Texto_Extra("NO se logró crear el archivo auxiliar" &
@@ -412,7 +412,7 @@ Partial Public Class ForAll
                     End If
 
                 Catch ex As Exception
-                    Inserta_Archivo_Texto_Extra(ex.Message.ToString() & vbCrLf & "  Fecha: " & Today.Date.ToShortDateString() & " Hora: " & Now.TimeOfDay.ToString(), RUTA + REG_ERRORES, RUTA)
+                    Inserta_Archivo_Texto_Extra(ex.Message & vbCrLf & "  Fecha: " & Today.Date.ToShortDateString() & " Hora: " & Now.TimeOfDay.ToString(), RUTA + REG_ERRORES, RUTA)
                 End Try
             Finally
                 If sw IsNot Nothing Then
