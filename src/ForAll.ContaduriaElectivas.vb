@@ -517,7 +517,7 @@ Partial Public Class ForAll
         Return ""
 
     End Function
-#Region "Busqueda de PreInscritas por BD"
+#Region "Busqueda de PreIncritas por BD"
     ''' <summary>
     ''' Fill into a DataTable keeps only the first result set; column 0 is returned and column 1
     ''' goes to idModalidadElectica.

@@ -479,7 +479,7 @@ Partial Public Class ForAll
 #Region "InscripcionXConsejo"
 
     ''' <summary>
-    ''' Inserta los elementos de una lista (recibida como parámetro) a una la lista global.
+    ''' Inserta los elementos de una lista (recibida como parámetro) a una la ilista global.
     ''' </summary>
     ''' <param name="lInscripcionxConsejo">Lista global (Referencia).</param>
     ''' <param name="lInscripcionxConsejoLocal">Lista de origen.</param>

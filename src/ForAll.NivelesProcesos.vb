@@ -65,7 +65,7 @@ Regresa:
                 ' Modifica la lista de requisitos y obligatorias.
                 list_mat_opta_oblig = Modifica_lMaterias_Requisito_y_Obligatorias(objMatSig, list_mat_opta_oblig, list_matsiguientes)
             End If
-        Next i '--FIN FOR list_matsiguientes
+        Next i '--FIN FOR list_matsigientes
         Return list_mat_opta_oblig
     End Function
     Private Function Modifica_lista_mat_requisito(ByVal clave_materia As String, ByVal list_matrequisito As ArrayList) As ArrayList
@@ -294,7 +294,7 @@ Regresa:
             ' calls with the same variable return False.
             If obj_proceso_realizar = PROCESO_REALIZAR.SIN_ESPECIFICAR Then
                 If obj_tipo_proceso = TIPOS_PROCESOS.AUTORIZACION Then
-                    ' Regresa los ciclos inscripcion y pre inscripcion
+                    ' Regresa los cilos inscripcion y pre inscripcion
                     Regresa_Ciclo_Periodo_Encontrado(cicloEscolarInscripcion, row_calendario, connectionString)
                     bandera_periodo_preinscripcion = TIPO_PERIODO_PREINSCRIPCION.AUTORIZAR
                     If obj_proceso = PROCESOS.PRE_INSCRIPCIONES Then
@@ -316,7 +316,7 @@ Regresa:
         If obj_proceso = PROCESOS.SOLCITUDES_AUTORIZACION Then
             If obj_proceso_realizar = PROCESO_REALIZAR.SIN_ESPECIFICAR Then
                 If obj_tipo_proceso = TIPOS_PROCESOS.SOLICITUD_AUTORIZACION Then
-                    ' Regresa los ciclos inscripcion y pre inscripcion
+                    ' Regresa los cilos inscripcion y pre inscripcion
                     Regresa_Ciclo_Periodo_Encontrado(cicloEscolarInscripcion, row_calendario, connectionString)
                     bandera_periodo_preinscripcion = TIPO_PERIODO_PREINSCRIPCION.AUTORIZAR
                     ' obj_proceso_realizar stays SIN_ESPECIFICAR, so later calls with the same
@@ -397,7 +397,7 @@ Regresa:
             If obj_tipo_proceso <> TIPOS_PROCESOS.OTRO Then
                 If obj_proceso_realizar = PROCESO_REALIZAR.SIN_ESPECIFICAR Then
                     If obj_tipo_proceso = TIPOS_PROCESOS.AUTORIZACION Then
-                        ' Regresa los ciclos inscripcion y pre inscripcion
+                        ' Regresa los cilos inscripcion y pre inscripcion
                         Regresa_Ciclo_Periodo_Encontrado(cicloEscolarInscripcion, row_calendario, connectionString)
                         bandera_periodo_preinscripcion = TIPO_PERIODO_PREINSCRIPCION.AUTORIZAR
                         If obj_proceso = PROCESOS.PRE_INSCRIPCIONES Then
@@ -407,7 +407,7 @@ Regresa:
                         End If
                         Return True
                     ElseIf obj_tipo_proceso = TIPOS_PROCESOS.VISUALIZAR Then
-                        ' Regresa los ciclos inscripcion y pre inscripcion
+                        ' Regresa los cilos inscripcion y pre inscripcion
                         Regresa_Ciclo_Periodo_Encontrado(cicloEscolarInscripcion, row_calendario, connectionString)
                         bandera_periodo_preinscripcion = TIPO_PERIODO_PREINSCRIPCION.VISUALIZAR
                         If obj_proceso = PROCESOS.PRE_INSCRIPCIONES Then

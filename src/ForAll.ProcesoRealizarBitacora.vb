@@ -13,12 +13,12 @@ Partial Public Class ForAll
 
     ''' <summary>
     ''' Valida_EdoMateria_ProcesoRealizar
-    ''' Función para validar que operación se debe de realizar, dependiendo del estado
+    ''' Función para validar que que operación se debe de realizar, dependiendo del estado
     '''     de las materias 
     ''' </summary>
     ''' <param name="edo_materia"></param>Materia a validar
     ''' <param name="obj_proceso_realizar"></param>El proceso que esta ejecutando
-    ''' <returns></returns>Inserta o elimina la materia
+    ''' <returns></returns>Inserta o elimia la matería
     ''' <remarks></remarks>
     Public Function Valida_EdoMateria_ProcesoRealizar(ByVal edo_materia As EDOMATERIAS,
                                                       ByVal obj_proceso_realizar As PROCESO_REALIZAR,
@@ -280,7 +280,7 @@ Partial Public Class ForAll
                 Next
             End If
 
-            'Caso preinscrita materia 1600 confacultad para poder validar la materia electiva
+            'Coaso preinscrita materia 1600 confacultad para poder validar la materia electiva
             If lPreinscritas IsNot Nothing AndAlso lPreinscritas.Count > 0 Then
                 For a As Int16 = 0 To lPreinscritas.Count - 1
                     ' A preinscribed 1600 matches by either its plan key or its course key, and

@@ -155,7 +155,7 @@ Partial Public Class ForAll
                                 ' several rows, the object is built empty from the first row and
                                 ' every row's pending subject, the first included, is added to it.
                                 If totalRows = 1 Then
-                                    inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), DS_Materias_Autorizadas.Tables(3).Rows(i).Item("clave_materia_pendiente"), 0) 'En el caso de la CEA se cambio el llenado automatico 147bis por 147BIS en todo el sistema una opcion subirlo las claves de estas materias a mayusculas en Columbus son solo CEA y no se estan dando de alta sus condiciones en otros semestre.
+                                    inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), DS_Materias_Autorizadas.Tables(3).Rows(i).Item("clave_materia_pendiente"), 0) 'En el caso de la CEA se cambio el llenado automatico 147bis por 147BIS en todo el sistema una opcion subirlo las claves de estas matreias a mayusculas en Columbus son solo CEA y no se estan dando de alta sus condiciones en otros semestre.
                                 Else
                                     If i_ = 0 Then
                                         inscripcionCondicional = New INSCRIPCIONXCONSEJO(clave_materia, CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_inscripcionxConsejoTecnico")), CStr(DS_Materias_Autorizadas.Tables(3).Rows(i).Item("id_tipoCondicional")), "", 0)
@@ -244,7 +244,7 @@ Partial Public Class ForAll
     ''' <summary>
     ''' El método verifica que el Dataset contenga datos, a su vez si hay información, buscar si dentro del primer objeto DataTable se encuentra la 'clave_materia'
     ''' </summary>
-    ''' <param name="DT_Materias_Autorizadas">Objeto DataSet que contiene los objetos DataTable donde verificara si existe la clave de la materia en el Primer DataTable</param>
+    ''' <param name="DT_Materias_Autorizadas">Objeto DataTable donde verificara si existe la clave de la materia</param>
     ''' <param name="clave_materia">A buscar si se encuentra en el DataTable</param>
     ''' <returns>'Verdadero' Si la materia existe en el DataTable / 'Falso' Si la materia no se encuentra dentro del DataTable</returns>
     Private Function Existe_Materia_Caso_3ra_Vez_y_Revalidacion(ByVal DT_Materias_Autorizadas As DataTable, ByVal clave_materia As String) As Boolean

@@ -86,7 +86,7 @@ Partial Public Class ForAll
     End Function
     Public Function Actualiza_Edo_lMateriasRevalidadasEncontradas_de_MateriasInscritas(ByVal list_mat_revalidadas_encontrada As System.Collections.ArrayList, _
                                     ByVal list_matinscritas As System.Collections.ArrayList) As System.Collections.ArrayList
-        'Este no esta completo, es decir, lo debo de cambiar si hay otra modalidad de reinscripcion
+        'Este no esta completo, es decir, lo debo de cambiar si hay otra modalidad de reinscripcio
         'revalidacion normal, revalidacion temporal, revalidacion especial con esto, varia donde estan las materias y a quien se deben
         'borrar. Pero son push, push, push son las mismas, por ahora , pues para revalidadas especiales talvez cambie
         Dim Mat_Ins As New MAT_INSCRITAA()
@@ -115,7 +115,7 @@ Partial Public Class ForAll
                             If Not (Mat_Ins.RegresaTipoModalidad() = TIPO_MODALIDAD_PRE.REV_TEMPORAL OrElse Mat_Ins.RegresaTipoModalidad() = TIPO_MODALIDAD_PRE.REV_NORMAL) Then
                                 mat_rev_achecar.Estado(EDOMATERIAS.CUR)
                             Else
-                                'Para Revalidacion Temporal  ó Normal
+                                'Para Revalidacion Temporal  ó Nomal
                                 mat_rev_achecar.Estado(EDOMATERIAS.REV_CUR)
                             End If
                             list_mat_revalidadas_encontrada.Insert(k, mat_rev_achecar)
@@ -158,7 +158,7 @@ Partial Public Class ForAll
             If cont > 1 Then
                 devolvio_data = Hay_MateriasInscritas_Revalidadas_TE(sqlconection, clave_materia_preinscrita, clave_unica, ciclo, _
                              periodo, plan, generacion, carrera, [error])
-                'Regresa TRUE si hay dos o mas materias cursadas por una sola Preinscrita revalidada normal, temporal o especial
+                'Regrar TRUE si hay dos o mas materias cursadas por una sola Preinscrita revalidada normal, temporal o especial
                 If devolvio_data = True Then
                     Return True
                 End If

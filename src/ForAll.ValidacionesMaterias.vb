@@ -43,7 +43,7 @@ Partial Public Class ForAll
 
 
     '/// <summary>
-    '/// Metodo que regresa el texto que se usara como boton que indica el proceso final a realizar
+    '/// Metodo que regresa el texto que se usara como botonque indica el proceso final a realizar
     '/// </summary>
     Public Function Regresa_Texto_Obj_Proceso_Final(obj_proceso_final_realizar As PROCESO_FINAL_REALIZAR, tipo As Short) As String
         ' Type 1 gives nouns and any other type gives verbs. Values not handled give "".

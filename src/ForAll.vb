@@ -91,10 +91,10 @@ Partial Public Class ForAll
     End Function
 
     ''' <summary> Elimina una materia de una lista de materia inscritas </summary>
-    ''' <param name="clave">Clave de la materia que se va a eliminar</param>
+    ''' <param name="clave">Clave de la materiaq ue se va a eliminar</param>
     ''' <param name="lista_inscritas">Lista de las materias inscritas de un alumno</param>
     ''' <param name="lmaterias_revalidadas_encontradas">Lista de materias revalidadas de la materia que se están eliminando</param>
-    ''' <returns>Regresa la lista de materias inscritas (quitando la materia que se está eliminando)</returns>
+    ''' <returns>Regresa la lista de materias inscritas (quitando la materia que se está eliminado)</returns>
     Public Function Elimina_materias_lMaterias_Inscritas(ByVal clave As String, ByVal lista_inscritas As ArrayList, ByVal lmaterias_revalidadas_encontradas As ArrayList) As ArrayList
         Try
             If Not lista_inscritas Is Nothing Then
@@ -449,13 +449,13 @@ Partial Public Class ForAll
                     Next
                 End If
             End If
-            'Se limita a que pueda preinscribir mínimo todas las materias del nivel que le toca llevar
+            'Se limita a que pueda preincribir mínimo todas las materias del nivel que le toca llevar
             If contadorNivel + contadorKardex < total_materiasxnivel Then
                 obj_casos_2013 = CASOS_2013.REQUISITO_TODAS_NIVEL
                 Return "Es requisito preinscribir el total de las materias del nivel que debe llevar, para poder adelantar materias."
             End If
         Else
-            'Se limita a que pueda preinscribir mínimo todas las materias del nivel que le toca llevar
+            'Se limita a que pueda preincribir mínimo todas las materias del nivel que le toca llevar
             obj_casos_2013 = CASOS_2013.REQUISITO_TODAS_NIVEL
             ' With no pre-enrolled subjects the request is always refused, even when the kardex
             ' alone already covers the level.
